@@ -1,0 +1,71 @@
+Imports TeldaTec.DigitalCustomerBase.DigitalCustomers
+Imports System.Web.Script.Serialization
+Imports Newtonsoft.Json
+Namespace TeldaTec.DigitalCustomerBase
+Partial Public Class DigitalCustomers
+
+    ''' <summary>
+    ''' Always returns a string: a validation message, the service reply, or the generic application
+    ''' error. Exceptions inside the Try never reach the caller.
+    ''' </summary>
+    Public Function UpdateCustomer(customer As UpCustomer, Optional GreekErrors As Boolean = False) As String
+
+        If customer Is Nothing Then Return "Customer could not be empty"
+
+        Try
+            MText = ""
+            Dim MtextRes = customer.ValidateAndReturn(MText)
+
+            ' A failed first validation stops before TransCustomer is filled. MText is logged and
+            ' returned, and is never translated to Greek.
+            If Not MtextRes = "" Then
+                ErrorLoging(MText)
+                Return MText
+
+            End If
+            With TransCustomer
+                .Vat = customer.Branch
+                .Tin = customer.exCode
+                .Name = customer.Town
+                .Address = customer.Address
+                .Area = customer.Postal
+                .PostalCode = customer.Postal
+                .Email = customer.Email
+                .Contact = customer.ContactName
+                .Phone = customer.Phone
+                .Country = customer.Country
+                .exCode = customer.exCode
+                Dim ExcpCel As New UpCustomer.TransUpCustomer
+                ' ExcpCel goes through this validation and is then posted, rather than
+                ' TransCustomer itself.
+                Dim TransCustomerRes = .ValidateAndReturn(ExcpCel)
+
+
+                ' GreekErrors applies only to messages from this second validation.
+                If Not TransCustomerRes = "" Then
+                    If GreekErrors Then
+
+                        Return GetGreekErrors(TransCustomerRes)
+                    Else
+                        Return TransCustomerRes
+                    End If
+                End If
+
+                Return call_api(Of String)(UrlOf.UpdateCustomer, enumMethod.PATCH,
+                                      (New Dictionary(Of String, String) From {
+                                          {"customer", GetPostVars(ExcpCel)}}))
+
+
+            End With
+
+        Catch ex As Exception
+            ' Only the exception message is logged, and the caller receives the generic text.
+            ErrorLoging(ex.Message)
+            Return Mc.ApplicationError
+        End Try
+
+    End Function
+
+
+End Class
+End Namespace
