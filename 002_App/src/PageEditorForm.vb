@@ -8,7 +8,7 @@ Partial Public NotInheritable Class PageEditorForm
         If rowIndex = -1 Then rowIndex = ItemsGrid.CurrentRow.Index
         Dim paymentCode As String = GetPaymentCode(paymentText), totalPrice As String = GetPaymentTotal(paymentCode), prices As DataTable = priceTable
         Dim match As DataRow = prices.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode AndAlso r("total_price").ToString = totalPrice)
-        If match Is Nothing Then match = prices.AsEnumerable.Where(Function(r) r("payment_code").ToString = paymentCode).FirstOrDefault(Function(r) r("total_price").ToString = totalPrice)
+        If match Is Nothing Then match = prices.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode)
         If Not match Is Nothing Then
             ItemsGrid.Cells(rowIndex, "price").Value = match.Field(Of String)("price")
             ItemsGrid.Cells(rowIndex, "total_price").Value = match.Field(Of String)("total_price")
@@ -22,8 +22,8 @@ Partial Public NotInheritable Class PageEditorForm
         Else
             ItemsGrid.Cells(rowIndex, "price").Value = ""
             ItemsGrid.Cells(rowIndex, "total_price").Value = ""
-            ItemsGrid.CurrentRow.Cells("IsFree").Value = CBool(ConstantTable.GetValue(2396))
-            ItemsGrid.CurrentRow.Cells("czk_price").Value = CBool(ConstantTable.GetValue(2400))
+            ItemsGrid.Cells(rowIndex, "IsFree").Value = CBool(ConstantTable.GetValue(2396))
+            ItemsGrid.Cells(rowIndex, "czk_price").Value = CBool(ConstantTable.GetValue(2400))
             Return CBool(ConstantTable.GetValue(2404))
         End If
     End Function
@@ -63,5 +63,30 @@ Partial Public NotInheritable Class PageEditorForm
             connection.Close()
         End Try
         Return result
+    End Function
+    ' The price list that a payment's prices are taken from.
+    Friend PriceTable As New DataTable
+    Private Sub PageEditorForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        RegisterEditRecord()
+    End Sub
+    Private Sub ItemsGrid_AfterCommitEdit(sender As Object, e As iGAfterCommitEditEventArgs) Handles ItemsGrid.AfterCommitEdit
+        If e.ColKey = "payment" Then ApplyPaymentPrice(ItemsGrid.Cells(e.RowIndex, e.ColKey).Text, PriceTable, e.RowIndex)
+    End Sub
+    ' A payment is shown as "code - description"; the code is the part before the dash.
+    Private Function GetPaymentCode(paymentText As String) As String
+        Return paymentText.Split("-"c)(0).Trim()
+    End Function
+    ' The total price that the row being edited holds for the payment.
+    Private Function GetPaymentTotal(paymentCode As String) As String
+        Return ItemsGrid.CurrentRow.Cells("total_price").Text
+    End Function
+    ' A number of pieces as a whole number; anything else counts as none.
+    Private Function NormalizeQuantity(value As Object) As Object
+        If IsNumeric(value) Then Return CInt(value)
+        Return 0
+    End Function
+    ' Decodes a stored, hidden setting. The key is not part of these sources: the text comes back as given.
+    Private Function DecodeValue(key As Object, text As String) As String
+        Return text
     End Function
 End Class

@@ -1,0 +1,11 @@
+' The context of the editor: the page being edited.
+Friend NotInheritable Class NullHolder
+    Friend NotInheritable Class NullValueHolder
+        Friend Shared ReadOnly Property Current As New NullValueHolder
+        Friend ReadOnly Property Page As New EditedPage
+    End Class
+
+    Friend NotInheritable Class EditedPage
+        Friend Property Code As String = ""
+    End Class
+End Class
