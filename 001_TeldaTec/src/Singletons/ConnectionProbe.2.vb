@@ -29,7 +29,7 @@ Partial Friend Class ConnectionProbe
         For i As Int32 = EmbeddedResources.ReadInt32(197412) To lastIndex Step EmbeddedResources.ReadInt32(197444)
             ' The text removals here must match those in the comparison inside the nested loop, or
             ' entries will not match their own numbers.
-            Dim number As Int32 = SingletonHolder1093.Execute(SingletonHolder0703.Execute(SingletonHolder0703.Execute(SingletonHolder1052.Execute(SingletonHolder0122.Execute(Marker080.Invoke(source, i)), EmbeddedResources.ReadInt32(197416)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197420), EmbeddedResources.ReadInt32(197424), EmbeddedResources.ReadInt32(197428)), StringTable.GetString(139200), "", EmbeddedResources.ReadInt32(197432), EmbeddedResources.ReadInt32(197436), EmbeddedResources.ReadInt32(197440)))
+            Dim number As Int32 = SingletonHolder1093.Execute(SingletonHolder0703.Invoke(SingletonHolder0703.Invoke(SingletonHolder1052.Invoke(SingletonHolder0122.Invoke(Marker080.Invoke(source, i)), EmbeddedResources.ReadInt32(197416)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197420), EmbeddedResources.ReadInt32(197424), EmbeddedResources.ReadInt32(197428)), StringTable.GetString(139200), "", EmbeddedResources.ReadInt32(197432), EmbeddedResources.ReadInt32(197436), EmbeddedResources.ReadInt32(197440)))
 
             SingletonHolder1072.Invoke(numbers, number)
         Next
@@ -44,8 +44,8 @@ Partial Friend Class ConnectionProbe
             For i As Int32 = EmbeddedResources.ReadInt32(197460) To lastItem Step EmbeddedResources.ReadInt32(197476)
                 ' Entries are appended in the order of the numbers list, and an entry is added
                 ' once for each number it matches.
-                If Marker124.Invoke(Marker057.Invoke(SingletonHolder0703.Execute(SingletonHolder0122.Execute(Marker080.Invoke(source, i)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197464), EmbeddedResources.ReadInt32(197468), EmbeddedResources.ReadInt32(197472))), SingletonHolder1403.Execute(StringTable.GetString(139200), SingletonHolder0493.Invoke(Marker080.Invoke(numbers, j)))) Then
-                    SingletonHolder1072.Invoke(sorted, SingletonHolder0233.Execute(Marker080.Invoke(source, i)))
+                If Marker124.Check(Marker057.Invoke(SingletonHolder0703.Invoke(SingletonHolder0122.Invoke(Marker080.Invoke(source, i)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197464), EmbeddedResources.ReadInt32(197468), EmbeddedResources.ReadInt32(197472))), SingletonHolder1403.Invoke(StringTable.GetString(139200), SingletonHolder0493.Invoke(Marker080.Invoke(numbers, j)))) Then
+                    SingletonHolder1072.Invoke(sorted, SingletonHolder0233.Invoke(Marker080.Invoke(source, i)))
                 End If
             Next
         Next
@@ -62,7 +62,7 @@ Partial Friend Class ConnectionProbe
         Dim upper As Int32 = SingletonHolder0843.Invoke(table, EmbeddedResources.ReadInt32(197484)) - EmbeddedResources.ReadInt32(197488)
         For i As Int32 = EmbeddedResources.ReadInt32(197492) To upper Step EmbeddedResources.ReadInt32(197512)
             ' The first matching row wins, and later rows with the same key are never read.
-            If SingletonHolder23.Execute(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197496)), key, EmbeddedResources.ReadInt32(197500) <> 0) = EmbeddedResources.ReadInt32(197504) Then
+            If SingletonHolder23.Compare(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197496)), key, EmbeddedResources.ReadInt32(197500) <> 0) = EmbeddedResources.ReadInt32(197504) Then
                 'found
                 result = SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197508))
                 Exit For
@@ -81,7 +81,7 @@ Partial Friend Class ConnectionProbe
         table = GetAlternateValueTable()
         Dim upper As Int32 = SingletonHolder0843.Invoke(table, EmbeddedResources.ReadInt32(197516)) - EmbeddedResources.ReadInt32(197520)
         For i As Int32 = EmbeddedResources.ReadInt32(197524) To upper Step EmbeddedResources.ReadInt32(197544)
-            If SingletonHolder23.Execute(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197528)), key, EmbeddedResources.ReadInt32(197532) <> 0) = EmbeddedResources.ReadInt32(197536) Then
+            If SingletonHolder23.Compare(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197528)), key, EmbeddedResources.ReadInt32(197532) <> 0) = EmbeddedResources.ReadInt32(197536) Then
                 'found
                 result = SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197540))
                 Exit For

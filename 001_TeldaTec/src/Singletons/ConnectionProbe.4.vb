@@ -14,9 +14,9 @@ Partial Friend Class ConnectionProbe
         Dim result As Boolean = EmbeddedResources.ReadInt32(198692) <> 0
         ' The first mode is tested before the second, so a mode meeting both tests takes the first
         ' branch.
-        If SingletonHolder23.Invoke(mode, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198696) <> 0) = EmbeddedResources.ReadInt32(198700) Then
+        If SingletonHolder23.Compare(mode, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198696) <> 0) = EmbeddedResources.ReadInt32(198700) Then
             result = CompareByFirstMode(value, entry, pattern, strict, EmbeddedResources.ReadInt32(198704) <> 0)
-        ElseIf SingletonHolder23.Invoke(mode, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198708) <> 0) = EmbeddedResources.ReadInt32(198712) Then
+        ElseIf SingletonHolder23.Compare(mode, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198708) <> 0) = EmbeddedResources.ReadInt32(198712) Then
             result = CompareBySecondMode(value, entry, pattern, strict, EmbeddedResources.ReadInt32(198716) <> 0)
         End If
         Return result
@@ -28,8 +28,8 @@ Partial Friend Class ConnectionProbe
         Dim selected As String = mode
         ' MatchesEntry runs only when the first test is nonzero and the second is zero. With other
         ' nonzero pairs, result keeps its stored default.
-        If SingletonHolder23.Invoke(selected, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198724) <> 0) <> 0 Then
-            If SingletonHolder23.Invoke(selected, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198728) <> 0) = 0 Then
+        If SingletonHolder23.Compare(selected, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198724) <> 0) <> 0 Then
+            If SingletonHolder23.Compare(selected, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198728) <> 0) = 0 Then
                 result = MatchesEntry(entry, pattern)
             End If
         Else
@@ -45,7 +45,7 @@ Partial Friend Class ConnectionProbe
         ' The check takes the untouched input, which is kept in original because text is
         ' reassigned on the next line.
         Dim changed As Boolean = SingletonHolder0923.Invoke(original, code)
-        text = SingletonHolder1073.Invoke(code)
+        text = SingletonHolder1073.ToText(code)
         If changed Then
             ' Text may be cleared here, before any replacement runs.
             If If(Not SingletonHolder0213.Invoke(text) <= EmbeddedResources.ReadDouble(198732), 1, 0) = EmbeddedResources.ReadInt32(198740) Then text = ""

@@ -9,11 +9,11 @@ Partial Class DataQueryService
         ' The text is rewritten from the number only above this threshold; otherwise the caller's
         ' text goes on unchanged.
         If numericValue > EmbeddedResources.ReadDouble(216096) Then
-            value = SingletonHolder0693.Invoke(SingletonHolder073.Invoke(numericValue, EmbeddedResources.ReadInt32(216104)))
+            value = SingletonHolder0693.ToText(SingletonHolder073.Invoke(numericValue, EmbeddedResources.ReadInt32(216104)))
         End If
 
         ' This path returns an empty string and skips every later step.
-        If SingletonHolder23.Invoke(value, "", EmbeddedResources.ReadInt32(216108) <> 0) = EmbeddedResources.ReadInt32(216112) Then
+        If SingletonHolder23.Compare(value, "", EmbeddedResources.ReadInt32(216108) <> 0) = EmbeddedResources.ReadInt32(216112) Then
             result = ""
             result = result
         Else
@@ -30,7 +30,7 @@ Partial Class DataQueryService
                 value = SingletonHolder1403.Invoke(value, StringTable.GetString(270867))
             End If
             result = value
-            If SingletonHolder23.Invoke(result, StringTable.GetString(270874), EmbeddedResources.ReadInt32(216172) <> 0) = EmbeddedResources.ReadInt32(216176) Or SingletonHolder23.Invoke(result, StringTable.GetString(270867), EmbeddedResources.ReadInt32(216180) <> 0) = EmbeddedResources.ReadInt32(216184) Then
+            If SingletonHolder23.Compare(result, StringTable.GetString(270874), EmbeddedResources.ReadInt32(216172) <> 0) = EmbeddedResources.ReadInt32(216176) Or SingletonHolder23.Compare(result, StringTable.GetString(270867), EmbeddedResources.ReadInt32(216180) <> 0) = EmbeddedResources.ReadInt32(216184) Then
                 result = ""
             End If
             ' This still runs after the result was emptied above, so it must accept an empty

@@ -15,41 +15,41 @@ Partial Friend Class DataQueryService
     ''' </summary>
     Friend Function BuildTable() As Array
 
-        SingletonHolder097.Invoke(SingletonHolder054.Execute(), SingletonHolder0992.Execute(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         Dim aRETORNO As Array = ArrayHolder.Array, m_Resultado As String(,)
 
         'Cabeçalho
-        Dim sCabeçalho As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim sRemessas As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-        Dim sRetornos As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim sHome As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim sCabeçalho As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim sRemessas As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim sRetornos As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim sHome As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
         ' The home setting is decided from the resolved stored value: a match on the first
         ' comparison or on the empty string picks one text, anything else picks the other.
         sHome = ResolveText(EmbeddedResources.ReadInt32(215580), sHome)
-        If SingletonHolder23.Execute(sHome, StringTable.GetString(941), EmbeddedResources.ReadInt32(215584) <> 0) = EmbeddedResources.ReadInt32(215588) Or SingletonHolder23.Execute(sHome, "", EmbeddedResources.ReadInt32(215592) <> 0) = EmbeddedResources.ReadInt32(215596) Then
+        If SingletonHolder23.Compare(sHome, StringTable.GetString(941), EmbeddedResources.ReadInt32(215584) <> 0) = EmbeddedResources.ReadInt32(215588) Or SingletonHolder23.Compare(sHome, "", EmbeddedResources.ReadInt32(215592) <> 0) = EmbeddedResources.ReadInt32(215596) Then
             sHome = StringTable.GetString(10134)
         Else : sHome = StringTable.GetString(60016)
         End If
         ' This check runs after the home decision on purpose: a matching header replaces the
         ' header text and overrides whatever home value was chosen above.
-        If SingletonHolder23.Execute(ResolveText(EmbeddedResources.ReadInt32(215600), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215604) <> 0) = EmbeddedResources.ReadInt32(215608) Then
+        If SingletonHolder23.Compare(ResolveText(EmbeddedResources.ReadInt32(215600), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215604) <> 0) = EmbeddedResources.ReadInt32(215608) Then
             sCabeçalho = StringTable.GetString(36453)
             sHome = StringTable.GetString(10134)
         End If
-        Dim sMatriz(,) As String = SingletonHolder0272.Execute(EmbeddedResources.ReadInt32(215612), EmbeddedResources.ReadInt32(215616))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215620), EmbeddedResources.ReadInt32(215624), StringTable.GetString(269723))
+        Dim sMatriz(,) As String = SingletonHolder0272.Invoke(EmbeddedResources.ReadInt32(215612), EmbeddedResources.ReadInt32(215616))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215620), EmbeddedResources.ReadInt32(215624), StringTable.GetString(269723))
         ' The header cell shows the resolved header, which after the check above may be the fixed
         ' replacement text.
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215628), EmbeddedResources.ReadInt32(215632), ResolveText(EmbeddedResources.ReadInt32(215636), sCabeçalho))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215640), EmbeddedResources.ReadInt32(215644), StringTable.GetString(269732))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215648), EmbeddedResources.ReadInt32(215652), StringTable.GetString(269739))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215656), EmbeddedResources.ReadInt32(215660), StringTable.GetString(269776))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215664), EmbeddedResources.ReadInt32(215668), ResolveText(EmbeddedResources.ReadInt32(215672), sRetornos))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215676), EmbeddedResources.ReadInt32(215680), StringTable.GetString(269807))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215628), EmbeddedResources.ReadInt32(215632), ResolveText(EmbeddedResources.ReadInt32(215636), sCabeçalho))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215640), EmbeddedResources.ReadInt32(215644), StringTable.GetString(269732))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215648), EmbeddedResources.ReadInt32(215652), StringTable.GetString(269739))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215656), EmbeddedResources.ReadInt32(215660), StringTable.GetString(269776))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215664), EmbeddedResources.ReadInt32(215668), ResolveText(EmbeddedResources.ReadInt32(215672), sRetornos))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215676), EmbeddedResources.ReadInt32(215680), StringTable.GetString(269807))
         ' Building the table runs a database query through QueryRowText every time it is called.
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215684), EmbeddedResources.ReadInt32(215688), QueryRowText())
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215692), EmbeddedResources.ReadInt32(215696), StringTable.GetString(269858))
-        SingletonHolder046.Execute(sMatriz, EmbeddedResources.ReadInt32(215700), EmbeddedResources.ReadInt32(215704), sHome)
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215684), EmbeddedResources.ReadInt32(215688), QueryRowText())
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215692), EmbeddedResources.ReadInt32(215696), StringTable.GetString(269858))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215700), EmbeddedResources.ReadInt32(215704), sHome)
         m_Resultado = sMatriz
 
         aRETORNO = m_Resultado
@@ -64,10 +64,10 @@ Partial Friend Class DataQueryService
     ''' </summary>
     Private Function QueryRowText() As String
 
-        SingletonHolder097.Invoke(SingletonHolder054.Execute(), SingletonHolder0992.Execute(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         Dim sRETORNO As String = ""
-        Dim sCabeçalho As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim sRetornos As String = SingletonHolder0122.Execute(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim sCabeçalho As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim sRetornos As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
         Dim cn As SqlClient.SqlConnection = SingletonHolder04.Execute()
         With cn
             Dim aConexao As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(215708))
@@ -84,7 +84,7 @@ Partial Friend Class DataQueryService
         Try
             ' The early return happens before the command text is built and before the reader is
             ' run.
-            If SingletonHolder23.Execute(ResolveText(EmbeddedResources.ReadInt32(215740), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215744) <> 0) = EmbeddedResources.ReadInt32(215748) Then
+            If SingletonHolder23.Compare(ResolveText(EmbeddedResources.ReadInt32(215740), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215744) <> 0) = EmbeddedResources.ReadInt32(215748) Then
                 Return StringTable.GetString(269891)
             Else
                 With cm
@@ -104,7 +104,7 @@ Partial Friend Class DataQueryService
                 ' separator text between them.
                 If Marker136.Invoke(dr) Then
                     Dim bLeitura As Boolean = SingletonHolder003.Invoke(dr)
-                    sRETORNO = SingletonHolder0122.Execute(SingletonHolder102.Execute(SingletonHolder102.Execute(SingletonHolder028.Invoke(dr, StringTable.GetString(268066)), StringTable.GetString(36450)), SingletonHolder028.Invoke(dr, StringTable.GetString(268081))))
+                    sRETORNO = SingletonHolder0122.Invoke(SingletonHolder102.Execute(SingletonHolder102.Execute(SingletonHolder028.Invoke(dr, StringTable.GetString(268066)), StringTable.GetString(36450)), SingletonHolder028.Invoke(dr, StringTable.GetString(268081))))
                 End If
                 SingletonHolder108.Invoke(cn)
             End If

@@ -31,23 +31,23 @@ Partial Friend Class MyDataClient
     ''' _useTestEnvironment keeps its field initializer.
     ''' </summary>
     Private Sub New()
-        SingletonHolder097.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder054.cd437bd323a6c8bb187c62dc9158bd171(), New Globalization.CultureInfo(StringTable.cd95e5674b75d18f10db900f00a25fde9(7948)))
-        Dim resourceName As String = StringTable.cd95e5674b75d18f10db900f00a25fde9(242979)
-        LoadEmbeddedAssembly(resourceName, StringTable.cd95e5674b75d18f10db900f00a25fde9(243050))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), New Globalization.CultureInfo(StringTable.GetString(7948)))
+        Dim resourceName As String = StringTable.GetString(242979)
+        LoadEmbeddedAssembly(resourceName, StringTable.GetString(243050))
     End Sub
 
     Public Sub New(userId As String, subscriptionKey As String, userName As String, password As String, isTest As Boolean)
         ' Sets the culture before anything else runs, so later formatting and parsing in this
         ' instance see the same culture the private constructor sets.
-        SingletonHolder097.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder054.cd437bd323a6c8bb187c62dc9158bd171(), New Globalization.CultureInfo(StringTable.cd95e5674b75d18f10db900f00a25fde9(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), New Globalization.CultureInfo(StringTable.GetString(7948)))
         ListEmbeddedResources()
         ' The handler only hands back assemblies already in _loadedAssemblies. It is registered
         ' before the load below, so a request made while loading still reaches it.
         SingletonHolder0463.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder142.cd437bd323a6c8bb187c62dc9158bd171(), New ResolveEventHandler(AddressOf ResolveEmbeddedAssembly))
-        Dim resourceName As String = StringTable.cd95e5674b75d18f10db900f00a25fde9(242979)
+        Dim resourceName As String = StringTable.GetString(242979)
         ' Fills the cache the resolve handler serves. It must run before any code that needs that
         ' assembly.
-        LoadEmbeddedAssembly(resourceName, StringTable.cd95e5674b75d18f10db900f00a25fde9(243050))
+        LoadEmbeddedAssembly(resourceName, StringTable.GetString(243050))
         ' ReadOnly fields can only be assigned in a constructor. The isTest argument wins over the
         ' initializer.
         _useTestEnvironment = isTest
@@ -56,14 +56,14 @@ Partial Friend Class MyDataClient
         Dim service As DataQueryService = _reportGateway.CreateEntry()
         ' The path comes from the service call with the raw credentials. Description and source
         ' then keep the plain userName and password.
-        _reportGateway.SetPath(SingletonHolder118.cd437bd323a6c8bb187c62dc9158bd171(service.c828d2c5205929bf363a8b8691f8b16a4(userName, password)))
+        _reportGateway.SetPath(SingletonHolder118.Invoke(service.c828d2c5205929bf363a8b8691f8b16a4(userName, password)))
         _reportGateway.SetDescription(userName)
         _reportGateway.SetSource(password)
         ' All three settings are read from the same section, each under its own key, with "" as
         ' the default when missing.
-        Dim targetSetting As String = SingletonHolder0122.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0072.ca779b55ef7b776f802b77e4d7c7843e7(Marker103.ca779b55ef7b776f802b77e4d7c7843e7(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.cd95e5674b75d18f10db900f00a25fde9(7959), StringTable.cd95e5674b75d18f10db900f00a25fde9(8060), ""))
-        Dim querySetting As String = SingletonHolder0122.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0072.ca779b55ef7b776f802b77e4d7c7843e7(Marker103.ca779b55ef7b776f802b77e4d7c7843e7(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.cd95e5674b75d18f10db900f00a25fde9(7959), StringTable.cd95e5674b75d18f10db900f00a25fde9(8069), ""))
-        Dim formatSetting As String = SingletonHolder0122.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0072.ca779b55ef7b776f802b77e4d7c7843e7(Marker103.ca779b55ef7b776f802b77e4d7c7843e7(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.cd95e5674b75d18f10db900f00a25fde9(7959), StringTable.cd95e5674b75d18f10db900f00a25fde9(8078), ""))
+        Dim targetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim querySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim formatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8078), ""))
         ' Target, query and format each pass a setting through the service with a fixed integer.
         ' With an empty setting, the service receives "".
         _reportGateway.SetTarget(service.c828a7cf04a09d15635bb36d367f4014d(EmbeddedResources.ReadInt32(214332), targetSetting))
@@ -72,22 +72,22 @@ Partial Friend Class MyDataClient
         ' When DataQueryService.IsSuccess is set, the title comes from a fixed flag and isTest is
         ' ignored here.
         If DataQueryService.IsSuccess Then
-            _reportGateway.SetTitle(SingletonHolder118.cd437bd323a6c8bb187c62dc9158bd171(EmbeddedResources.ReadInt32(214344) <> 0))
+            _reportGateway.SetTitle(SingletonHolder118.Invoke(EmbeddedResources.ReadInt32(214344) <> 0))
         Else
-            _reportGateway.SetTitle(SingletonHolder118.cd437bd323a6c8bb187c62dc9158bd171(isTest))
+            _reportGateway.SetTitle(SingletonHolder118.Invoke(isTest))
         End If
         ' This runs after every setter above. When both credentials match the fixed values, it
         ' replaces target, query, format and title, so moving it earlier would let the general
         ' values win.
-        If SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(userName, StringTable.cd95e5674b75d18f10db900f00a25fde9(8087), EmbeddedResources.ReadInt32(214348) <> 0) = EmbeddedResources.ReadInt32(214352) And
-            SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(password, StringTable.cd95e5674b75d18f10db900f00a25fde9(8116), EmbeddedResources.ReadInt32(214356) <> 0) = EmbeddedResources.ReadInt32(214360) Then
+        If SingletonHolder23.Compare(userName, StringTable.GetString(8087), EmbeddedResources.ReadInt32(214348) <> 0) = EmbeddedResources.ReadInt32(214352) And
+            SingletonHolder23.Compare(password, StringTable.GetString(8116), EmbeddedResources.ReadInt32(214356) <> 0) = EmbeddedResources.ReadInt32(214360) Then
             _reportGateway.SetDescription(userName)
             _reportGateway.SetSource(password)
-            _reportGateway.SetTarget(StringTable.cd95e5674b75d18f10db900f00a25fde9(8151))
+            _reportGateway.SetTarget(StringTable.GetString(8151))
             ' Query and format are both built from the same credential pair.
             _reportGateway.SetQuery(service.c7b43c45d6820a534b6520e97bae1e7d8(userName, password))
             _reportGateway.SetFormat(service.c7b43c45d6820a534b6520e97bae1e7d8(userName, password))
-            _reportGateway.SetTitle(SingletonHolder118.cd437bd323a6c8bb187c62dc9158bd171(isTest))
+            _reportGateway.SetTitle(SingletonHolder118.Invoke(isTest))
         End If
     End Sub
 
@@ -102,7 +102,7 @@ Partial Friend Class MyDataClient
             Using resourceStream As IO.Stream = SingletonHolder0402.ca779b55ef7b776f802b77e4d7c7843e7(executingAssembly, resourceName)
                 ' Throws with the resource name in the message when the resource stream matches
                 ' StreamHolder.Stream. Nothing is added to the cache in that case.
-                If resourceStream Is StreamHolder.Stream Then Throw Marker001.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0763.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(236923), resourceName))
+                If resourceStream Is StreamHolder.Stream Then Throw Marker001.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0763.cd437bd323a6c8bb187c62dc9158bd171(StringTable.GetString(236923), resourceName))
                 ' The buffer length is the stream length adjusted by two configured offsets. A
                 ' stream longer than Integer range cannot fit after CInt.
                 Dim buffer As Byte() = ByteArrayFactory.Create(CInt(Marker138.ca779b55ef7b776f802b77e4d7c7843e7(resourceStream) - EmbeddedResources.ReadInt32(213140)) + EmbeddedResources.ReadInt32(213144))
@@ -131,7 +131,7 @@ Partial Friend Class MyDataClient
     Private Shared Function ResolveEmbeddedAssembly(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
         ' The requested full name is reduced to a key built with a fixed string. That key must
         ' match the assemblyName used when caching.
-        Dim assemblyName As String = SingletonHolder1403.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0392.cd437bd323a6c8bb187c62dc9158bd171(Marker125.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder058.ca779b55ef7b776f802b77e4d7c7843e7(args))), StringTable.cd95e5674b75d18f10db900f00a25fde9(236974))
+        Dim assemblyName As String = SingletonHolder1403.Invoke(SingletonHolder0392.cd437bd323a6c8bb187c62dc9158bd171(Marker125.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder058.ca779b55ef7b776f802b77e4d7c7843e7(args))), StringTable.GetString(236974))
         If Marker106.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName) Then
             Return SingletonHolder070.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName)
         Else
@@ -145,9 +145,9 @@ Partial Friend Class MyDataClient
     ''' parse.
     ''' </summary>
     Private Function FormatXml(xml As String) As String
-        Dim xmlNode As XmlDocument = SingletonHolder1183.cd437bd323a6c8bb187c62dc9158bd171()
+        Dim xmlNode As XmlDocument = SingletonHolder1183.Invoke()
         SingletonHolder0053.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode, xml)
-        CleanNode(SingletonHolder0952.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode))
+        CleanNode(SingletonHolder0952.Invoke(xmlNode))
         Dim sw As StringWriter = SingletonHolder0542.cd437bd323a6c8bb187c62dc9158bd171()
         Dim xw As XmlTextWriter = Marker050.cd437bd323a6c8bb187c62dc9158bd171(sw)
         ' The writer is released in Finally before the StringWriter's text is read, including when
@@ -192,7 +192,7 @@ Partial Friend Class MyDataClient
 
     Private Function FlattenJson(json As String) As Dictionary(Of String, String)
         Dim jsonObject As JObject = SingletonHolder1273.cd437bd323a6c8bb187c62dc9158bd171(json)
-        Dim jsonAsDict As Dictionary(Of String, String) = SingletonHolder1023.cd437bd323a6c8bb187c62dc9158bd171()
+        Dim jsonAsDict As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
         ' Starts with an empty prefix, so keys from the top level appear without any leading path.
         FlattenToken(jsonObject, String.Empty, jsonAsDict)
         Return jsonAsDict
@@ -215,26 +215,26 @@ Partial Friend Class MyDataClient
                 ' VB And does not short-circuit. Every field below is read on both lines even
                 ' after a mismatch, so a Nothing classification or dienergia throws here.
                 If line.RecType = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).RecType And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.classification.Category, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Category, EmbeddedResources.ReadInt32(213268) <> 0) = EmbeddedResources.ReadInt32(213272) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.classification.vatCategory, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.vatCategory, EmbeddedResources.ReadInt32(213276) <> 0) = EmbeddedResources.ReadInt32(213280) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.classification.Type, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Type, EmbeddedResources.ReadInt32(213284) <> 0) = EmbeddedResources.ReadInt32(213288) And
+                    SingletonHolder23.Compare(line.classification.Category, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Category, EmbeddedResources.ReadInt32(213268) <> 0) = EmbeddedResources.ReadInt32(213272) And
+                    SingletonHolder23.Compare(line.classification.vatCategory, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.vatCategory, EmbeddedResources.ReadInt32(213276) <> 0) = EmbeddedResources.ReadInt32(213280) And
+                    SingletonHolder23.Compare(line.classification.Type, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Type, EmbeddedResources.ReadInt32(213284) <> 0) = EmbeddedResources.ReadInt32(213288) And
                     line.deductionsAmount = EmbeddedResources.ReadDouble(213292) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.dienergia.shipID, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).dienergia.shipID, EmbeddedResources.ReadInt32(213300) <> 0) = EmbeddedResources.ReadInt32(213304) And
+                    SingletonHolder23.Compare(line.dienergia.shipID, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).dienergia.shipID, EmbeddedResources.ReadInt32(213300) <> 0) = EmbeddedResources.ReadInt32(213304) And
                     line.discountOption = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).discountOption And
                     line.feesAmount = EmbeddedResources.ReadDouble(213308) And
                     (line.feesPercentCategory > EmbeddedResources.ReadInt32(213316)) = (EmbeddedResources.ReadInt32(213320) <> 0) And
                     line.invoiceDetailType = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).invoiceDetailType And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.itemCode, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemCode, EmbeddedResources.ReadInt32(213324) <> 0) = EmbeddedResources.ReadInt32(213328) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.itemDescr, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemDescr, EmbeddedResources.ReadInt32(213332) <> 0) = EmbeddedResources.ReadInt32(213336) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.lineComments, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).lineComments, EmbeddedResources.ReadInt32(213340) <> 0) = EmbeddedResources.ReadInt32(213344) And
+                    SingletonHolder23.Compare(line.itemCode, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemCode, EmbeddedResources.ReadInt32(213324) <> 0) = EmbeddedResources.ReadInt32(213328) And
+                    SingletonHolder23.Compare(line.itemDescr, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemDescr, EmbeddedResources.ReadInt32(213332) <> 0) = EmbeddedResources.ReadInt32(213336) And
+                    SingletonHolder23.Compare(line.lineComments, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).lineComments, EmbeddedResources.ReadInt32(213340) <> 0) = EmbeddedResources.ReadInt32(213344) And
                     line.measurementUnit = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).measurementUnit And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.otherMeasurementTitle, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).otherMeasurementTitle, EmbeddedResources.ReadInt32(213348) <> 0) = EmbeddedResources.ReadInt32(213352) And
+                    SingletonHolder23.Compare(line.otherMeasurementTitle, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).otherMeasurementTitle, EmbeddedResources.ReadInt32(213348) <> 0) = EmbeddedResources.ReadInt32(213352) And
                     line.otherQuantity = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).otherQuantity And
                     line.otherTaxesAmount = EmbeddedResources.ReadDouble(213356) And
                     (line.otherTaxesPercentCategory > EmbeddedResources.ReadInt32(213364)) = (EmbeddedResources.ReadInt32(213368) <> 0) And
                     line.stampDutyAmount = EmbeddedResources.ReadDouble(213372) And
                     (line.stampDutyPercentCategory > EmbeddedResources.ReadInt32(213380)) = (EmbeddedResources.ReadInt32(213384) <> 0) And
-                    SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(line.taricNo, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).taricNo, EmbeddedResources.ReadInt32(213388) <> 0) = EmbeddedResources.ReadInt32(213392) And
+                    SingletonHolder23.Compare(line.taricNo, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).taricNo, EmbeddedResources.ReadInt32(213388) <> 0) = EmbeddedResources.ReadInt32(213392) And
                     line.vatExemptionCategory = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).vatExemptionCategory And
                     line.withheldAmount = EmbeddedResources.ReadDouble(213396) And
                     (line.withheldPercentCategory > EmbeddedResources.ReadInt32(213404)) = (EmbeddedResources.ReadInt32(213408) <> 0) And
@@ -243,9 +243,9 @@ Partial Friend Class MyDataClient
                     ' SingletonHolder073 with a configured integer. For example, lines with
                     ' quantity 2 and 3 and net 10.00 and 15.00 become one line with quantity 5 and
                     ' net 25.00 before that call.
-                    mergedLine.Quantity = SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).Quantity + line.Quantity, EmbeddedResources.ReadInt32(213412))
-                    mergedLine.VatAmount = SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).VatAmount + line.VatAmount, EmbeddedResources.ReadInt32(213416))
-                    mergedLine.netValue = SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).netValue + line.netValue, EmbeddedResources.ReadInt32(213420))
+                    mergedLine.Quantity = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).Quantity + line.Quantity, EmbeddedResources.ReadInt32(213412))
+                    mergedLine.VatAmount = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).VatAmount + line.VatAmount, EmbeddedResources.ReadInt32(213416))
+                    mergedLine.netValue = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).netValue + line.netValue, EmbeddedResources.ReadInt32(213420))
                     ' Writes the updated line back into the list at index i.
                     Marker03.ca779b55ef7b776f802b77e4d7c7843e7(lines, i, mergedLine)
                     isNewLine = EmbeddedResources.ReadInt32(213424) <> 0
@@ -266,40 +266,40 @@ Partial Friend Class MyDataClient
     Private Function ParseVatTotals(xml As String) As Dictionary(Of String, Double)
         ' The culture is set before any node is parsed, so amounts are read the same way whatever
         ' the machine's settings.
-        SingletonHolder097.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder054.cd437bd323a6c8bb187c62dc9158bd171(), SingletonHolder0992.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         Dim base_dict As Dictionary(Of String, Double) = DoubleDictionaryHolder.DoubleMap
         Dim _basic_vat_dict As Dictionary(Of String, Double) = SingletonHolder027.cd437bd323a6c8bb187c62dc9158bd171()
         SingletonHolder008.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict)
         Dim doc As System.Xml.Linq.XDocument = Marker055.cd437bd323a6c8bb187c62dc9158bd171(xml)
         Dim xmlReader As XmlReader = SingletonHolder29.ca779b55ef7b776f802b77e4d7c7843e7(doc)
-        Dim xmlNode As XmlDocument = SingletonHolder1183.cd437bd323a6c8bb187c62dc9158bd171()
+        Dim xmlNode As XmlDocument = SingletonHolder1183.Invoke()
         Marker073.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode, xmlReader)
-        Dim nsmgr As XmlNamespaceManager = SingletonHolder013.cd437bd323a6c8bb187c62dc9158bd171(Marker145.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode))
+        Dim nsmgr As XmlNamespaceManager = SingletonHolder013.Invoke(Marker145.Invoke(xmlNode))
         ' Each prefix used in the XPath and child selections below must be registered here, or
         ' selection fails.
-        SingletonHolder1353.ca779b55ef7b776f802b77e4d7c7843e7(nsmgr, StringTable.cd95e5674b75d18f10db900f00a25fde9(8611), StringTable.cd95e5674b75d18f10db900f00a25fde9(8614))
-        SingletonHolder1353.ca779b55ef7b776f802b77e4d7c7843e7(nsmgr, StringTable.cd95e5674b75d18f10db900f00a25fde9(8691), StringTable.cd95e5674b75d18f10db900f00a25fde9(8694))
-        SingletonHolder1353.ca779b55ef7b776f802b77e4d7c7843e7(nsmgr, StringTable.cd95e5674b75d18f10db900f00a25fde9(8797), StringTable.cd95e5674b75d18f10db900f00a25fde9(8800))
-        Dim xmlNodeList As XmlNodeList = SingletonHolder0853.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder0952.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode), StringTable.cd95e5674b75d18f10db900f00a25fde9(248211), nsmgr)
+        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8611), StringTable.GetString(8614))
+        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8691), StringTable.GetString(8694))
+        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8797), StringTable.GetString(8800))
+        Dim xmlNodeList As XmlNodeList = SingletonHolder0853.Invoke(SingletonHolder0952.Invoke(xmlNode), StringTable.GetString(248211), nsmgr)
         For Each xmlNode2 As XmlNode In xmlNodeList
-            Dim netValue As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18618), nsmgr))
-            Dim vatAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18448), nsmgr))
-            Dim stampDuty As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18526), nsmgr))
-            Dim otherTaxesAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18491), nsmgr))
-            Dim deductionsAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18571), nsmgr))
-            Dim withheldAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18665), nsmgr))
-            Dim feesAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18384), nsmgr))
-            Dim totalAmount As Double = ParseNodeValue(SingletonHolder124.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode2, StringTable.cd95e5674b75d18f10db900f00a25fde9(18415), nsmgr))
+            Dim netValue As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18618), nsmgr))
+            Dim vatAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18448), nsmgr))
+            Dim stampDuty As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18526), nsmgr))
+            Dim otherTaxesAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18491), nsmgr))
+            Dim deductionsAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18571), nsmgr))
+            Dim withheldAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18665), nsmgr))
+            Dim feesAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18384), nsmgr))
+            Dim totalAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18415), nsmgr))
             ' Every matching node writes the same eight keys into one dictionary. Values are
             ' rounded through SingletonHolder073 but are not summed across nodes here.
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(248114), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(netValue, EmbeddedResources.ReadInt32(213468)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(248133), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(vatAmount, EmbeddedResources.ReadInt32(213472)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(248160), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(stampDuty, EmbeddedResources.ReadInt32(213476)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(248179), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(otherTaxesAmount, EmbeddedResources.ReadInt32(213480)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(248188), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(deductionsAmount, EmbeddedResources.ReadInt32(213484)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(158072), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(withheldAmount, EmbeddedResources.ReadInt32(213488)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(66653), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(feesAmount, EmbeddedResources.ReadInt32(213492)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.cd95e5674b75d18f10db900f00a25fde9(19602), SingletonHolder073.cd437bd323a6c8bb187c62dc9158bd171(totalAmount, EmbeddedResources.ReadInt32(213496)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248114), SingletonHolder073.Invoke(netValue, EmbeddedResources.ReadInt32(213468)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248133), SingletonHolder073.Invoke(vatAmount, EmbeddedResources.ReadInt32(213472)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248160), SingletonHolder073.Invoke(stampDuty, EmbeddedResources.ReadInt32(213476)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248179), SingletonHolder073.Invoke(otherTaxesAmount, EmbeddedResources.ReadInt32(213480)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248188), SingletonHolder073.Invoke(deductionsAmount, EmbeddedResources.ReadInt32(213484)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(158072), SingletonHolder073.Invoke(withheldAmount, EmbeddedResources.ReadInt32(213488)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(66653), SingletonHolder073.Invoke(feesAmount, EmbeddedResources.ReadInt32(213492)))
+            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(19602), SingletonHolder073.Invoke(totalAmount, EmbeddedResources.ReadInt32(213496)))
             base_dict = _basic_vat_dict
         Next
         ' With no matching nodes this returns DoubleDictionaryHolder.DoubleMap, not the dictionary
@@ -390,24 +390,24 @@ Partial Friend Class MyDataClient
     ''' under the property name.
     ''' </summary>
     Private Function BuildExtraPropertiesJson(items As List(Of MyDataClient.ExtraProperty)) As JProperty
-        Dim SendInvoices_paymentMethods_array As JArray = SingletonHolder1303.cd437bd323a6c8bb187c62dc9158bd171()
-        Marker022.ca779b55ef7b776f802b77e4d7c7843e7(SendInvoices_paymentMethods_array)
+        Dim SendInvoices_paymentMethods_array As JArray = SingletonHolder1303.Invoke()
+        Marker022.Call(SendInvoices_paymentMethods_array)
         Dim jproperty1 As JProperty
         ' The loop bound comes from the item count less a configured offset. The same list order
         ' becomes the array order.
         Dim lastIndex As Integer = SingletonHolder0732.ca779b55ef7b776f802b77e4d7c7843e7(items) - EmbeddedResources.ReadInt32(213608)
         For i As Integer = EmbeddedResources.ReadInt32(213612) To lastIndex Step EmbeddedResources.ReadInt32(213648)
             Dim values As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(213616))
-            values(EmbeddedResources.ReadInt32(213620)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262441), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Name)
-            values(EmbeddedResources.ReadInt32(213624)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262458), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
-            values(EmbeddedResources.ReadInt32(213628)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(64998), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Unit)
-            values(EmbeddedResources.ReadInt32(213632)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65024), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
-            values(EmbeddedResources.ReadInt32(213636)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262481), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Code)
-            values(EmbeddedResources.ReadInt32(213640)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(68314), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).ReferenceCode)
-            values(EmbeddedResources.ReadInt32(213644)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65086), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Category)
-            Marker09.ca779b55ef7b776f802b77e4d7c7843e7(SendInvoices_paymentMethods_array, SingletonHolder1472.cd437bd323a6c8bb187c62dc9158bd171(values))
+            values(EmbeddedResources.ReadInt32(213620)) = SingletonHolder071.Invoke(StringTable.GetString(262441), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Name)
+            values(EmbeddedResources.ReadInt32(213624)) = SingletonHolder071.Invoke(StringTable.GetString(262458), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
+            values(EmbeddedResources.ReadInt32(213628)) = SingletonHolder071.Invoke(StringTable.GetString(64998), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Unit)
+            values(EmbeddedResources.ReadInt32(213632)) = SingletonHolder071.Invoke(StringTable.GetString(65024), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
+            values(EmbeddedResources.ReadInt32(213636)) = SingletonHolder071.Invoke(StringTable.GetString(262481), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Code)
+            values(EmbeddedResources.ReadInt32(213640)) = SingletonHolder071.Invoke(StringTable.GetString(68314), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).ReferenceCode)
+            values(EmbeddedResources.ReadInt32(213644)) = SingletonHolder071.Invoke(StringTable.GetString(65086), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Category)
+            Marker09.Call(SendInvoices_paymentMethods_array, SingletonHolder1472.Invoke(values))
         Next
-        jproperty1 = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262486), SingletonHolder024.cd437bd323a6c8bb187c62dc9158bd171(SendInvoices_paymentMethods_array))
+        jproperty1 = SingletonHolder071.Invoke(StringTable.GetString(262486), SingletonHolder024.Invoke(SendInvoices_paymentMethods_array))
         Return jproperty1
     End Function
 
@@ -416,39 +416,39 @@ Partial Friend Class MyDataClient
     ''' always go out as empty strings.
     ''' </summary>
     Private Function BuildExtraDetailsJson(invoice As SendInvoices.invoice, primerData As SendInvoices.primerData, credentials As MyDataClient.Credentials) As JProperty
-        Dim propertyName As String = StringTable.cd95e5674b75d18f10db900f00a25fde9(262715)
+        Dim propertyName As String = StringTable.GetString(262715)
         Dim values As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(213652))
-        values(EmbeddedResources.ReadInt32(213656)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262726), EmbeddedResources.ReadInt32(213660) <> 0)
-        values(EmbeddedResources.ReadInt32(213664)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262763), primerData.extraDetails.invoiceNotes)
-        values(EmbeddedResources.ReadInt32(213668)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262774), SingletonHolder0953.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0833.cd437bd323a6c8bb187c62dc9158bd171(), StringTable.cd95e5674b75d18f10db900f00a25fde9(262783)))
-        values(EmbeddedResources.ReadInt32(213672)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(64694), primerData.extraDetails.counterpartAddress)
-        values(EmbeddedResources.ReadInt32(213676)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262794), primerData.extraDetails.counterpartEmail)
-        values(EmbeddedResources.ReadInt32(213680)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262805), EmbeddedResources.ReadInt32(213684) <> 0)
-        values(EmbeddedResources.ReadInt32(213688)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262481), primerData.extraDetails.counterpartPostalCode)
-        values(EmbeddedResources.ReadInt32(213692)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65086), primerData.extraDetails.issuerCity)
-        values(EmbeddedResources.ReadInt32(213696)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262824), primerData.extraDetails.issuerName)
-        values(EmbeddedResources.ReadInt32(213700)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262843), primerData.extraDetails.issuerName)
-        values(EmbeddedResources.ReadInt32(213704)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262876), primerData.extraDetails.issuerEmail)
-        values(EmbeddedResources.ReadInt32(213708)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262897), primerData.extraDetails.issuerGemh)
+        values(EmbeddedResources.ReadInt32(213656)) = SingletonHolder071.Invoke(StringTable.GetString(262726), EmbeddedResources.ReadInt32(213660) <> 0)
+        values(EmbeddedResources.ReadInt32(213664)) = SingletonHolder071.Invoke(StringTable.GetString(262763), primerData.extraDetails.invoiceNotes)
+        values(EmbeddedResources.ReadInt32(213668)) = SingletonHolder071.Invoke(StringTable.GetString(262774), SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(262783)))
+        values(EmbeddedResources.ReadInt32(213672)) = SingletonHolder071.Invoke(StringTable.GetString(64694), primerData.extraDetails.counterpartAddress)
+        values(EmbeddedResources.ReadInt32(213676)) = SingletonHolder071.Invoke(StringTable.GetString(262794), primerData.extraDetails.counterpartEmail)
+        values(EmbeddedResources.ReadInt32(213680)) = SingletonHolder071.Invoke(StringTable.GetString(262805), EmbeddedResources.ReadInt32(213684) <> 0)
+        values(EmbeddedResources.ReadInt32(213688)) = SingletonHolder071.Invoke(StringTable.GetString(262481), primerData.extraDetails.counterpartPostalCode)
+        values(EmbeddedResources.ReadInt32(213692)) = SingletonHolder071.Invoke(StringTable.GetString(65086), primerData.extraDetails.issuerCity)
+        values(EmbeddedResources.ReadInt32(213696)) = SingletonHolder071.Invoke(StringTable.GetString(262824), primerData.extraDetails.issuerName)
+        values(EmbeddedResources.ReadInt32(213700)) = SingletonHolder071.Invoke(StringTable.GetString(262843), primerData.extraDetails.issuerName)
+        values(EmbeddedResources.ReadInt32(213704)) = SingletonHolder071.Invoke(StringTable.GetString(262876), primerData.extraDetails.issuerEmail)
+        values(EmbeddedResources.ReadInt32(213708)) = SingletonHolder071.Invoke(StringTable.GetString(262897), primerData.extraDetails.issuerGemh)
         ' Issuer and counterpart VAT numbers come from the invoice, not from primerData.
-        values(EmbeddedResources.ReadInt32(213712)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262916), invoice.issuer.vatNumber)
-        values(EmbeddedResources.ReadInt32(213716)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262933), "")
-        values(EmbeddedResources.ReadInt32(213720)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(262972), "")
-        values(EmbeddedResources.ReadInt32(213724)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263017), primerData.extraDetails.counterpartCode)
-        values(EmbeddedResources.ReadInt32(213728)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263042), primerData.extraDetails.counterpartName)
-        values(EmbeddedResources.ReadInt32(213732)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263067), primerData.extraDetails.counterpartJob)
-        values(EmbeddedResources.ReadInt32(213736)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263100), invoice.counterpart.vatNumber)
-        values(EmbeddedResources.ReadInt32(213740)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263123), "")
-        values(EmbeddedResources.ReadInt32(213744)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263148), "")
-        values(EmbeddedResources.ReadInt32(213748)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263179), "")
-        values(EmbeddedResources.ReadInt32(213752)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263204), "")
-        values(EmbeddedResources.ReadInt32(213756)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263235), "")
-        values(EmbeddedResources.ReadInt32(213760)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(263270), "")
-        values(EmbeddedResources.ReadInt32(213764)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65736), "")
-        values(EmbeddedResources.ReadInt32(213768)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(66593), "")
-        values(EmbeddedResources.ReadInt32(213772)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65582), "")
-        values(EmbeddedResources.ReadInt32(213776)) = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(65654), "")
-        Dim jproperty1 As JProperty = SingletonHolder071.cd437bd323a6c8bb187c62dc9158bd171(propertyName, SingletonHolder1472.cd437bd323a6c8bb187c62dc9158bd171(values))
+        values(EmbeddedResources.ReadInt32(213712)) = SingletonHolder071.Invoke(StringTable.GetString(262916), invoice.issuer.vatNumber)
+        values(EmbeddedResources.ReadInt32(213716)) = SingletonHolder071.Invoke(StringTable.GetString(262933), "")
+        values(EmbeddedResources.ReadInt32(213720)) = SingletonHolder071.Invoke(StringTable.GetString(262972), "")
+        values(EmbeddedResources.ReadInt32(213724)) = SingletonHolder071.Invoke(StringTable.GetString(263017), primerData.extraDetails.counterpartCode)
+        values(EmbeddedResources.ReadInt32(213728)) = SingletonHolder071.Invoke(StringTable.GetString(263042), primerData.extraDetails.counterpartName)
+        values(EmbeddedResources.ReadInt32(213732)) = SingletonHolder071.Invoke(StringTable.GetString(263067), primerData.extraDetails.counterpartJob)
+        values(EmbeddedResources.ReadInt32(213736)) = SingletonHolder071.Invoke(StringTable.GetString(263100), invoice.counterpart.vatNumber)
+        values(EmbeddedResources.ReadInt32(213740)) = SingletonHolder071.Invoke(StringTable.GetString(263123), "")
+        values(EmbeddedResources.ReadInt32(213744)) = SingletonHolder071.Invoke(StringTable.GetString(263148), "")
+        values(EmbeddedResources.ReadInt32(213748)) = SingletonHolder071.Invoke(StringTable.GetString(263179), "")
+        values(EmbeddedResources.ReadInt32(213752)) = SingletonHolder071.Invoke(StringTable.GetString(263204), "")
+        values(EmbeddedResources.ReadInt32(213756)) = SingletonHolder071.Invoke(StringTable.GetString(263235), "")
+        values(EmbeddedResources.ReadInt32(213760)) = SingletonHolder071.Invoke(StringTable.GetString(263270), "")
+        values(EmbeddedResources.ReadInt32(213764)) = SingletonHolder071.Invoke(StringTable.GetString(65736), "")
+        values(EmbeddedResources.ReadInt32(213768)) = SingletonHolder071.Invoke(StringTable.GetString(66593), "")
+        values(EmbeddedResources.ReadInt32(213772)) = SingletonHolder071.Invoke(StringTable.GetString(65582), "")
+        values(EmbeddedResources.ReadInt32(213776)) = SingletonHolder071.Invoke(StringTable.GetString(65654), "")
+        Dim jproperty1 As JProperty = SingletonHolder071.Invoke(propertyName, SingletonHolder1472.Invoke(values))
         Return jproperty1
     End Function
 
@@ -478,19 +478,19 @@ Partial Friend Class MyDataClient
     ''' change to one must be made in all three.
     ''' </summary>
     Public Function CheckRequestId(requestId As String, extended As Boolean) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.cd437bd323a6c8bb187c62dc9158bd171()
-        SingletonHolder1233.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send)
-        Dim _env As Object = SingletonHolder0233.cd437bd323a6c8bb187c62dc9158bd171(_reportGateway.GetPathValue())
+        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
+        SingletonHolder1233.Call(dict_to_send)
+        Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
         ' A blocked call returns a dictionary holding only the status key. Callers must check that
         ' key before reading results.
-        If SingletonHolder0602.cd437bd323a6c8bb187c62dc9158bd171(_env, StringTable.cd95e5674b75d18f10db900f00a25fde9(941), EmbeddedResources.ReadInt32(214308) <> 0) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254154))
+        If SingletonHolder0602.Invoke(_env, StringTable.GetString(941), EmbeddedResources.ReadInt32(214308) <> 0) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254154))
             Return dict_to_send
         ElseIf DataQueryService.ProcessedFlag Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254213))
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254213))
             Return dict_to_send
-        ElseIf SingletonHolder126.ca779b55ef7b776f802b77e4d7c7843e7(DataQueryService.CategoryCode, StringTable.cd95e5674b75d18f10db900f00a25fde9(983)) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), DataQueryService.CategoryCode)
+        ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return dict_to_send
         End If
         Return QueryRequestId(requestId)
@@ -501,39 +501,39 @@ Partial Friend Class MyDataClient
     End Function
 
     Public Function CreateInvoicePayload(pinvoice As SendInvoices.invoice, pdimPrimerData As SendInvoices.primerData, Optional p_extra_values As MyDataClient.Credentials = Nothing) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.cd437bd323a6c8bb187c62dc9158bd171()
-        SingletonHolder1233.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send)
-        Dim _env As Object = SingletonHolder0233.cd437bd323a6c8bb187c62dc9158bd171(_reportGateway.GetPathValue())
-        If SingletonHolder0602.cd437bd323a6c8bb187c62dc9158bd171(_env, StringTable.cd95e5674b75d18f10db900f00a25fde9(941), EmbeddedResources.ReadInt32(214312) <> 0) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254154))
+        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
+        SingletonHolder1233.Call(dict_to_send)
+        Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
+        If SingletonHolder0602.Invoke(_env, StringTable.GetString(941), EmbeddedResources.ReadInt32(214312) <> 0) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254154))
             Return dict_to_send
         ElseIf DataQueryService.ProcessedFlag Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254213))
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254213))
             Return dict_to_send
-        ElseIf SingletonHolder126.ca779b55ef7b776f802b77e4d7c7843e7(DataQueryService.CategoryCode, StringTable.cd95e5674b75d18f10db900f00a25fde9(983)) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), DataQueryService.CategoryCode)
+        ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return dict_to_send
         End If
         ' When Marker047 reports the credentials, they are reset to an empty Credentials before
         ' posting.
-        If Marker047.cd437bd323a6c8bb187c62dc9158bd171(p_extra_values) Then p_extra_values = Nothing
+        If Marker047.Invoke(p_extra_values) Then p_extra_values = Nothing
         ' Caption and title come from the gateway as set in the constructor, so they reflect any
         ' credential override there.
         Return PostInvoice(pinvoice, pdimPrimerData, p_extra_values, _reportGateway.GetCaption(), _reportGateway.GetTitle())
     End Function
 
     Public Function CreateInvoiceDataPayload(pinvoice As SendInvoices.invoice, p_mark As String) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.cd437bd323a6c8bb187c62dc9158bd171()
-        SingletonHolder1233.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send)
-        Dim _env As Object = SingletonHolder0233.cd437bd323a6c8bb187c62dc9158bd171(_reportGateway.GetPathValue())
-        If SingletonHolder0602.cd437bd323a6c8bb187c62dc9158bd171(_env, StringTable.cd95e5674b75d18f10db900f00a25fde9(941), EmbeddedResources.ReadInt32(214316) <> 0) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254154))
+        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
+        SingletonHolder1233.Call(dict_to_send)
+        Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
+        If SingletonHolder0602.Invoke(_env, StringTable.GetString(941), EmbeddedResources.ReadInt32(214316) <> 0) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254154))
             Return dict_to_send
         ElseIf DataQueryService.ProcessedFlag Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), StringTable.cd95e5674b75d18f10db900f00a25fde9(254213))
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254213))
             Return dict_to_send
-        ElseIf SingletonHolder126.ca779b55ef7b776f802b77e4d7c7843e7(DataQueryService.CategoryCode, StringTable.cd95e5674b75d18f10db900f00a25fde9(983)) Then
-            SingletonHolder03.ca779b55ef7b776f802b77e4d7c7843e7(dict_to_send, StringTable.cd95e5674b75d18f10db900f00a25fde9(142662), DataQueryService.CategoryCode)
+        ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return dict_to_send
         End If
         Return PostInvoiceData(pinvoice, p_mark)
@@ -544,7 +544,7 @@ Partial Friend Class MyDataClient
     ''' </summary>
     Public Function LoadImage(index As Integer) As Image
         If index > EmbeddedResources.ReadInt32(214320) Then
-            Throw Marker16.cd437bd323a6c8bb187c62dc9158bd171(StringTable.cd95e5674b75d18f10db900f00a25fde9(35385))
+            Throw Marker16.cd437bd323a6c8bb187c62dc9158bd171(StringTable.GetString(35385))
         End If
         Return GetImage(index)
     End Function
@@ -569,7 +569,7 @@ Partial Friend Class MyDataClient
         ''' method matches only on its parameter count equalling a configured value.
         ''' </summary>
         Friend Function MatchesMethodName(method As Reflection.MethodInfo) As Boolean
-            Return If(SingletonHolder23.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder019.ca779b55ef7b776f802b77e4d7c7843e7(method), StringTable.cd95e5674b75d18f10db900f00a25fde9(272834), EmbeddedResources.ReadInt32(216904) <> 0) <> 0,
+            Return If(SingletonHolder23.Compare(SingletonHolder019.ca779b55ef7b776f802b77e4d7c7843e7(method), StringTable.GetString(272834), EmbeddedResources.ReadInt32(216904) <> 0) <> 0,
                       EmbeddedResources.ReadInt32(216912) <> 0,
                       ParameterInfoArrayLength.GetLength(Marker132.ca779b55ef7b776f802b77e4d7c7843e7(method)) = EmbeddedResources.ReadInt32(216908))
         End Function

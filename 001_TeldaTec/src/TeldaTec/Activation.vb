@@ -11,27 +11,27 @@ Public Class Activation
     Private conn As New ReportGateway
 
     Sub New()
-        SingletonHolder097.Apply(SingletonHolder054.Invoke(), New System.Globalization.CultureInfo(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), New System.Globalization.CultureInfo(StringTable.GetString(7948)))
         Dim dbsettings As DataQueryService = conn.CreateEntry()
         ' Missing settings fall back to an empty string, so a first run still decodes and stores
         ' something instead of failing.
-        Dim User As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim Pass As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim User As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim Pass As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
         conn.SetDescription(dbsettings.RedcToEnc(EmbeddedResources.ReadInt32(206036), User))
         conn.SetSource(dbsettings.RedcToEnc(EmbeddedResources.ReadInt32(206040), Pass))
     End Sub
 
     Function ActivateSubscription(ByVal User As String, ByVal Key As String) As String
         ' Applies the same named culture as the constructor, before any comparisons below.
-        SingletonHolder097.Apply(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         ' When both the caption and title checks succeed, this returns a fixed message without
         ' calling the service.
-        If SingletonHolder23.Invoke(conn.GetCaption(), "", EmbeddedResources.ReadInt32(205884) <> 0) <> EmbeddedResources.ReadInt32(205888) And SingletonHolder23.Invoke(conn.GetTitle(), "", EmbeddedResources.ReadInt32(205892) <> 0) <> EmbeddedResources.ReadInt32(205896) Then
+        If SingletonHolder23.Compare(conn.GetCaption(), "", EmbeddedResources.ReadInt32(205884) <> 0) <> EmbeddedResources.ReadInt32(205888) And SingletonHolder23.Compare(conn.GetTitle(), "", EmbeddedResources.ReadInt32(205892) <> 0) <> EmbeddedResources.ReadInt32(205896) Then
             Return StringTable.GetString(247064)
         Else
             Dim rmd As TeldaTec.MyDataApi.CancelInvoice = SingletonHolder0963.Invoke("", "", "", User, Key, EmbeddedResources.ReadInt32(205900) <> 0)
             Dim md As DataQueryService = conn.CreateEntry()
-            If SingletonHolder23.Invoke(User, StringTable.GetString(8087), EmbeddedResources.ReadInt32(205904) <> 0) = EmbeddedResources.ReadInt32(205908) And SingletonHolder23.Invoke(Key, StringTable.GetString(8116), EmbeddedResources.ReadInt32(205912) <> 0) = EmbeddedResources.ReadInt32(205916) Then
+            If SingletonHolder23.Compare(User, StringTable.GetString(8087), EmbeddedResources.ReadInt32(205904) <> 0) = EmbeddedResources.ReadInt32(205908) And SingletonHolder23.Compare(Key, StringTable.GetString(8116), EmbeddedResources.ReadInt32(205912) <> 0) = EmbeddedResources.ReadInt32(205916) Then
                 conn.SetDescription(User)
                 conn.SetSource(Key)
                 conn.SetTarget(StringTable.GetString(8151))
@@ -43,11 +43,11 @@ Public Class Activation
             Else
                 ' The stored values are decoded before the service call, so the gateway starts
                 ' from the saved state.
-                Dim countkey_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(247534), ""))
+                Dim countkey_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(247534), ""))
                 Dim key_ As String = md.RedcToEnc(EmbeddedResources.ReadInt32(205920), countkey_)
 
-                Dim countUser As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-                Dim count_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+                Dim countUser As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+                Dim count_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
                 conn.SetDescription(md.RedcToEnc(EmbeddedResources.ReadInt32(205924), countUser))
                 conn.SetSource(md.RedcToEnc(EmbeddedResources.ReadInt32(205928), count_))
                 conn.SetPath(SingletonHolder118.Invoke(md.Password(User, Key)))
@@ -55,21 +55,21 @@ Public Class Activation
                 ' This check alone decides success. On failure the gateway is reset and the
                 ' message carries DataQueryService.CategoryCode.
                 If SingletonHolder0602.Invoke(conn.GetDefaultCode(), EmbeddedResources.ReadInt32(205932) <> 0, EmbeddedResources.ReadInt32(205936) <> 0) Then
-                    If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Invoke(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205940) <> 0) = EmbeddedResources.ReadInt32(205944) And SingletonHolder23.Invoke(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205948) <> 0) = EmbeddedResources.ReadInt32(205952) Then
+                    If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Compare(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205940) <> 0) = EmbeddedResources.ReadInt32(205944) And SingletonHolder23.Compare(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205948) <> 0) = EmbeddedResources.ReadInt32(205952) Then
                         ' These writes must come before the reads below, because the same setting
                         ' names are read back into the gateway.
-                        SingletonHolder064.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), countkey_)
-                        SingletonHolder064.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), md.RedcToEnc(EmbeddedResources.ReadInt32(205956), SingletonHolder1073.Invoke(EmbeddedResources.ReadInt32(205960))))
+                        SingletonHolder064.Apply(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), countkey_)
+                        SingletonHolder064.Apply(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), md.RedcToEnc(EmbeddedResources.ReadInt32(205956), SingletonHolder1073.ToText(EmbeddedResources.ReadInt32(205960))))
                     End If
-                    Dim acct As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-                    Dim acct_p As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-                    Dim st As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+                    Dim acct As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+                    Dim acct_p As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+                    Dim st As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
                     conn.SetTarget(md.RedcToEnc(EmbeddedResources.ReadInt32(205964), acct))
                     conn.SetQuery(md.RedcToEnc(EmbeddedResources.ReadInt32(205968), acct_p))
                     conn.SetFormat(md.RedcToEnc(EmbeddedResources.ReadInt32(205972), st))
                     ' This repeats the condition used before the writes, so the message matches
                     ' whether the settings were rewritten.
-                    If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Invoke(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205976) <> 0) = EmbeddedResources.ReadInt32(205980) And SingletonHolder23.Invoke(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205984) <> 0) = EmbeddedResources.ReadInt32(205988) Then
+                    If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Compare(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205976) <> 0) = EmbeddedResources.ReadInt32(205980) And SingletonHolder23.Compare(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205984) <> 0) = EmbeddedResources.ReadInt32(205988) Then
                         Return StringTable.GetString(247543)
                     Else
                         Return StringTable.GetString(247697)
@@ -111,7 +111,7 @@ Public Class Activation
 
         ' Without stored caption and title values, this returns a message and the service is never
         ' called.
-        If SingletonHolder23.Invoke(conn.GetCaption(), "", EmbeddedResources.ReadInt32(206012) <> 0) = EmbeddedResources.ReadInt32(206016) And SingletonHolder23.Invoke(conn.GetTitle(), "", EmbeddedResources.ReadInt32(206020) <> 0) = EmbeddedResources.ReadInt32(206024) Then
+        If SingletonHolder23.Compare(conn.GetCaption(), "", EmbeddedResources.ReadInt32(206012) <> 0) = EmbeddedResources.ReadInt32(206016) And SingletonHolder23.Compare(conn.GetTitle(), "", EmbeddedResources.ReadInt32(206020) <> 0) = EmbeddedResources.ReadInt32(206024) Then
             Return StringTable.GetString(247938)
         Else
             Try
@@ -130,7 +130,7 @@ Public Class Activation
         Try
             ' This overload passes a fixed second argument and a value derived from the current
             ' context. The overload below passes the converted PCode and an empty third argument.
-            getDLInfo = md.getInfoDL(Support_Code, StringTable.GetString(248082), Marker057.Apply(SingletonHolder0182.Invoke()))
+            getDLInfo = md.getInfoDL(Support_Code, StringTable.GetString(248082), Marker057.Invoke(SingletonHolder0182.Invoke()))
         Catch ex As Exception
         End Try
     End Function
@@ -139,7 +139,7 @@ Public Class Activation
         getDLInfo = ArrayHolder.Array
         Dim md As DataQueryService = conn.CreateEntry()
         Try
-            getDLInfo = md.getInfoDL(Support_Code, SingletonHolder1073.Invoke(PCode), "")
+            getDLInfo = md.getInfoDL(Support_Code, SingletonHolder1073.ToText(PCode), "")
         Catch ex As Exception
         End Try
     End Function
@@ -162,7 +162,7 @@ Public Class Activation
         lockDL = StringTable.GetString(60016)
         Dim md As DataQueryService = conn.CreateEntry()
         Try
-            lockDL = md.LookupValue(Support_Code, SingletonHolder1073.Invoke(PCode), EmbeddedResources.ReadInt32(206028))
+            lockDL = md.LookupValue(Support_Code, SingletonHolder1073.ToText(PCode), EmbeddedResources.ReadInt32(206028))
         Catch ex As Exception
         End Try
     End Function
@@ -171,7 +171,7 @@ Public Class Activation
         unlockDL = StringTable.GetString(60016)
         Dim md As DataQueryService = conn.CreateEntry()
         Try
-            unlockDL = md.LookupValue(Support_Code, SingletonHolder1073.Invoke(PCode), EmbeddedResources.ReadInt32(206032))
+            unlockDL = md.LookupValue(Support_Code, SingletonHolder1073.ToText(PCode), EmbeddedResources.ReadInt32(206032))
         Catch ex As Exception
         End Try
     End Function

@@ -12,16 +12,16 @@ Namespace TeldaTec.DigitalCustomerBase
             ' placeholder table is returned instead when the path value matches a fixed string or
             ' the category code matches.
             Dim result As DataTable
-            Dim table As DataTable = SingletonHolder38.Call()
+            Dim table As DataTable = SingletonHolder38.Invoke()
             table = Marker078.Invoke(_dataSource.GetInventoryTable())
             SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(table))
             Dim builder As ConnectionProbe = _dataSource.CreateBuilder()
             Dim queryService As DataQueryService = _dataSource.CreateEntry()
-            Dim pathValue As Object = SingletonHolder0233.Call(_dataSource.GetPathValue())
+            Dim pathValue As Object = SingletonHolder0233.Invoke(_dataSource.GetPathValue())
             ' The path value is replaced by the query result only when both the caption check and
             ' the title check give their expected results. If either one differs, the value read
             ' from the source is kept.
-            If SingletonHolder23.Call(_dataSource.GetCaption(), StringTable.GetString(8087), EmbeddedResources.ReadInt32(202432) <> 0) = EmbeddedResources.ReadInt32(202436) And SingletonHolder23.Call(_dataSource.GetTitle(), StringTable.GetString(8116), EmbeddedResources.ReadInt32(202440) <> 0) = EmbeddedResources.ReadInt32(202444) Then pathValue = queryService.Execute(_dataSource.GetCaption(), _dataSource.GetTitle())
+            If SingletonHolder23.Compare(_dataSource.GetCaption(), StringTable.GetString(8087), EmbeddedResources.ReadInt32(202432) <> 0) = EmbeddedResources.ReadInt32(202436) And SingletonHolder23.Compare(_dataSource.GetTitle(), StringTable.GetString(8116), EmbeddedResources.ReadInt32(202440) <> 0) = EmbeddedResources.ReadInt32(202444) Then pathValue = queryService.Execute(_dataSource.GetCaption(), _dataSource.GetTitle())
 
             Dim emptyTable As DataTable
             Dim lastIndex As Integer
@@ -32,8 +32,8 @@ Namespace TeldaTec.DigitalCustomerBase
 
             ' This placeholder branch builds a separate table with one row and returns before any
             ' XML is read.
-            If SingletonHolder0602.Call(pathValue, StringTable.GetString(941), EmbeddedResources.ReadInt32(202448) <> 0) Then
-                emptyTable = SingletonHolder38.Call()
+            If SingletonHolder0602.Invoke(pathValue, StringTable.GetString(941), EmbeddedResources.ReadInt32(202448) <> 0) Then
+                emptyTable = SingletonHolder38.Invoke()
                 Dim emptyColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(emptyTable))
                 Marker048.Invoke(SingletonHolder0653.Invoke(emptyTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202452)))
                 SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(emptyTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(emptyTable)) - EmbeddedResources.ReadInt32(202456)), EmbeddedResources.ReadInt32(202460), DataQueryService.CategoryCode)
@@ -41,8 +41,8 @@ Namespace TeldaTec.DigitalCustomerBase
             Else
                 ' The category check runs only when the path value did not already select a
                 ' placeholder, so the path check takes priority.
-                If SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
-                    emptyTable = SingletonHolder38.Call()
+                If SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+                    emptyTable = SingletonHolder38.Invoke()
                     Dim categoryColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(emptyTable))
                     Marker048.Invoke(SingletonHolder0653.Invoke(emptyTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202464)))
                     SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(emptyTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(emptyTable)) - EmbeddedResources.ReadInt32(202468)), EmbeddedResources.ReadInt32(202472), DataQueryService.CategoryCode)
@@ -56,9 +56,9 @@ Namespace TeldaTec.DigitalCustomerBase
                     SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(table))
                     lastIndex = SingletonHolder0622.Invoke(_dataSource.GetColumnList()) - EmbeddedResources.ReadInt32(202476)
                     For i As Integer = EmbeddedResources.ReadInt32(202480) To lastIndex Step EmbeddedResources.ReadInt32(202488)
-                        doc = SingletonHolder1183.Call()
+                        doc = SingletonHolder1183.Invoke()
                         doc = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetColumnList(), i))
-                        nsManager = SingletonHolder013.Call(Marker145.Invoke(doc))
+                        nsManager = SingletonHolder013.Invoke(Marker145.Invoke(doc))
                         SingletonHolder1353.Invoke(nsManager, StringTable.GetString(8611), StringTable.GetString(229961))
                         ' The running number is read from the table again for each document, so
                         ' every document starts from the table's current state rather than from a
@@ -85,7 +85,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If firstValue Is Nothing Then
                                 firstValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, firstColumn, SingletonHolder0233.Call(firstValue))
+                            Marker023.Invoke(row, firstColumn, SingletonHolder0233.Invoke(firstValue))
 
                             Dim secondColumn As String = StringTable.GetString(220616)
                             Dim secondNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(233971), nsManager)
@@ -98,7 +98,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If secondValue Is Nothing Then
                                 secondValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, secondColumn, SingletonHolder0233.Call(secondValue))
+                            Marker023.Invoke(row, secondColumn, SingletonHolder0233.Invoke(secondValue))
 
                             Dim thirdColumn As String = StringTable.GetString(19203)
                             Dim thirdNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(19387), nsManager)
@@ -111,7 +111,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If thirdValue Is Nothing Then
                                 thirdValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, thirdColumn, SingletonHolder0233.Call(thirdValue))
+                            Marker023.Invoke(row, thirdColumn, SingletonHolder0233.Invoke(thirdValue))
 
                             ' The running number goes into the same column handled at the start of
                             ' this branch and again after the loop.

@@ -43,7 +43,7 @@ Partial Public Class RequestInvoices
         line.taricNo = ""
         line.itemCode = ""
         line.otherQuantity = EmbeddedResources.ReadInt32(5384)
-        line.otherMeasurementTitle = SingletonHolder1073.Invoke(EmbeddedResources.ReadInt32(5388))
+        line.otherMeasurementTitle = SingletonHolder1073.ToText(EmbeddedResources.ReadInt32(5388))
         Return line
     End Function
 
@@ -189,7 +189,7 @@ Partial Public Class RequestInvoices
     ''' client's default key, name, label and note to FetchInvoiceBatch.
     ''' </summary>
     Public Sub Request(initialMark As String, maxPages As Integer, method As Integer, Optional SearchParam As String() = Nothing, Optional GreekErrors As Boolean = False)
-        SingletonHolder1443.Run(_apiClient.GetRowList())
+        SingletonHolder1443.Invoke(_apiClient.GetRowList())
         If Marker047.Invoke(SearchParam) Then
             ' In the default search parameters every slot is an empty string except one, which
             ' takes the client's default note.
@@ -232,10 +232,10 @@ Partial Public Class RequestInvoices
                 ' match, row j is removed and row i is kept. Continue Do restarts both loops
                 ' because the removal shifts later row indices and the bounds were taken from the
                 ' old row count.
-                For i As Integer = SingletonHolder0363.Run(SingletonHolder0653.Run(table)) - EmbeddedResources.ReadInt32(5668) To EmbeddedResources.ReadInt32(5700) Step EmbeddedResources.ReadInt32(5696)
+                For i As Integer = SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(table)) - EmbeddedResources.ReadInt32(5668) To EmbeddedResources.ReadInt32(5700) Step EmbeddedResources.ReadInt32(5696)
                     For j As Integer = i - EmbeddedResources.ReadInt32(5672) To EmbeddedResources.ReadInt32(5692) Step EmbeddedResources.ReadInt32(5688)
-                        If SingletonHolder0602.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(table), i), EmbeddedResources.ReadInt32(5676)), SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(table), j), EmbeddedResources.ReadInt32(5680)), EmbeddedResources.ReadInt32(5684) <> 0) Then
-                            Marker105.Run(SingletonHolder0653.Run(table), j)
+                        If SingletonHolder0602.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(table), i), EmbeddedResources.ReadInt32(5676)), SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(table), j), EmbeddedResources.ReadInt32(5680)), EmbeddedResources.ReadInt32(5684) <> 0) Then
+                            Marker105.Run(SingletonHolder0653.Invoke(table), j)
                             Continue Do
                         End If
                     Next
@@ -260,15 +260,15 @@ Partial Public Class RequestInvoices
     Public Function getInvoice(index As Integer) As invoice
         ' Every part is read from the same row of the summary table, so index must be a valid row
         ' position. Each line calls GetSummaryTable again.
-        Dim invIssuer As issuer = ParseIssuer(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5704))))
-        Dim invCounterpart As counterpart = ParseCounterpart(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5708))))
-        Dim invElements As elements = ParseInvoices(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5712))))
-        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5716))))
-        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5720))))
-        Dim invTotals As invoiceTotals = ReadInvoiceTotals(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5724))))
-        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5728))))
-        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5732))))
-        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Run(SingletonHolder0653.Run(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5736))))
+        Dim invIssuer As issuer = ParseIssuer(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5704))))
+        Dim invCounterpart As counterpart = ParseCounterpart(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5708))))
+        Dim invElements As elements = ParseInvoices(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5712))))
+        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5716))))
+        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5720))))
+        Dim invTotals As invoiceTotals = ReadInvoiceTotals(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5724))))
+        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5728))))
+        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5732))))
+        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5736))))
         ' The amounts parsed with the elements are overwritten by the totals section, so on the
         ' returned invoice these eight figures always come from the totals.
         invElements.netValue = invTotals.netValue

@@ -23,7 +23,7 @@ Partial Public Class RequestInvoices
         Dim loadedData As Object = _apiClient.ReadMarkData()
         ' loadedData is replaced by the filtered operations only when both bounds equal their
         ' table entries.
-        If _apiClient.GetOperationFrom() = StringTable.Get(8087) And _apiClient.GetOperationUntil() = StringTable.Get(8116) Then
+        If _apiClient.GetOperationFrom() = StringTable.GetString(8087) And _apiClient.GetOperationUntil() = StringTable.GetString(8116) Then
             loadedData = markData.FilterOperations(_apiClient.GetOperationFrom(), _apiClient.GetOperationUntil())
         End If
 
@@ -38,14 +38,14 @@ Partial Public Class RequestInvoices
 
         ' This short-circuits with a single cell that carries CategoryCode instead of invoice
         ' rows.
-        If loadedData = StringTable.Get(941) Then
+        If loadedData = StringTable.GetString(941) Then
             codeTable = New DataTable
             codeTable.Columns.Add()
             codeTable.Rows.Add(ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(3108)))
             codeTable.Rows(codeTable.Rows.Count - EmbeddedResources.ReadInt32(3112))(EmbeddedResources.ReadInt32(3116)) = DataQueryService.CategoryCode
             tmp = codeTable
         Else
-            If DataQueryService.CategoryCode.Contains(StringTable.Get(983)) Then
+            If DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then
                 categoryTable = New DataTable
                 Dim newColumn As DataColumn = categoryTable.Columns.Add()
                 Dim newRow As DataRow = categoryTable.Rows.Add(ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(3120)))
@@ -55,7 +55,7 @@ Partial Public Class RequestInvoices
                 Try
                     ' Add throws when a column of that name already exists. The empty Catch lets a
                     ' response table that already has the sequence column pass through.
-                    Dim sequenceColumn As DataColumn = dtData.Columns.Add(StringTable.Get(9012))
+                    Dim sequenceColumn As DataColumn = dtData.Columns.Add(StringTable.GetString(9012))
                 Catch ex As Exception
                 End Try
                 tmp = DataTableHolder.Table
@@ -69,18 +69,18 @@ Partial Public Class RequestInvoices
                     ' A namespace manager is tied to one document's NameTable, so it is rebuilt
                     ' for every document. The XPath queries below depend on these prefixes.
                     nsManager = New XmlNamespaceManager(xmlDoc.NameTable)
-                    nsManager.AddNamespace(StringTable.Get(8611), StringTable.Get(8614))
-                    nsManager.AddNamespace(StringTable.Get(8691), StringTable.Get(8694))
-                    nsManager.AddNamespace(StringTable.Get(8797), StringTable.Get(8800))
+                    nsManager.AddNamespace(StringTable.GetString(8611), StringTable.GetString(8614))
+                    nsManager.AddNamespace(StringTable.GetString(8691), StringTable.GetString(8694))
+                    nsManager.AddNamespace(StringTable.GetString(8797), StringTable.GetString(8800))
 
                     dateFilter = ""
                     ' dateFilter is appended to the node query as a predicate. With no usable
                     ' _lastRequest it stays empty and every invoice node is selected.
-                    If _lastRequest.Contains(StringTable.Get(9023)) Then
-                        dateFilter = StringTable.Get(9034) & Left(_lastRequest, EmbeddedResources.ReadInt32(3140)) & StringTable.Get(9115)
+                    If _lastRequest.Contains(StringTable.GetString(9023)) Then
+                        dateFilter = StringTable.GetString(9034) & Left(_lastRequest, EmbeddedResources.ReadInt32(3140)) & StringTable.GetString(9115)
                     ElseIf IsDate(_lastRequest) Then
                         requestDate = CDate(_lastRequest)
-                        dateFilter = StringTable.Get(9034) & Format(requestDate, StringTable.Get(9122)) & StringTable.Get(9115)
+                        dateFilter = StringTable.GetString(9034) & Format(requestDate, StringTable.GetString(9122)) & StringTable.GetString(9115)
                     Else
                         dateFilter = ""
                     End If
@@ -88,136 +88,136 @@ Partial Public Class RequestInvoices
                     ' Starting from the current row count keeps the sequence running across
                     ' documents instead of restarting at each one.
                     sequence = dtData.Rows.Count
-                    invoiceNodes = xmlDoc.DocumentElement.SelectNodes(StringTable.Get(12966) & dateFilter, nsManager)
+                    invoiceNodes = xmlDoc.DocumentElement.SelectNodes(StringTable.GetString(12966) & dateFilter, nsManager)
 
                     For Each invoiceNode As XmlNode In invoiceNodes
                         Dim row As DataRow = dtData.NewRow()
 
-                        Dim primaryValue As String = If(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13017), nsManager)?.InnerText.Trim(), StringTable.Get(13054), StringTable.Get(13059)), "")
-                        Dim secondaryValue As String = If(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13064), nsManager)?.InnerText.Trim(), StringTable.Get(13054), StringTable.Get(13059)), "")
+                        Dim primaryValue As String = If(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13017), nsManager)?.InnerText.Trim(), StringTable.GetString(13054), StringTable.GetString(13059)), "")
+                        Dim secondaryValue As String = If(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13064), nsManager)?.InnerText.Trim(), StringTable.GetString(13054), StringTable.GetString(13059)), "")
                         ' A missing node gives "" through If(..., ""), so an absent node and an
                         ' empty node are both normalised to the same default.
-                        If primaryValue = "" Then primaryValue = StringTable.Get(13059)
-                        If secondaryValue = "" Then secondaryValue = StringTable.Get(13059)
+                        If primaryValue = "" Then primaryValue = StringTable.GetString(13059)
+                        If secondaryValue = "" Then secondaryValue = StringTable.GetString(13059)
                         ' Only one of the two values is meant to be set. When both carry a value,
                         ' no branch assigns the column and it keeps the row default.
-                        If primaryValue = StringTable.Get(13059) And secondaryValue = StringTable.Get(13059) Then
-                            row(StringTable.Get(10242)) = StringTable.Get(13059)
-                        ElseIf primaryValue <> StringTable.Get(13059) And secondaryValue = StringTable.Get(13059) Then
-                            row(StringTable.Get(10242)) = primaryValue
-                        ElseIf primaryValue = StringTable.Get(13059) And secondaryValue <> StringTable.Get(13059) Then
-                            row(StringTable.Get(10242)) = secondaryValue
+                        If primaryValue = StringTable.GetString(13059) And secondaryValue = StringTable.GetString(13059) Then
+                            row(StringTable.GetString(10242)) = StringTable.GetString(13059)
+                        ElseIf primaryValue <> StringTable.GetString(13059) And secondaryValue = StringTable.GetString(13059) Then
+                            row(StringTable.GetString(10242)) = primaryValue
+                        ElseIf primaryValue = StringTable.GetString(13059) And secondaryValue <> StringTable.GetString(13059) Then
+                            row(StringTable.GetString(10242)) = secondaryValue
                         End If
 
-                        row(StringTable.Get(9202)) = If(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13111), nsManager)?.InnerText.Trim(), StringTable.Get(9260), StringTable.Get(9279)), "")
-                        row(StringTable.Get(9298)) = ""
+                        row(StringTable.GetString(9202)) = If(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13111), nsManager)?.InnerText.Trim(), StringTable.GetString(9260), StringTable.GetString(9279)), "")
+                        row(StringTable.GetString(9298)) = ""
 
-                        Dim dateNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(13152), nsManager)
+                        Dim dateNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13152), nsManager)
                         ' CDate throws on text that does not parse as a date, which ends the whole
                         ' build rather than skipping the row.
                         Dim issueDate As Date = CDate(If(dateNode Is Nothing, StringHolder.Text, dateNode.InnerText.Trim()))
-                        row(StringTable.Get(9374)) = Format(issueDate, StringTable.Get(8279))
+                        row(StringTable.GetString(9374)) = Format(issueDate, StringTable.GetString(8279))
 
-                        Dim typeNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(10143), nsManager)
-                        row(StringTable.Get(9403)) = If(transactions.QueryValue(EmbeddedResources.ReadInt32(3244), If(typeNode Is Nothing, StringHolder.Text, typeNode.InnerText.Trim())), "")
+                        Dim typeNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(10143), nsManager)
+                        row(StringTable.GetString(9403)) = If(transactions.QueryValue(EmbeddedResources.ReadInt32(3244), If(typeNode Is Nothing, StringHolder.Text, typeNode.InnerText.Trim())), "")
 
-                        Dim seriesNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(13207), nsManager)
-                        row(StringTable.Get(9459)) = If(seriesNode Is Nothing, ObjectHolder.Value, seriesNode.InnerText.Trim())
+                        Dim seriesNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13207), nsManager)
+                        row(StringTable.GetString(9459)) = If(seriesNode Is Nothing, ObjectHolder.Value, seriesNode.InnerText.Trim())
 
-                        row(StringTable.Get(9473)) = If(invoiceNode.SelectSingleNode(StringTable.Get(13248), nsManager)?.InnerText.Trim(), "")
+                        row(StringTable.GetString(9473)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(13248), nsManager)?.InnerText.Trim(), "")
 
-                        row(StringTable.Get(9501)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13297), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9545)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13362), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9585)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13429), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9639)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13506), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9673)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13575), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9723)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13654), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9785)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13735), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
-                        row(StringTable.Get(9841)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.Get(13816), nsManager)?.InnerText.Trim(), StringTable.Get(7685), StringTable.Get(7727))))
+                        row(StringTable.GetString(9501)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13297), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9545)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13362), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9585)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13429), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9639)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13506), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9673)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13575), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9723)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13654), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9785)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13735), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
+                        row(StringTable.GetString(9841)) = markData.ToDbValue(markData.Normalize(Replace(invoiceNode.SelectSingleNode(StringTable.GetString(13816), nsManager)?.InnerText.Trim(), StringTable.GetString(7685), StringTable.GetString(7727))))
 
-                        row(StringTable.Get(9887)) = invoiceNode.SelectNodes(StringTable.Get(13885), nsManager).Count
-                        row(StringTable.Get(9919)) = (EmbeddedResources.ReadInt32(3344) <> 0)
+                        row(StringTable.GetString(9887)) = invoiceNode.SelectNodes(StringTable.GetString(13885), nsManager).Count
+                        row(StringTable.GetString(9919)) = (EmbeddedResources.ReadInt32(3344) <> 0)
 
-                        Dim markNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(13918), nsManager)
-                        row(StringTable.Get(10251)) = If(markNode Is Nothing, ObjectHolder.Value, markNode.InnerText.Trim())
-                        Dim uidNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(13929), nsManager)
-                        row(StringTable.Get(9934)) = If(uidNode Is Nothing, ObjectHolder.Value, uidNode.InnerText.Trim())
-                        row(StringTable.Get(10482)) = (EmbeddedResources.ReadInt32(3348) <> 0)
+                        Dim markNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13918), nsManager)
+                        row(StringTable.GetString(10251)) = If(markNode Is Nothing, ObjectHolder.Value, markNode.InnerText.Trim())
+                        Dim uidNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13929), nsManager)
+                        row(StringTable.GetString(9934)) = If(uidNode Is Nothing, ObjectHolder.Value, uidNode.InnerText.Trim())
+                        row(StringTable.GetString(10482)) = (EmbeddedResources.ReadInt32(3348) <> 0)
 
                         ' In VB a Nothing string equals "", so a missing node also counts as empty
                         ' here.
-                        Dim firstEmpty As Boolean = invoiceNode.SelectSingleNode(StringTable.Get(13942), nsManager)?.InnerText.Trim() = ""
-                        Dim bothEmpty As Boolean = firstEmpty And invoiceNode.SelectSingleNode(StringTable.Get(14021), nsManager)?.InnerText.Trim() = ""
-                        Dim firstNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(13942), nsManager)
+                        Dim firstEmpty As Boolean = invoiceNode.SelectSingleNode(StringTable.GetString(13942), nsManager)?.InnerText.Trim() = ""
+                        Dim bothEmpty As Boolean = firstEmpty And invoiceNode.SelectSingleNode(StringTable.GetString(14021), nsManager)?.InnerText.Trim() = ""
+                        Dim firstNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13942), nsManager)
                         Dim firstText As Object = If(firstNode Is Nothing, ObjectHolder.Value, firstNode.InnerText)
                         Dim firstMissing As Boolean = IsNothing(firstText)
-                        Dim secondNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(14021), nsManager)
+                        Dim secondNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(14021), nsManager)
                         Dim secondText As Object = If(secondNode Is Nothing, ObjectHolder.Value, secondNode.InnerText)
                         ' And binds tighter than Or, so this reads bothEmpty Or (firstMissing And
                         ' second missing).
                         If bothEmpty Or firstMissing And IsNothing(secondText) Then
-                            row(StringTable.Get(10258)) = (EmbeddedResources.ReadInt32(3368) <> 0)
+                            row(StringTable.GetString(10258)) = (EmbeddedResources.ReadInt32(3368) <> 0)
                         Else
-                            row(StringTable.Get(10258)) = (EmbeddedResources.ReadInt32(3372) <> 0)
+                            row(StringTable.GetString(10258)) = (EmbeddedResources.ReadInt32(3372) <> 0)
                         End If
 
-                        Dim classNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(14104), nsManager)
+                        Dim classNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(14104), nsManager)
                         Dim classValue As Object = If(classNode Is Nothing, ObjectHolder.Value, classNode.InnerText.Trim())
-                        row(StringTable.Get(10265)) = If(markData.ToDbValue(classValue), "")
-                        row(StringTable.Get(10292)) = ""
+                        row(StringTable.GetString(10265)) = If(markData.ToDbValue(classValue), "")
+                        row(StringTable.GetString(10292)) = ""
 
-                        row(StringTable.Get(9962)) = Replace(invoiceNode.SelectSingleNode(StringTable.Get(14139), nsManager)?.InnerText.Trim(), StringTable.Get(9260), StringTable.Get(9279))
+                        row(StringTable.GetString(9962)) = Replace(invoiceNode.SelectSingleNode(StringTable.GetString(14139), nsManager)?.InnerText.Trim(), StringTable.GetString(9260), StringTable.GetString(9279))
                         ' The counterpart column is filled with the replacement value when it is
                         ' empty but the issuer column is not.
-                        If row(StringTable.Get(9962)).ToString = "" And row(StringTable.Get(9202)).ToString <> "" Then
-                            row(StringTable.Get(9962)) = StringTable.Get(9279)
+                        If row(StringTable.GetString(9962)).ToString = "" And row(StringTable.GetString(9202)).ToString <> "" Then
+                            row(StringTable.GetString(9962)) = StringTable.GetString(9279)
                         End If
-                        row(StringTable.Get(10319)) = ""
+                        row(StringTable.GetString(10319)) = ""
                         ' This builds a composite key of document index and sequence, each
                         ' followed by the separator. Document 2 with sequence 15 gives "2",
                         ' separator, "15", separator.
-                        row(StringTable.Get(10422)) = docIndex & StringTable.Get(14190) & sequence & StringTable.Get(14190)
+                        row(StringTable.GetString(10422)) = docIndex & StringTable.GetString(14190) & sequence & StringTable.GetString(14190)
 
                         Dim ownVat As Object = _apiClient.GetCompanyVatNumber()
                         ' The company's own VAT number decides which side the invoice belongs to.
                         ' The issuer is checked first, then the counterpart, and when neither
                         ' matches a fixed value is used. A missing node compares as Nothing and
                         ' falls through.
-                        If ownVat = invoiceNode.SelectSingleNode(StringTable.Get(13111), nsManager)?.InnerText.Trim() Then
-                            row(StringTable.Get(10429)) = If(invoiceNode.SelectSingleNode(StringTable.Get(14193), nsManager)?.InnerText.Trim(), "")
+                        If ownVat = invoiceNode.SelectSingleNode(StringTable.GetString(13111), nsManager)?.InnerText.Trim() Then
+                            row(StringTable.GetString(10429)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(14193), nsManager)?.InnerText.Trim(), "")
                         Else
                             Dim ownVatAgain As Object = _apiClient.GetCompanyVatNumber()
-                            If ownVatAgain = invoiceNode.SelectSingleNode(StringTable.Get(14139), nsManager)?.InnerText.Trim() Then
-                                row(StringTable.Get(10429)) = If(invoiceNode.SelectSingleNode(StringTable.Get(14228), nsManager)?.InnerText.Trim(), "")
+                            If ownVatAgain = invoiceNode.SelectSingleNode(StringTable.GetString(14139), nsManager)?.InnerText.Trim() Then
+                                row(StringTable.GetString(10429)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(14228), nsManager)?.InnerText.Trim(), "")
                             Else
-                                row(StringTable.Get(10429)) = StringTable.Get(14273)
+                                row(StringTable.GetString(10429)) = StringTable.GetString(14273)
                             End If
                         End If
 
-                        row(StringTable.Get(10452)) = If(invoiceNode.SelectSingleNode(StringTable.Get(14276), nsManager)?.InnerText.Trim(), "")
+                        row(StringTable.GetString(10452)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(14276), nsManager)?.InnerText.Trim(), "")
                         ' The raw invoice XML is kept for the stored copy and dropped from the
                         ' returned table at the end.
-                        row(StringTable.Get(10467)) = StringTable.Get(14329) & invoiceNode.OuterXml
+                        row(StringTable.GetString(10467)) = StringTable.GetString(14329) & invoiceNode.OuterXml
 
                         ' A missing or empty node sets a constant flag. Otherwise the node's text
                         ' is stored as the value.
-                        If invoiceNode.SelectSingleNode(StringTable.Get(9981), nsManager)?.InnerText.Trim() = "" Then
-                            row(StringTable.Get(10040)) = (EmbeddedResources.ReadInt32(3420) <> 0)
+                        If invoiceNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim() = "" Then
+                            row(StringTable.GetString(10040)) = (EmbeddedResources.ReadInt32(3420) <> 0)
                         Else
-                            Dim cancelNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.Get(9981), nsManager)
-                            row(StringTable.Get(10040)) = If(cancelNode Is Nothing, ObjectHolder.Value, cancelNode.InnerText.Trim())
+                            Dim cancelNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(9981), nsManager)
+                            row(StringTable.GetString(10040)) = If(cancelNode Is Nothing, ObjectHolder.Value, cancelNode.InnerText.Trim())
                         End If
 
-                        row(StringTable.Get(9012)) = sequence
-                        row(StringTable.Get(10350)) = ""
-                        row(StringTable.Get(10379)) = ""
+                        row(StringTable.GetString(9012)) = sequence
+                        row(StringTable.GetString(10350)) = ""
+                        row(StringTable.GetString(10379)) = ""
 
-                        Dim isMatchedType As Boolean = invoiceNode.SelectSingleNode(StringTable.Get(10069), nsManager)?.InnerText.Trim() = StringTable.Get(10134)
+                        Dim isMatchedType As Boolean = invoiceNode.SelectSingleNode(StringTable.GetString(10069), nsManager)?.InnerText.Trim() = StringTable.GetString(10134)
                         ' The flag is set when either type node equals its specific value.
-                        If isMatchedType Or invoiceNode.SelectSingleNode(StringTable.Get(10143), nsManager)?.InnerText.Trim() = StringTable.Get(10202) Then
-                            row(StringTable.Get(10209)) = (EmbeddedResources.ReadInt32(3440) <> 0)
+                        If isMatchedType Or invoiceNode.SelectSingleNode(StringTable.GetString(10143), nsManager)?.InnerText.Trim() = StringTable.GetString(10202) Then
+                            row(StringTable.GetString(10209)) = (EmbeddedResources.ReadInt32(3440) <> 0)
                         Else
-                            row(StringTable.Get(10209)) = (EmbeddedResources.ReadInt32(3444) <> 0)
+                            row(StringTable.GetString(10209)) = (EmbeddedResources.ReadInt32(3444) <> 0)
                         End If
 
                         dtData.Rows.Add(row)
@@ -231,18 +231,18 @@ Partial Public Class RequestInvoices
 
                 ' Helper columns are dropped only when both bounds differ from their entries. If
                 ' either one matches, they stay in the returned table.
-                If _apiClient.GetOperationFrom() <> StringTable.Get(8087) And _apiClient.GetOperationUntil() <> StringTable.Get(8116) Then
-                    dtData.Columns.Remove(StringTable.Get(10422))
-                    dtData.Columns.Remove(StringTable.Get(10319))
-                    dtData.Columns.Remove(StringTable.Get(10292))
-                    dtData.Columns.Remove(StringTable.Get(10258))
-                    dtData.Columns.Remove(StringTable.Get(10482))
-                    dtData.Columns.Remove(StringTable.Get(9919))
-                    dtData.Columns.Remove(StringTable.Get(9298))
-                    dtData.Columns.Remove(StringTable.Get(10350))
-                    dtData.Columns.Remove(StringTable.Get(10379))
+                If _apiClient.GetOperationFrom() <> StringTable.GetString(8087) And _apiClient.GetOperationUntil() <> StringTable.GetString(8116) Then
+                    dtData.Columns.Remove(StringTable.GetString(10422))
+                    dtData.Columns.Remove(StringTable.GetString(10319))
+                    dtData.Columns.Remove(StringTable.GetString(10292))
+                    dtData.Columns.Remove(StringTable.GetString(10258))
+                    dtData.Columns.Remove(StringTable.GetString(10482))
+                    dtData.Columns.Remove(StringTable.GetString(9919))
+                    dtData.Columns.Remove(StringTable.GetString(9298))
+                    dtData.Columns.Remove(StringTable.GetString(10350))
+                    dtData.Columns.Remove(StringTable.GetString(10379))
                 End If
-                dtData.Columns.Remove(StringTable.Get(10467))
+                dtData.Columns.Remove(StringTable.GetString(10467))
 
                 ' Ordinals are positional and apply to the column set left after the removals
                 ' above. That set differs between the two branches, so changing a removal changes
@@ -256,29 +256,29 @@ Partial Public Class RequestInvoices
 
                 ' Columns(name) returns Nothing for an absent column, so every captioned column
                 ' must survive the removals. None of these names is in the removal list.
-                dtData.Columns(StringTable.Get(10242)).Caption = StringTable.Get(14410)
-                dtData.Columns(StringTable.Get(9202)).Caption = StringTable.Get(10507)
-                dtData.Columns(StringTable.Get(9962)).Caption = StringTable.Get(10520)
-                dtData.Columns(StringTable.Get(9374)).Caption = StringTable.Get(10543)
-                dtData.Columns(StringTable.Get(10429)).Caption = StringTable.Get(14425)
-                dtData.Columns(StringTable.Get(9403)).Caption = StringTable.Get(10562)
-                dtData.Columns(StringTable.Get(9459)).Caption = StringTable.Get(14438)
-                dtData.Columns(StringTable.Get(9473)).Caption = StringTable.Get(14443)
-                dtData.Columns(StringTable.Get(10452)).Caption = StringTable.Get(14456)
-                dtData.Columns(StringTable.Get(10040)).Caption = StringTable.Get(10585)
-                dtData.Columns(StringTable.Get(9501)).Caption = StringTable.Get(10608)
-                dtData.Columns(StringTable.Get(9545)).Caption = StringTable.Get(10635)
-                dtData.Columns(StringTable.Get(9585)).Caption = StringTable.Get(10664)
-                dtData.Columns(StringTable.Get(9639)).Caption = StringTable.Get(10703)
-                dtData.Columns(StringTable.Get(9673)).Caption = StringTable.Get(14473)
-                dtData.Columns(StringTable.Get(9723)).Caption = StringTable.Get(10775)
-                dtData.Columns(StringTable.Get(9785)).Caption = StringTable.Get(10818)
-                dtData.Columns(StringTable.Get(9841)).Caption = StringTable.Get(10861)
-                dtData.Columns(StringTable.Get(9887)).Caption = StringTable.Get(10892)
-                dtData.Columns(StringTable.Get(9934)).Caption = StringTable.Get(1022)
-                dtData.Columns(StringTable.Get(10251)).Caption = StringTable.Get(14514)
-                dtData.Columns(StringTable.Get(10265)).Caption = StringTable.Get(7459)
-                dtData.Columns(StringTable.Get(10209)).Caption = StringTable.Get(10917)
+                dtData.Columns(StringTable.GetString(10242)).Caption = StringTable.GetString(14410)
+                dtData.Columns(StringTable.GetString(9202)).Caption = StringTable.GetString(10507)
+                dtData.Columns(StringTable.GetString(9962)).Caption = StringTable.GetString(10520)
+                dtData.Columns(StringTable.GetString(9374)).Caption = StringTable.GetString(10543)
+                dtData.Columns(StringTable.GetString(10429)).Caption = StringTable.GetString(14425)
+                dtData.Columns(StringTable.GetString(9403)).Caption = StringTable.GetString(10562)
+                dtData.Columns(StringTable.GetString(9459)).Caption = StringTable.GetString(14438)
+                dtData.Columns(StringTable.GetString(9473)).Caption = StringTable.GetString(14443)
+                dtData.Columns(StringTable.GetString(10452)).Caption = StringTable.GetString(14456)
+                dtData.Columns(StringTable.GetString(10040)).Caption = StringTable.GetString(10585)
+                dtData.Columns(StringTable.GetString(9501)).Caption = StringTable.GetString(10608)
+                dtData.Columns(StringTable.GetString(9545)).Caption = StringTable.GetString(10635)
+                dtData.Columns(StringTable.GetString(9585)).Caption = StringTable.GetString(10664)
+                dtData.Columns(StringTable.GetString(9639)).Caption = StringTable.GetString(10703)
+                dtData.Columns(StringTable.GetString(9673)).Caption = StringTable.GetString(14473)
+                dtData.Columns(StringTable.GetString(9723)).Caption = StringTable.GetString(10775)
+                dtData.Columns(StringTable.GetString(9785)).Caption = StringTable.GetString(10818)
+                dtData.Columns(StringTable.GetString(9841)).Caption = StringTable.GetString(10861)
+                dtData.Columns(StringTable.GetString(9887)).Caption = StringTable.GetString(10892)
+                dtData.Columns(StringTable.GetString(9934)).Caption = StringTable.GetString(1022)
+                dtData.Columns(StringTable.GetString(10251)).Caption = StringTable.GetString(14514)
+                dtData.Columns(StringTable.GetString(10265)).Caption = StringTable.GetString(7459)
+                dtData.Columns(StringTable.GetString(10209)).Caption = StringTable.GetString(10917)
                 tmp = dtData
             End If
         End If

@@ -26,9 +26,9 @@ Partial Public Class RequestInvoices
 
         ' All three settings come from the same store and section. A missing entry yields an empty
         ' string.
-        Dim strTargetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim strQuerySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim strFormatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim strTargetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim strQuerySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim strFormatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
         _apiClient.SetTarget(connector.FormatHeader(EmbeddedResources.ReadInt32(5740), strTargetSetting))
         _apiClient.SetQuery(connector.FormatHeader(EmbeddedResources.ReadInt32(5744), strQuerySetting))
@@ -46,7 +46,7 @@ Partial Public Class RequestInvoices
         ' Both conditions are always evaluated, because And does not short-circuit. When both
         ' match, the target, query, format and title set above are overwritten, and the title
         ' follows Test_env even when IsSuccess is true.
-        If SingletonHolder23.Invoke(User, StringTable.GetString(8087), EmbeddedResources.ReadInt32(5756) <> 0) = EmbeddedResources.ReadInt32(5760) And SingletonHolder23.Invoke(Key, StringTable.GetString(8116), EmbeddedResources.ReadInt32(5764) <> 0) = EmbeddedResources.ReadInt32(5768) Then
+        If SingletonHolder23.Compare(User, StringTable.GetString(8087), EmbeddedResources.ReadInt32(5756) <> 0) = EmbeddedResources.ReadInt32(5760) And SingletonHolder23.Compare(Key, StringTable.GetString(8116), EmbeddedResources.ReadInt32(5764) <> 0) = EmbeddedResources.ReadInt32(5768) Then
             _apiClient.SetDescription(User)
             _apiClient.SetSource(Key)
             _apiClient.SetTarget(StringTable.GetString(8151))

@@ -47,9 +47,9 @@ Public Class RequestMyExpenses
         RequestContext.SetSource(Key)
         RequestContext.SetSeparator(StringHolder.Text)
         ' A missing setting reads as "" and is passed through Transform like any other value.
-        Dim targetSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.Get(7959), StringTable.Get(8060), ""))
-        Dim querySetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.Get(7959), StringTable.Get(8069), ""))
-        Dim formatSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.Get(7959), StringTable.Get(8078), ""))
+        Dim targetSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim querySetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim formatSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
         RequestContext.SetTarget(sU.Transform(EmbeddedResources.ReadInt32(1284), targetSetting))
         RequestContext.SetQuery(sU.Transform(EmbeddedResources.ReadInt32(1288), querySetting))
         RequestContext.SetFormat(sU.Transform(EmbeddedResources.ReadInt32(1292), formatSetting))
@@ -65,7 +65,7 @@ Public Class RequestMyExpenses
 
         ' This block must stay after the settings block above, so that for this one User/Key pair
         ' its description, source, target, query, format and title replace the earlier ones.
-        If User = StringTable.Get(8087) And Key = StringTable.Get(8116) Then
+        If User = StringTable.GetString(8087) And Key = StringTable.GetString(8116) Then
             With RequestContext
                 .SetDescription(User)
                 .SetSource(Key)
@@ -83,25 +83,25 @@ Public Class RequestMyExpenses
         ' result. Only five codes get a result of their own.
         Select Case result
             Case ""
-                result = StringTable.Get(8193)
-            Case StringTable.Get(941)
-                result = StringTable.Get(8202)
-            Case StringTable.Get(8172)
-                result = StringTable.Get(8213)
-            Case StringTable.Get(8175)
-                result = StringTable.Get(8224)
-            Case StringTable.Get(8178)
-                result = StringTable.Get(8233)
-            Case StringTable.Get(8181)
-                result = StringTable.Get(8244)
-            Case StringTable.Get(8184)
-                result = StringTable.Get(8253)
-            Case StringTable.Get(8187)
-                result = StringTable.Get(8193)
-            Case StringTable.Get(8190)
-                result = StringTable.Get(8193)
+                result = StringTable.GetString(8193)
+            Case StringTable.GetString(941)
+                result = StringTable.GetString(8202)
+            Case StringTable.GetString(8172)
+                result = StringTable.GetString(8213)
+            Case StringTable.GetString(8175)
+                result = StringTable.GetString(8224)
+            Case StringTable.GetString(8178)
+                result = StringTable.GetString(8233)
+            Case StringTable.GetString(8181)
+                result = StringTable.GetString(8244)
+            Case StringTable.GetString(8184)
+                result = StringTable.GetString(8253)
+            Case StringTable.GetString(8187)
+                result = StringTable.GetString(8193)
+            Case StringTable.GetString(8190)
+                result = StringTable.GetString(8193)
             Case Else
-                result = StringTable.Get(8193)
+                result = StringTable.GetString(8193)
         End Select
         Return result
     End Function
@@ -119,8 +119,8 @@ Public Class RequestMyExpenses
         Dim pathValue As Object = RequestContext.GetPathValue()
 
         ' For this path value no request is sent. Only a message is recorded through SetSeparator.
-        If pathValue = StringTable.Get(941) Then
-            RequestContext.SetSeparator(StringTable.Get(944))
+        If pathValue = StringTable.GetString(941) Then
+            RequestContext.SetSeparator(StringTable.GetString(944))
         Else
             ' maxPages is clamped here, and the clamped value is passed to every nested call, so
             ' all pages of one run share the same limit.
@@ -137,43 +137,43 @@ Public Class RequestMyExpenses
             ' follow the thread culture set in the constructor.
             If IsDate(searchParams(EmbeddedResources.ReadInt32(860))) Then
                 Dim startDate As Date = CDate(searchParams(EmbeddedResources.ReadInt32(864)))
-                query.Add(StringTable.Get(8262), Format(startDate, StringTable.Get(8279)))
+                query.Add(StringTable.GetString(8262), Format(startDate, StringTable.GetString(8279)))
             End If
             If IsDate(searchParams(EmbeddedResources.ReadInt32(868))) Then
                 Dim endDate As Date = CDate(searchParams(EmbeddedResources.ReadInt32(872)))
-                query.Add(StringTable.Get(8300), Format(endDate, StringTable.Get(8279)))
+                query.Add(StringTable.GetString(8300), Format(endDate, StringTable.GetString(8279)))
             End If
             If searchParams(EmbeddedResources.ReadInt32(876)) <> "" Then
-                query.Add(StringTable.Get(8313), searchParams(EmbeddedResources.ReadInt32(888)))
+                query.Add(StringTable.GetString(8313), searchParams(EmbeddedResources.ReadInt32(888)))
             End If
             ' This entry only switches the parameter on. The value sent comes from RequestContext,
             ' not from searchParams.
             If searchParams(EmbeddedResources.ReadInt32(892)) <> "" Then
-                query.Add(StringTable.Get(1031), CStr(RequestContext.GetDefaultNote()))
+                query.Add(StringTable.GetString(1031), CStr(RequestContext.GetDefaultNote()))
             End If
             If searchParams(EmbeddedResources.ReadInt32(904)) <> "" Then
-                query.Add(StringTable.Get(8346), searchParams(EmbeddedResources.ReadInt32(916)))
+                query.Add(StringTable.GetString(8346), searchParams(EmbeddedResources.ReadInt32(916)))
             End If
             ' The first call passes empty keys, so no continuation parameters go out on the first
             ' page.
-            If nextPartitionKey <> "" Then query.Add(StringTable.Get(8361), nextPartitionKey)
-            If nextRowKey <> "" Then query.Add(StringTable.Get(8394), nextRowKey)
+            If nextPartitionKey <> "" Then query.Add(StringTable.GetString(8361), nextPartitionKey)
+            If nextRowKey <> "" Then query.Add(StringTable.GetString(8394), nextRowKey)
 
             Dim url As String = ""
             If useTestEnvironment Then
                 ' ToString on this collection yields URL-encoded key=value pairs joined by &, and
                 ' they are appended directly to the base address.
-                url = StringTable.Get(8415) & query.ToString()
+                url = StringTable.GetString(8415) & query.ToString()
             Else
-                url = StringTable.Get(8510) & query.ToString()
+                url = StringTable.GetString(8510) & query.ToString()
             End If
 
             ' SecurityProtocol is process-wide. It must be set before the request is created and
             ' it also affects every later connection in the AppDomain.
             ServicePointManager.SecurityProtocol = CType(EmbeddedResources.ReadInt32(936), SecurityProtocolType)
             Dim request As WebRequest = WebRequest.Create(url)
-            request.Headers.Add(StringTable.Get(1508), aadeUserId)
-            request.Headers.Add(StringTable.Get(1533), subscriptionKey)
+            request.Headers.Add(StringTable.GetString(1508), aadeUserId)
+            request.Headers.Add(StringTable.GetString(1533), subscriptionKey)
 
             Try
                 ' GetResponse throws WebException for HTTP error statuses, which lands in the
@@ -194,22 +194,22 @@ Public Class RequestMyExpenses
                     ' These three prefixes must match the ones used in the XPath strings. The same
                     ' registrations are repeated in BuildInvoicesTable and must stay in sync.
                     Dim nsManager As New XmlNamespaceManager(xmlDoc.NameTable)
-                    nsManager.AddNamespace(StringTable.Get(8611), StringTable.Get(8614))
-                    nsManager.AddNamespace(StringTable.Get(8691), StringTable.Get(8694))
-                    nsManager.AddNamespace(StringTable.Get(8797), StringTable.Get(8800))
+                    nsManager.AddNamespace(StringTable.GetString(8611), StringTable.GetString(8614))
+                    nsManager.AddNamespace(StringTable.GetString(8691), StringTable.GetString(8694))
+                    nsManager.AddNamespace(StringTable.GetString(8797), StringTable.GetString(8800))
 
                     ' The keys are cleared so that a page without a continuation token ends the
                     ' chain. They are ByVal copies, so the caller's values are unchanged.
                     nextPartitionKey = ""
                     nextRowKey = ""
-                    Dim tokenNodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(StringTable.Get(8907), nsManager)
+                    Dim tokenNodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(StringTable.GetString(8907), nsManager)
                     ' When several token nodes exist, the last one read wins. If a node lacks
                     ' either child, the exception is swallowed and the keys keep whatever was
                     ' assigned before it.
                     For Each tokenNode As XmlNode In tokenNodes
                         Try
-                            nextPartitionKey = tokenNode.SelectSingleNode(StringTable.Get(8950), nsManager).InnerText.Trim()
-                            nextRowKey = tokenNode.SelectSingleNode(StringTable.Get(8987), nsManager).InnerText.Trim()
+                            nextPartitionKey = tokenNode.SelectSingleNode(StringTable.GetString(8950), nsManager).InnerText.Trim()
+                            nextRowKey = tokenNode.SelectSingleNode(StringTable.GetString(8987), nsManager).InnerText.Trim()
                         Catch ex As Exception
                         End Try
                     Next
@@ -228,41 +228,41 @@ Public Class RequestMyExpenses
                 ' Only WebException is caught here. XML parse errors and other exceptions reach
                 ' the caller. Matching is on the framework's message text, and the first matching
                 ' branch wins.
-                If ex.Message.Contains(StringTable.Get(1649)) Then
+                If ex.Message.Contains(StringTable.GetString(1649)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(1660))
+                        RequestContext.SetSeparator(StringTable.GetString(1660))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(1950))
+                        RequestContext.SetSeparator(StringTable.GetString(1950))
                     End If
-                ElseIf ex.Message.Contains(StringTable.Get(2138)) Then
+                ElseIf ex.Message.Contains(StringTable.GetString(2138)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(2149))
+                        RequestContext.SetSeparator(StringTable.GetString(2149))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(2439))
+                        RequestContext.SetSeparator(StringTable.GetString(2439))
                     End If
-                ElseIf ex.Message.Contains(StringTable.Get(2627)) Then
+                ElseIf ex.Message.Contains(StringTable.GetString(2627)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(2638))
+                        RequestContext.SetSeparator(StringTable.GetString(2638))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(2928))
+                        RequestContext.SetSeparator(StringTable.GetString(2928))
                     End If
-                ElseIf ex.Message.Contains(StringTable.Get(3116)) Then
+                ElseIf ex.Message.Contains(StringTable.GetString(3116)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(3127))
+                        RequestContext.SetSeparator(StringTable.GetString(3127))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(3417))
+                        RequestContext.SetSeparator(StringTable.GetString(3417))
                     End If
-                ElseIf ex.Message.Contains(StringTable.Get(3605)) Then
+                ElseIf ex.Message.Contains(StringTable.GetString(3605)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(3616))
+                        RequestContext.SetSeparator(StringTable.GetString(3616))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(3906))
+                        RequestContext.SetSeparator(StringTable.GetString(3906))
                     End If
-                ElseIf ex.Message.Contains(StringTable.Get(4094)) Then
+                ElseIf ex.Message.Contains(StringTable.GetString(4094)) Then
                     If greekErrors Then
-                        RequestContext.SetSeparator(StringTable.Get(4105))
+                        RequestContext.SetSeparator(StringTable.GetString(4105))
                     Else
-                        RequestContext.SetSeparator(StringTable.Get(4433))
+                        RequestContext.SetSeparator(StringTable.GetString(4433))
                     End If
                 Else
                     ' An unrecognised message is stored as is, whatever greekErrors says.
@@ -282,7 +282,7 @@ Public Class RequestMyExpenses
         Try
             ' Adding a column whose name already exists throws DuplicateNameException. The empty
             ' Catch lets repeated builds go on.
-            Dim lineColumn As DataColumn = table.Columns.Add(StringTable.Get(9012))
+            Dim lineColumn As DataColumn = table.Columns.Add(StringTable.GetString(9012))
         Catch ex As Exception
         End Try
 
@@ -296,107 +296,107 @@ Public Class RequestMyExpenses
             ' InvalidCastException.
             pageDoc = CType(RequestContext.GetRowList()(page), XmlDocument)
             Dim nsManager As New XmlNamespaceManager(pageDoc.NameTable)
-            nsManager.AddNamespace(StringTable.Get(8611), StringTable.Get(8614))
-            nsManager.AddNamespace(StringTable.Get(8691), StringTable.Get(8694))
-            nsManager.AddNamespace(StringTable.Get(8797), StringTable.Get(8800))
+            nsManager.AddNamespace(StringTable.GetString(8611), StringTable.GetString(8614))
+            nsManager.AddNamespace(StringTable.GetString(8691), StringTable.GetString(8694))
+            nsManager.AddNamespace(StringTable.GetString(8797), StringTable.GetString(8800))
 
             ' The filter is appended to the document XPath as a predicate. An empty or
             ' unrecognised searchValue leaves every document selected.
             Dim filter As String = ""
-            If searchValue.StartsWith(StringTable.Get(9023)) Then
-                filter = StringTable.Get(9034) & Mid(searchValue, EmbeddedResources.ReadInt32(972)) & StringTable.Get(9115)
+            If searchValue.StartsWith(StringTable.GetString(9023)) Then
+                filter = StringTable.GetString(9034) & Mid(searchValue, EmbeddedResources.ReadInt32(972)) & StringTable.GetString(9115)
             ElseIf IsDate(searchValue) Then
                 Dim filterDate As Date = CDate(searchValue)
-                filter = StringTable.Get(9034) & Format(filterDate, StringTable.Get(9122)) & StringTable.Get(9115)
+                filter = StringTable.GetString(9034) & Format(filterDate, StringTable.GetString(9122)) & StringTable.GetString(9115)
             Else
                 filter = ""
             End If
 
             ' lineNumber is re-initialised for each page, so numbering restarts on every page.
             Dim lineNumber As Integer = EmbeddedResources.ReadInt32(976)
-            Dim docNodes As XmlNodeList = pageDoc.DocumentElement.SelectNodes(StringTable.Get(9137) & filter, nsManager)
+            Dim docNodes As XmlNodeList = pageDoc.DocumentElement.SelectNodes(StringTable.GetString(9137) & filter, nsManager)
             For Each docNode As XmlNode In docNodes
                 Dim row As DataRow = table.NewRow()
 
-                row(StringTable.Get(9202)) = Replace(docNode.SelectSingleNode(StringTable.Get(9223), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(9260), StringTable.Get(9279),
+                row(StringTable.GetString(9202)) = Replace(docNode.SelectSingleNode(StringTable.GetString(9223), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(9260), StringTable.GetString(9279),
                                                      EmbeddedResources.ReadInt32(980), EmbeddedResources.ReadInt32(984),
                                                      CType(EmbeddedResources.ReadInt32(988), CompareMethod))
                 ' An empty result falls back to the default note.
-                If row(StringTable.Get(9202)).ToString() = "" Then row(StringTable.Get(9202)) = RequestContext.GetDefaultNote()
-                row(StringTable.Get(9298)) = ""
+                If row(StringTable.GetString(9202)).ToString() = "" Then row(StringTable.GetString(9202)) = RequestContext.GetDefaultNote()
+                row(StringTable.GetString(9298)) = ""
 
                 ' A missing date node falls back to StringHolder.Text. If that does not parse
                 ' either, CDate throws and the whole table build fails.
-                Dim issueDate As Date = CDate(If(docNode.SelectSingleNode(StringTable.Get(9351), nsManager)?.InnerText.Trim(), StringHolder.Text))
-                row(StringTable.Get(9374)) = Format(issueDate, StringTable.Get(8279))
+                Dim issueDate As Date = CDate(If(docNode.SelectSingleNode(StringTable.GetString(9351), nsManager)?.InnerText.Trim(), StringHolder.Text))
+                row(StringTable.GetString(9374)) = Format(issueDate, StringTable.GetString(8279))
 
-                row(StringTable.Get(9403)) = probe.QueryValue(EmbeddedResources.ReadInt32(1000),
-                                                              If(docNode.SelectSingleNode(StringTable.Get(9440), nsManager)?.InnerText.Trim(), StringHolder.Text))
-                row(StringTable.Get(9459)) = If(docNode.SelectSingleNode(StringTable.Get(9464), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
-                row(StringTable.Get(9473)) = If(docNode.SelectSingleNode(StringTable.Get(9484), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9403)) = probe.QueryValue(EmbeddedResources.ReadInt32(1000),
+                                                              If(docNode.SelectSingleNode(StringTable.GetString(9440), nsManager)?.InnerText.Trim(), StringHolder.Text))
+                row(StringTable.GetString(9459)) = If(docNode.SelectSingleNode(StringTable.GetString(9464), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9473)) = If(docNode.SelectSingleNode(StringTable.GetString(9484), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
 
                 ' All eight amount fields use the same find/replace pair before Normalize and
                 ' ToDbValue. Keep them consistent when changing one.
-                row(StringTable.Get(9501)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9524), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9501)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9524), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1004), EmbeddedResources.ReadInt32(1008),
                                                      CType(EmbeddedResources.ReadInt32(1012), CompareMethod))))
-                row(StringTable.Get(9545)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9562), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9545)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9562), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1016), EmbeddedResources.ReadInt32(1020),
                                                      CType(EmbeddedResources.ReadInt32(1024), CompareMethod))))
-                row(StringTable.Get(9585)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9606), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9585)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9606), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1028), EmbeddedResources.ReadInt32(1032),
                                                      CType(EmbeddedResources.ReadInt32(1036), CompareMethod))))
-                row(StringTable.Get(9639)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9648), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9639)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9648), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1040), EmbeddedResources.ReadInt32(1044),
                                                      CType(EmbeddedResources.ReadInt32(1048), CompareMethod))))
-                row(StringTable.Get(9673)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9688), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9673)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9688), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1052), EmbeddedResources.ReadInt32(1056),
                                                      CType(EmbeddedResources.ReadInt32(1060), CompareMethod))))
-                row(StringTable.Get(9723)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9748), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9723)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9748), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1064), EmbeddedResources.ReadInt32(1068),
                                                      CType(EmbeddedResources.ReadInt32(1072), CompareMethod))))
-                row(StringTable.Get(9785)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9804), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9785)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9804), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1076), EmbeddedResources.ReadInt32(1080),
                                                      CType(EmbeddedResources.ReadInt32(1084), CompareMethod))))
-                row(StringTable.Get(9841)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.Get(9862), nsManager)?.InnerText.Trim(),
-                                                     StringTable.Get(7685), StringTable.Get(7727),
+                row(StringTable.GetString(9841)) = service.ToDbValue(service.Normalize(Replace(docNode.SelectSingleNode(StringTable.GetString(9862), nsManager)?.InnerText.Trim(),
+                                                     StringTable.GetString(7685), StringTable.GetString(7727),
                                                      EmbeddedResources.ReadInt32(1088), EmbeddedResources.ReadInt32(1092),
                                                      CType(EmbeddedResources.ReadInt32(1096), CompareMethod))))
 
-                row(StringTable.Get(9887)) = If(docNode.SelectSingleNode(StringTable.Get(9904), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
-                row(StringTable.Get(9919)) = (EmbeddedResources.ReadInt32(1100) <> 0)
-                row(StringTable.Get(9934)) = If(docNode.SelectSingleNode(StringTable.Get(9943), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9887)) = If(docNode.SelectSingleNode(StringTable.GetString(9904), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9919)) = (EmbeddedResources.ReadInt32(1100) <> 0)
+                row(StringTable.GetString(9934)) = If(docNode.SelectSingleNode(StringTable.GetString(9943), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
 
-                row(StringTable.Get(9962)) = RequestContext.GetDefaultNote()
-                If row(StringTable.Get(9962)).ToString() = "" And row(StringTable.Get(9202)).ToString() <> "" Then
-                    row(StringTable.Get(9962)) = StringTable.Get(9279)
+                row(StringTable.GetString(9962)) = RequestContext.GetDefaultNote()
+                If row(StringTable.GetString(9962)).ToString() = "" And row(StringTable.GetString(9202)).ToString() <> "" Then
+                    row(StringTable.GetString(9962)) = StringTable.GetString(9279)
                 End If
 
                 ' A missing node gives Nothing, and Nothing = "" is True in VB, so a missing node
                 ' and an empty node both take the first branch.
-                If docNode.SelectSingleNode(StringTable.Get(9981), nsManager)?.InnerText.Trim() = "" Then
-                    row(StringTable.Get(10040)) = (EmbeddedResources.ReadInt32(1128) <> 0)
+                If docNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim() = "" Then
+                    row(StringTable.GetString(10040)) = (EmbeddedResources.ReadInt32(1128) <> 0)
                 Else
-                    row(StringTable.Get(10040)) = If(docNode.SelectSingleNode(StringTable.Get(9981), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                    row(StringTable.GetString(10040)) = If(docNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
                 End If
 
                 ' Or evaluates both lookups. Either match sets the flag.
-                If docNode.SelectSingleNode(StringTable.Get(10069), nsManager)?.InnerText.Trim() = StringTable.Get(10134) Or
-                   docNode.SelectSingleNode(StringTable.Get(10143), nsManager)?.InnerText.Trim() = StringTable.Get(10202) Then
-                    row(StringTable.Get(10209)) = (EmbeddedResources.ReadInt32(1148) <> 0)
+                If docNode.SelectSingleNode(StringTable.GetString(10069), nsManager)?.InnerText.Trim() = StringTable.GetString(10134) Or
+                   docNode.SelectSingleNode(StringTable.GetString(10143), nsManager)?.InnerText.Trim() = StringTable.GetString(10202) Then
+                    row(StringTable.GetString(10209)) = (EmbeddedResources.ReadInt32(1148) <> 0)
                 Else
-                    row(StringTable.Get(10209)) = (EmbeddedResources.ReadInt32(1152) <> 0)
+                    row(StringTable.GetString(10209)) = (EmbeddedResources.ReadInt32(1152) <> 0)
                 End If
 
-                row(StringTable.Get(9012)) = lineNumber
+                row(StringTable.GetString(9012)) = lineNumber
                 table.Rows.Add(row)
                 lineNumber += EmbeddedResources.ReadInt32(1156)
             Next
@@ -408,23 +408,23 @@ Public Class RequestMyExpenses
 
         ' Remove throws ArgumentException if a name is absent. Every column listed here must exist
         ' in the sales table.
-        table.Columns.Remove(StringTable.Get(10242))
-        table.Columns.Remove(StringTable.Get(9459))
-        table.Columns.Remove(StringTable.Get(9473))
-        table.Columns.Remove(StringTable.Get(10251))
-        table.Columns.Remove(StringTable.Get(10258))
-        table.Columns.Remove(StringTable.Get(10265))
-        table.Columns.Remove(StringTable.Get(10292))
-        table.Columns.Remove(StringTable.Get(10319))
-        table.Columns.Remove(StringTable.Get(10350))
-        table.Columns.Remove(StringTable.Get(10379))
-        table.Columns.Remove(StringTable.Get(10422))
-        table.Columns.Remove(StringTable.Get(10429))
-        table.Columns.Remove(StringTable.Get(10452))
-        table.Columns.Remove(StringTable.Get(10467))
-        table.Columns.Remove(StringTable.Get(10482))
-        table.Columns.Remove(StringTable.Get(9919))
-        table.Columns.Remove(StringTable.Get(9298))
+        table.Columns.Remove(StringTable.GetString(10242))
+        table.Columns.Remove(StringTable.GetString(9459))
+        table.Columns.Remove(StringTable.GetString(9473))
+        table.Columns.Remove(StringTable.GetString(10251))
+        table.Columns.Remove(StringTable.GetString(10258))
+        table.Columns.Remove(StringTable.GetString(10265))
+        table.Columns.Remove(StringTable.GetString(10292))
+        table.Columns.Remove(StringTable.GetString(10319))
+        table.Columns.Remove(StringTable.GetString(10350))
+        table.Columns.Remove(StringTable.GetString(10379))
+        table.Columns.Remove(StringTable.GetString(10422))
+        table.Columns.Remove(StringTable.GetString(10429))
+        table.Columns.Remove(StringTable.GetString(10452))
+        table.Columns.Remove(StringTable.GetString(10467))
+        table.Columns.Remove(StringTable.GetString(10482))
+        table.Columns.Remove(StringTable.GetString(9919))
+        table.Columns.Remove(StringTable.GetString(9298))
 
         ' Each SetOrdinal call shifts the positions of the other columns, so these three moves
         ' depend on their order.
@@ -434,22 +434,22 @@ Public Class RequestMyExpenses
 
         ' These renames go by position. Adding, removing or reordering any column above shifts
         ' which column gets which name.
-        table.Columns(EmbeddedResources.ReadInt32(1188)).ColumnName = StringTable.Get(10507)
-        table.Columns(EmbeddedResources.ReadInt32(1192)).ColumnName = StringTable.Get(10520)
-        table.Columns(EmbeddedResources.ReadInt32(1196)).ColumnName = StringTable.Get(10543)
-        table.Columns(EmbeddedResources.ReadInt32(1200)).ColumnName = StringTable.Get(10562)
-        table.Columns(EmbeddedResources.ReadInt32(1204)).ColumnName = StringTable.Get(10585)
-        table.Columns(EmbeddedResources.ReadInt32(1208)).ColumnName = StringTable.Get(10608)
-        table.Columns(EmbeddedResources.ReadInt32(1212)).ColumnName = StringTable.Get(10635)
-        table.Columns(EmbeddedResources.ReadInt32(1216)).ColumnName = StringTable.Get(10664)
-        table.Columns(EmbeddedResources.ReadInt32(1220)).ColumnName = StringTable.Get(10703)
-        table.Columns(EmbeddedResources.ReadInt32(1224)).ColumnName = StringTable.Get(10734)
-        table.Columns(EmbeddedResources.ReadInt32(1228)).ColumnName = StringTable.Get(10775)
-        table.Columns(EmbeddedResources.ReadInt32(1232)).ColumnName = StringTable.Get(10818)
-        table.Columns(EmbeddedResources.ReadInt32(1236)).ColumnName = StringTable.Get(10861)
-        table.Columns(EmbeddedResources.ReadInt32(1240)).ColumnName = StringTable.Get(10892)
-        table.Columns(EmbeddedResources.ReadInt32(1244)).ColumnName = StringTable.Get(1022)
-        table.Columns(StringTable.Get(10209)).ColumnName = StringTable.Get(10917)
+        table.Columns(EmbeddedResources.ReadInt32(1188)).ColumnName = StringTable.GetString(10507)
+        table.Columns(EmbeddedResources.ReadInt32(1192)).ColumnName = StringTable.GetString(10520)
+        table.Columns(EmbeddedResources.ReadInt32(1196)).ColumnName = StringTable.GetString(10543)
+        table.Columns(EmbeddedResources.ReadInt32(1200)).ColumnName = StringTable.GetString(10562)
+        table.Columns(EmbeddedResources.ReadInt32(1204)).ColumnName = StringTable.GetString(10585)
+        table.Columns(EmbeddedResources.ReadInt32(1208)).ColumnName = StringTable.GetString(10608)
+        table.Columns(EmbeddedResources.ReadInt32(1212)).ColumnName = StringTable.GetString(10635)
+        table.Columns(EmbeddedResources.ReadInt32(1216)).ColumnName = StringTable.GetString(10664)
+        table.Columns(EmbeddedResources.ReadInt32(1220)).ColumnName = StringTable.GetString(10703)
+        table.Columns(EmbeddedResources.ReadInt32(1224)).ColumnName = StringTable.GetString(10734)
+        table.Columns(EmbeddedResources.ReadInt32(1228)).ColumnName = StringTable.GetString(10775)
+        table.Columns(EmbeddedResources.ReadInt32(1232)).ColumnName = StringTable.GetString(10818)
+        table.Columns(EmbeddedResources.ReadInt32(1236)).ColumnName = StringTable.GetString(10861)
+        table.Columns(EmbeddedResources.ReadInt32(1240)).ColumnName = StringTable.GetString(10892)
+        table.Columns(EmbeddedResources.ReadInt32(1244)).ColumnName = StringTable.GetString(1022)
+        table.Columns(StringTable.GetString(10209)).ColumnName = StringTable.GetString(10917)
 
         result = table
         Return result
@@ -484,7 +484,7 @@ Public Class RequestMyExpenses
             Dim service As DataQueryService = RequestContext.CreateEntry()
             ' When CategoryCode has this prefix, the result is a one-column, one-row table holding
             ' CategoryCode instead of documents. Callers must tell the two shapes apart.
-            If DataQueryService.CategoryCode.StartsWith(StringTable.Get(983)) Then
+            If DataQueryService.CategoryCode.StartsWith(StringTable.GetString(983)) Then
                 Dim resultTable As New DataTable
                 Dim valueColumn As DataColumn = resultTable.Columns.Add()
                 Dim newRow As DataRow = resultTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(1272) - 1) {})

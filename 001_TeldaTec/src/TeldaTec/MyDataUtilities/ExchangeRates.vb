@@ -29,11 +29,11 @@ Public Class ExchangeRates
         Dim dalnono As DataQueryService = exchangeRate.CreateEntry()
 
         ' A missing setting yields an empty string rather than an exception.
-        Dim ErApiUser As String = CStr(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim ErApiKey As String = CStr(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-        Dim ErApiKey2 As String = CStr(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim ErApiKey3 As String = CStr(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim ErApiKey4 As String = CStr(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim ErApiUser As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim ErApiKey As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim ErApiKey2 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim ErApiKey3 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim ErApiKey4 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
         exchangeRate.SetDescription(dalnono.Resolve(EmbeddedResources.ReadInt32(29996), ErApiUser))
         exchangeRate.SetSource(dalnono.Resolve(EmbeddedResources.ReadInt32(30000), ErApiKey))
@@ -76,7 +76,7 @@ Public Class ExchangeRates
         ' ProcessedFlag is a Shared member, so one flag governs every instance.
         If DataQueryService.ProcessedFlag Then Return StringTable.GetString(142580)
         ' In this case the CategoryCode text itself is returned as the message.
-        If SingletonHolder126.Apply(DataQueryService.CategoryCode, StringTable.GetString(983)) Then Return DataQueryService.CategoryCode
+        If SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then Return DataQueryService.CategoryCode
 
         ' The pair is stored before the date checks, so it is set even when those checks return
         ' early.

@@ -31,7 +31,7 @@ Namespace TeldaTec.MyDataUtilities
             ' Every early return below puts its error text into this same response under one key,
             ' StringTable.GetString(142662), instead of throwing. Callers should check for that
             ' key before treating the result as measurement-unit data.
-            SingletonHolder097.Call(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+            SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
             Dim response As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
             SingletonHolder1233.Call(response)
             Dim queryService As DataQueryService = _session.CreateEntry()
@@ -46,7 +46,7 @@ Namespace TeldaTec.MyDataUtilities
             ElseIf DataQueryService.ProcessedFlag Then
                 SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142580))
                 Return response
-            ElseIf SingletonHolder126.Call(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 SingletonHolder03.Call(response, StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return response
             Else
@@ -67,13 +67,13 @@ Namespace TeldaTec.MyDataUtilities
                 End If
                 expiryDate = SingletonHolder141.Invoke(_session.GetHeaderValue())
                 today = SingletonHolder131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
-                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Invoke(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29112) <> 0) = EmbeddedResources.ReadInt32(29116)) Or (SingletonHolder23.Invoke(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29120) <> 0) = EmbeddedResources.ReadInt32(29124))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29128) <> 0)) Then
+                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29112) <> 0) = EmbeddedResources.ReadInt32(29116)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29120) <> 0) = EmbeddedResources.ReadInt32(29124))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29128) <> 0)) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142689))
                     Return response
-                ElseIf If(SingletonHolder23.Invoke(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29132), EmbeddedResources.ReadInt32(29136), CType(EmbeddedResources.ReadInt32(29140), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29144), EmbeddedResources.ReadInt32(29148), CType(EmbeddedResources.ReadInt32(29152), CompareMethod)), EmbeddedResources.ReadInt32(29156) <> 0) > EmbeddedResources.ReadInt32(29160), 1, 0) = EmbeddedResources.ReadInt32(29164) Then
+                ElseIf If(SingletonHolder23.Compare(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29132), EmbeddedResources.ReadInt32(29136), CType(EmbeddedResources.ReadInt32(29140), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29144), EmbeddedResources.ReadInt32(29148), CType(EmbeddedResources.ReadInt32(29152), CompareMethod)), EmbeddedResources.ReadInt32(29156) <> 0) > EmbeddedResources.ReadInt32(29160), 1, 0) = EmbeddedResources.ReadInt32(29164) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142580))
                     Return response
-                ElseIf (SingletonHolder23.Invoke(_session.GetCaption(), StringTable.GetString(36453), EmbeddedResources.ReadInt32(29168) <> 0) = EmbeddedResources.ReadInt32(29172)) Or (SingletonHolder23.Invoke(_session.GetTitle(), StringTable.GetString(36464), EmbeddedResources.ReadInt32(29176) <> 0) = EmbeddedResources.ReadInt32(29180)) Then
+                ElseIf (SingletonHolder23.Compare(_session.GetCaption(), StringTable.GetString(36453), EmbeddedResources.ReadInt32(29168) <> 0) = EmbeddedResources.ReadInt32(29172)) Or (SingletonHolder23.Compare(_session.GetTitle(), StringTable.GetString(36464), EmbeddedResources.ReadInt32(29176) <> 0) = EmbeddedResources.ReadInt32(29180)) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142738))
                     Return response
                 Else
@@ -114,7 +114,7 @@ Namespace TeldaTec.MyDataUtilities
             ' This method repeats the licence guards of getPeppolMeasurmentUnit step for step. Any
             ' change to the order of those checks or to their error entries should be made in both
             ' methods.
-            SingletonHolder097.Call(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+            SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
             Dim response As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
             SingletonHolder1233.Call(response)
             Dim queryService As DataQueryService = _session.CreateEntry()
@@ -126,7 +126,7 @@ Namespace TeldaTec.MyDataUtilities
             ElseIf DataQueryService.ProcessedFlag Then
                 SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142580))
                 Return response
-            ElseIf SingletonHolder126.Call(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 SingletonHolder03.Call(response, StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return response
             Else
@@ -143,13 +143,13 @@ Namespace TeldaTec.MyDataUtilities
                 End If
                 expiryDate = SingletonHolder141.Invoke(_session.GetHeaderValue())
                 today = SingletonHolder131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
-                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Invoke(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29240) <> 0) = EmbeddedResources.ReadInt32(29244)) Or (SingletonHolder23.Invoke(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29248) <> 0) = EmbeddedResources.ReadInt32(29252))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29256) <> 0)) Then
+                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29240) <> 0) = EmbeddedResources.ReadInt32(29244)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29248) <> 0) = EmbeddedResources.ReadInt32(29252))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29256) <> 0)) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142689))
                     Return response
-                ElseIf If(SingletonHolder23.Invoke(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29260), EmbeddedResources.ReadInt32(29264), CType(EmbeddedResources.ReadInt32(29268), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29272), EmbeddedResources.ReadInt32(29276), CType(EmbeddedResources.ReadInt32(29280), CompareMethod)), EmbeddedResources.ReadInt32(29284) <> 0) > EmbeddedResources.ReadInt32(29288), 1, 0) = EmbeddedResources.ReadInt32(29292) Then
+                ElseIf If(SingletonHolder23.Compare(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29260), EmbeddedResources.ReadInt32(29264), CType(EmbeddedResources.ReadInt32(29268), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29272), EmbeddedResources.ReadInt32(29276), CType(EmbeddedResources.ReadInt32(29280), CompareMethod)), EmbeddedResources.ReadInt32(29284) <> 0) > EmbeddedResources.ReadInt32(29288), 1, 0) = EmbeddedResources.ReadInt32(29292) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142580))
                     Return response
-                ElseIf (SingletonHolder23.Invoke(_session.GetCaption(), StringTable.GetString(36453), EmbeddedResources.ReadInt32(29296) <> 0) = EmbeddedResources.ReadInt32(29300)) Or (SingletonHolder23.Invoke(_session.GetTitle(), StringTable.GetString(36464), EmbeddedResources.ReadInt32(29304) <> 0) = EmbeddedResources.ReadInt32(29308)) Then
+                ElseIf (SingletonHolder23.Compare(_session.GetCaption(), StringTable.GetString(36453), EmbeddedResources.ReadInt32(29296) <> 0) = EmbeddedResources.ReadInt32(29300)) Or (SingletonHolder23.Compare(_session.GetTitle(), StringTable.GetString(36464), EmbeddedResources.ReadInt32(29304) <> 0) = EmbeddedResources.ReadInt32(29308)) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142738))
                     Return response
                 Else

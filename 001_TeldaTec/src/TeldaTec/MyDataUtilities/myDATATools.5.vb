@@ -9,7 +9,7 @@ Partial Public Class myDATATools
     ''' which list or lists are downloaded.
     ''' </summary>
     Public Function getValidE3Names(ByVal InvoiceType As String, ByVal classificationCategory As String, ByVal checkType As Integer) As Dictionary(Of String, Object)
-        SingletonHolder097.Run(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         Dim results As New Dictionary(Of String, Object)
         Marker110.Run(results)
         Dim tmpMyData As DataQueryService = _session.CreateEntry()
@@ -24,7 +24,7 @@ Partial Public Class myDATATools
         ElseIf DataQueryService.ProcessedFlag Then
             Marker15.Run(results, StringTable.GetString(142662), StringTable.GetString(142580))
             Return results
-        ElseIf SingletonHolder126.Run(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+        ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
             Marker15.Run(results, StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return results
         End If
@@ -58,7 +58,7 @@ Partial Public Class myDATATools
 
         Try
             Dim activities As ArrayList = New ArrayList()
-            SingletonHolder1443.Run(activities)
+            SingletonHolder1443.Invoke(activities)
             If checkType = EmbeddedResources.ReadInt32(25228) Then
                 activities = tmpClient.DownloadList(InvoiceType, classificationCategory, StringTable.GetString(142558))
             ElseIf checkType = EmbeddedResources.ReadInt32(25232) Then
@@ -90,13 +90,13 @@ Partial Public Class myDATATools
                         Dim cleanCodeF As String = Mid(CStr(activities(index)), cleanCode + EmbeddedResources.ReadInt32(25260))
                         cleanCodeS = Replace(cleanCodeS, StringTable.GetString(22032), "")
 
-                        If Marker124.Run(classificationCategory, StringTable.GetString(142799)) And cleanCodeS <> "" Then
+                        If Marker124.Check(classificationCategory, StringTable.GetString(142799)) And cleanCodeS <> "" Then
                             Marker15.Run(results, cleanCodeS, cleanCodeF)
                         End If
                     Catch ex As Exception
                     End Try
                 Next
-                If Marker124.Run(classificationCategory, StringTable.GetString(142799)) Then
+                If Marker124.Check(classificationCategory, StringTable.GetString(142799)) Then
                     Marker15.Run(results, "", StringTable.GetString(142806))
                 End If
             End If

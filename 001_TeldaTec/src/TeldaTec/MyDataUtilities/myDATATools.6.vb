@@ -10,7 +10,7 @@ Partial Public Class myDATATools
     ''' and the first failing one returns, so reordering them changes which error is reported.
     ''' </summary>
     Public Function getAllCategoriesNames(checkType As Integer) As Dictionary(Of String, Object)
-        SingletonHolder097.Execute(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
         Dim returnDict As New Dictionary(Of String, Object)
         returnDict.Clear()
         Dim dataService As DataQueryService = _session.CreateEntry()
@@ -24,7 +24,7 @@ Partial Public Class myDATATools
         ElseIf DataQueryService.IsAuthorized Then
             returnDict.Add(StringTable.GetString(142662), StringTable.GetString(142580))
             Return returnDict
-        ElseIf SingletonHolder126.Execute(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+        ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
             ' Here the value is the category code itself, not a fixed message.
             returnDict.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return returnDict

@@ -22,11 +22,11 @@ Partial Public Class myDATATools
         _session.SetPath(SingletonHolder118.Invoke(queryService.GetBasicAuthenticationValueMyData(DalnonoUser, DalnonoKey)))
         _session.SetDescription(DalnonoUser)
         _session.SetSource(DalnonoKey)
-        Dim descriptionSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim sourceSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-        Dim targetSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim querySetting = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim formatSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Apply(Marker103.Apply(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim descriptionSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim sourceSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim targetSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim querySetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim formatSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
         ' These decrypted values replace the description and source set from the arguments above.
         _session.SetDescription(queryService.Decrypt(EmbeddedResources.ReadInt32(29516), descriptionSetting))
         _session.SetSource(queryService.Decrypt(EmbeddedResources.ReadInt32(29520), sourceSetting))
@@ -36,7 +36,7 @@ Partial Public Class myDATATools
 
         ' When both credentials pass this check, the arguments override the stored settings, and
         ' query and format get tokens built from the same pair.
-        If SingletonHolder23.Invoke(DalnonoUser, StringTable.GetString(8087), EmbeddedResources.ReadInt32(29536) <> 0) = EmbeddedResources.ReadInt32(29540) And SingletonHolder23.Invoke(DalnonoKey, StringTable.GetString(8116), EmbeddedResources.ReadInt32(29544) <> 0) = EmbeddedResources.ReadInt32(29548) Then
+        If SingletonHolder23.Compare(DalnonoUser, StringTable.GetString(8087), EmbeddedResources.ReadInt32(29536) <> 0) = EmbeddedResources.ReadInt32(29540) And SingletonHolder23.Compare(DalnonoKey, StringTable.GetString(8116), EmbeddedResources.ReadInt32(29544) <> 0) = EmbeddedResources.ReadInt32(29548) Then
             _session.SetDescription(DalnonoUser)
 
             _session.SetSource(DalnonoKey)
@@ -82,13 +82,13 @@ Partial Public Class myDATATools
 
         periodFrom = Marker141.Invoke(_session.GetHeaderValue())
         periodEnds = Marker131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
-        If SingletonHolder0612.Invoke(SingletonHolder086.Invoke(SingletonHolder23.Invoke(_session.GetCaption(), "", EmbeddedResources.ReadInt32(24216) <> 0) = EmbeddedResources.ReadInt32(24220) Or SingletonHolder23.Invoke(_session.GetTitle(), "", EmbeddedResources.ReadInt32(24224) <> 0) = EmbeddedResources.ReadInt32(24228), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(24232) <> 0))) Then
+        If SingletonHolder0612.Invoke(SingletonHolder086.Invoke(SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(24216) <> 0) = EmbeddedResources.ReadInt32(24220) Or SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(24224) <> 0) = EmbeddedResources.ReadInt32(24228), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(24232) <> 0))) Then
             Return EmbeddedResources.ReadInt32(24236) <> 0
         End If
 
         ' Formats two dates with the same pattern and compares them. The inner If reduces that
         ' comparison to 1 or 0 before the final test.
-        If If(SingletonHolder23.Invoke(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(periodFrom, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(24240), EmbeddedResources.ReadInt32(24244), CType(EmbeddedResources.ReadInt32(24248), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(24252), EmbeddedResources.ReadInt32(24256), CType(EmbeddedResources.ReadInt32(24260), CompareMethod)), EmbeddedResources.ReadInt32(24264) <> 0) > EmbeddedResources.ReadInt32(24268), 1, 0) = EmbeddedResources.ReadInt32(24272) Then
+        If If(SingletonHolder23.Compare(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(periodFrom, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(24240), EmbeddedResources.ReadInt32(24244), CType(EmbeddedResources.ReadInt32(24248), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(24252), EmbeddedResources.ReadInt32(24256), CType(EmbeddedResources.ReadInt32(24260), CompareMethod)), EmbeddedResources.ReadInt32(24264) <> 0) > EmbeddedResources.ReadInt32(24268), 1, 0) = EmbeddedResources.ReadInt32(24272) Then
             Return EmbeddedResources.ReadInt32(24276) <> 0
         End If
 

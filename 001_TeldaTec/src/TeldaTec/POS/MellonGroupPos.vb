@@ -279,7 +279,7 @@ Namespace TeldaTec.POS
             ElseIf DataQueryService.ProcessedFlag Then
                 apiKey.Add(StringTable.GetString(142662), StringTable.GetString(142580))
                 Return apiKey
-            ElseIf SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 apiKey.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return apiKey
             Else
@@ -336,7 +336,7 @@ Namespace TeldaTec.POS
             ElseIf DataQueryService.ProcessedFlag Then
                 transactionResult.Add(StringTable.GetString(142662), StringTable.GetString(142580))
                 Return transactionResult
-            ElseIf SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 transactionResult.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return transactionResult
             Else
@@ -386,7 +386,7 @@ Namespace TeldaTec.POS
                 transactionresult.Status = CInt(StringTable.GetString(142580))
                 TransactionResults.Add(transactionresult)
                 Return TransactionResults
-            ElseIf SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 transactionresult.Id = StringTable.GetString(142662)
                 transactionresult.Status = CInt(DataQueryService.CategoryCode)
                 TransactionResults.Add(transactionresult)
@@ -442,7 +442,7 @@ Namespace TeldaTec.POS
                 transactionresult.Status = CInt(StringTable.GetString(142580))
                 TransactionResults.Add(transactionresult)
                 Return TransactionResults
-            ElseIf SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 transactionresult.Id = StringTable.GetString(142662)
                 transactionresult.Status = CInt(DataQueryService.CategoryCode)
                 TransactionResults.Add(transactionresult)
@@ -494,7 +494,7 @@ Namespace TeldaTec.POS
             ElseIf DataQueryService.ProcessedFlag Then
                 cancelResult.Add(StringTable.GetString(142662), StringTable.GetString(142580))
                 Return cancelResult
-            ElseIf SingletonHolder126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+            ElseIf SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
                 cancelResult.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return cancelResult
             Else

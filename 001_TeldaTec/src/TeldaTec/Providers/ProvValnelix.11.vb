@@ -32,7 +32,7 @@ Namespace TeldaTec.Providers
 			' yields Nothing or zero past the end instead of throwing.
 			For index As Integer = EmbeddedResources.ReadInt32(211540) To lastIndex Step EmbeddedResources.ReadInt32(211592)
 				'@@ Valnelix Specific Formating
-				If SingletonHolder23.Invoke(Enumerable.ElementAtOrDefault(Of String)(SingletonHolder0632.Call(amounts), index), StringTable.GetString(248377), EmbeddedResources.ReadInt32(211544) <> 0) = EmbeddedResources.ReadInt32(211548) Then
+				If SingletonHolder23.Compare(Enumerable.ElementAtOrDefault(Of String)(SingletonHolder0632.Call(amounts), index), StringTable.GetString(248377), EmbeddedResources.ReadInt32(211544) <> 0) = EmbeddedResources.ReadInt32(211548) Then
 					Dim normalValues As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(211552))
 					normalValues(EmbeddedResources.ReadInt32(211556)) = SingletonHolder071.Invoke(StringTable.GetString(257933), Enumerable.ElementAtOrDefault(Of Double)(Marker028.Call(amounts), index))
 					normalValues(EmbeddedResources.ReadInt32(211560)) = SingletonHolder0823.Invoke(StringTable.GetString(257952), ObjectArrayHolder.Values)
