@@ -62,7 +62,7 @@ Partial Friend Class DataQueryService
         Dim result As String = ""
 
         If (code = StringTable.GetString(248082)) Then
-            code = ResolveValue(EmbeddedResources.ReadInt32(216664), CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.DataSource), StringTable.GetString(7959), StringTable.GetString(270167), "")))
+            code = ResolveValue(EmbeddedResources.ReadInt32(216664), CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(270167), "")))
         End If
 
         Dim connection As SqlConnection = New SqlConnection()

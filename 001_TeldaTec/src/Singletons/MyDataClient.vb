@@ -61,9 +61,9 @@ Partial Friend Class MyDataClient
         _reportGateway.SetSource(password)
         ' All three settings are read from the same section, each under its own key, with "" as
         ' the default when missing.
-        Dim targetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim querySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim formatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.c66b7a4fa509dcd3161e1b45aaef76604), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim targetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim querySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim formatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
         ' Target, query and format each pass a setting through the service with a fixed integer.
         ' With an empty setting, the service receives "".
         _reportGateway.SetTarget(service.c828a7cf04a09d15635bb36d367f4014d(EmbeddedResources.ReadInt32(214332), targetSetting))

@@ -54,7 +54,7 @@ Public Class Activation
 
                 ' This check alone decides success. On failure the gateway is reset and the
                 ' message carries DataQueryService.CategoryCode.
-                If SingletonHolder0602.Invoke(conn.GetDefaultCode(), EmbeddedResources.ReadInt32(205932) <> 0, EmbeddedResources.ReadInt32(205936) <> 0) Then
+                If SingletonHolder0602.Invoke(conn.GetPathValue(), EmbeddedResources.ReadInt32(205932) <> 0, EmbeddedResources.ReadInt32(205936) <> 0) Then
                     If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Compare(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205940) <> 0) = EmbeddedResources.ReadInt32(205944) And SingletonHolder23.Compare(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205948) <> 0) = EmbeddedResources.ReadInt32(205952) Then
                         ' These writes must come before the reads below, because the same setting
                         ' names are read back into the gateway.

@@ -54,10 +54,10 @@ Namespace TeldaTec.DigitalCustomerBase
                     End Try
                     result = DataTableHolder.Table
                     SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(table))
-                    lastIndex = SingletonHolder0622.Invoke(_dataSource.GetColumnList()) - EmbeddedResources.ReadInt32(202476)
+                    lastIndex = SingletonHolder0622.Invoke(_dataSource.GetRowList()) - EmbeddedResources.ReadInt32(202476)
                     For i As Integer = EmbeddedResources.ReadInt32(202480) To lastIndex Step EmbeddedResources.ReadInt32(202488)
                         doc = SingletonHolder1183.Invoke()
-                        doc = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetColumnList(), i))
+                        doc = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetRowList(), i))
                         nsManager = SingletonHolder013.Invoke(Marker145.Invoke(doc))
                         SingletonHolder1353.Invoke(nsManager, StringTable.GetString(8611), StringTable.GetString(229961))
                         ' The running number is read from the table again for each document, so

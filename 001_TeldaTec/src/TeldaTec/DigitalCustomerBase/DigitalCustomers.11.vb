@@ -166,15 +166,15 @@ Namespace TeldaTec.DigitalCustomerBase
                     resultTable = DataTableHolder.Table
                     SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(customerTable))
 
-                    Dim lastIndex As Integer = SingletonHolder0622.Invoke(_dataSource.GetColumnList()) - EmbeddedResources.ReadInt32(202576)
+                    Dim lastIndex As Integer = SingletonHolder0622.Invoke(_dataSource.GetRowList()) - EmbeddedResources.ReadInt32(202576)
 
                     ' The bounds and step come from embedded values, and lastIndex is computed
-                    ' from _dataSource.GetColumnList(). Each index reads one element of that list
+                    ' from _dataSource.GetRowList(). Each index reads one element of that list
                     ' as an XmlDocument.
                     For index As Integer = EmbeddedResources.ReadInt32(202580) To lastIndex Step EmbeddedResources.ReadInt32(202608)
 
                         Dim document As XmlDocument = SingletonHolder1183.Invoke()
-                        document = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetColumnList(), index))
+                        document = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetRowList(), index))
                         Dim nsManager As XmlNamespaceManager = SingletonHolder013.Invoke(Marker145.Invoke(document))
                         ' Every query below passes nsManager, so the two names given here must be
                         ' in place before the node selection runs.

@@ -16,23 +16,23 @@ Namespace TeldaTec.DigitalCustomerBase
         Public Function SendCustomer(customer As Customer, Optional GreekErrors As Boolean = False) As String
 
             Dim PostError As String
-            Dim sessionState As Object = _dataSource.GetSessionState()
+            Dim sessionState As Object = _dataSource.GetPathValue()
 
             ' This session state stops the call before any query service is created; the same text
             ' is logged and returned.
             If sessionState = StringTable.GetString(941) Then
-                _dataSource.LogError(StringTable.GetString(944))
+                _dataSource.SetSeparator(StringTable.GetString(944))
                 PostError = StringTable.GetString(944)
             Else
-                Dim queryService As DataQueryService = _dataSource.GetQueryService()
+                Dim queryService As DataQueryService = _dataSource.CreateEntry()
 
                 ' CategoryCode is read through the type, so it is shared state. It is checked here
                 ' before Execute and again after it.
                 If DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then
-                    _dataSource.LogError(DataQueryService.CategoryCode)
+                    _dataSource.SetSeparator(DataQueryService.CategoryCode)
                     PostError = DataQueryService.CategoryCode
                 Else
-                    Dim probe As ConnectionProbe = _dataSource.GetConnectionProbe()
+                    Dim probe As ConnectionProbe = _dataSource.CreateBuilder()
 
                     Try
                         PostError = ""
@@ -43,7 +43,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             Return PostError
                         End If
 
-                        Dim queried As Boolean = queryService.Execute(_dataSource.GetUserId(), _dataSource.GetSubscriptionKey())
+                        Dim queried As Boolean = queryService.Execute(_dataSource.GetCaption(), _dataSource.GetDefaultName())
 
                         If DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then PostError = DataQueryService.CategoryCode
 
@@ -56,7 +56,7 @@ Namespace TeldaTec.DigitalCustomerBase
                         ' When not connected, the result stays empty or holds the category code
                         ' set above.
                         If _dataSource.IsConnected() = True Then
-                            PostError = FetchCustomerXml(CStr(_dataSource.GetUserName()), CStr(_dataSource.GetApiKey()), customer, CBool(_dataSource.IsTestMode()), GreekErrors)
+                            PostError = FetchCustomerXml(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), customer, CBool(_dataSource.GetDefaultLabel()), GreekErrors)
 
                             ' The message is built only from the response state read below, so
                             ' FetchCustomerXml's return value never reaches the caller.

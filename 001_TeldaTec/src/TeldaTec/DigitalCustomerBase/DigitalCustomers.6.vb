@@ -161,7 +161,7 @@ Partial Public Class DigitalCustomers
             loc(223731) &
             Format(c.creationDateTime, loc(223832)) &
             loc(223871) &
-            _dataSource.GetEntityVatNumber() &
+            _dataSource.GetDefaultNote() &
             loc(27008) & loc(7775) &
             loc(223968) &
             c.branch &

@@ -14,23 +14,23 @@ Partial Public Class DigitalCustomers
     ''' </summary>
     Public Function SendCustomerCorrelations(correlation As Correlation, Optional ByVal GreekErrors As Boolean = False) As String
 
-        Dim myDataUserId As Object = _dataSource.GetUserId()
+        Dim myDataUserId As Object = _dataSource.GetCaption()
         If myDataUserId = DemoUser Then
             SendCustomerCorrelations = ValidateId
-            _dataSource.ReportError(SendCustomerCorrelations)
+            _dataSource.SetSeparator(SendCustomerCorrelations)
             Exit Function
         End If
 
-        Dim ConnectionInstance As DataQueryService = _dataSource.GetAadeConnection()
+        Dim ConnectionInstance As DataQueryService = _dataSource.CreateEntry()
         ' CategoryCode is read from the DataQueryService type, not from ConnectionInstance. It is
         ' checked here and again after InitializeMarkApiPOST.
         If DataQueryService.CategoryCode <> vbNullString Then
-            _dataSource.ReportError(DataQueryService.CategoryCode)
+            _dataSource.SetSeparator(DataQueryService.CategoryCode)
             SendCustomerCorrelations = DataQueryService.CategoryCode
             Exit Function
         End If
 
-        Dim Converter As ConnectionProbe = _dataSource.GetConnectionProbe()
+        Dim Converter As ConnectionProbe = _dataSource.CreateBuilder()
         Try
             SendCustomerCorrelations = “”
             ' When this flag is already set, the result is an empty string and nothing is sent.
@@ -48,7 +48,7 @@ Partial Public Class DigitalCustomers
 
             If _dataSource.IsConnected() = True Then
 
-                SendCustomerCorrelations = ExecuteRequest(CStr(_dataSource.GetUserName()), CStr(_dataSource.GetSubscriptionKey()), correlation, CBool(_dataSource.IsTestMode()), GreekErrors)
+                SendCustomerCorrelations = ExecuteRequest(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), correlation, CBool(_dataSource.GetDefaultLabel()), GreekErrors)
                 ' ExecuteRequest's return value is discarded. The outcome is read only through
                 ' LastResponse and LastErrorMessage.
                 SendCustomerCorrelations = “”

@@ -316,7 +316,7 @@ Namespace TeldaTec.MyDataApi
                 Else
                     Dim objGreekRegErrFormat As ConnectionProbe = Me.RequestContext.CreateBuilder()
                     Try
-                        If Me.RequestContext.GetDefaultCode() = True Then
+                        If Me.RequestContext.GetPathValue() = True Then
                             RegisteredCancelInvoiceErrResponse2(CStr(Me.RequestContext.GetDefaultKey()), CStr(Me.RequestContext.GetDefaultName()), MarkToCancel, CBool(Me.RequestContext.GetDefaultLabel()), GreekErrors)
                             If GetDocumentStatus() = "" Then
                                 If ResultedMsg = "" Then

@@ -35,12 +35,12 @@ Partial Public Class RequestInvoices
         dt.Rows.Clear()
 
         ' The count is taken once, before the loop. With zero documents the loop does not run.
-        Dim cnt As Integer = _apiClient.GetResponseDocuments().Count - 1
+        Dim cnt As Integer = _apiClient.GetRowList().Count - 1
 
         For m As Integer = 0 To cnt Step 1
             Dim doc As XmlDocument = New XmlDocument
 
-            doc = CType(_apiClient.GetResponseDocuments()(m), XmlDocument)
+            doc = CType(_apiClient.GetRowList()(m), XmlDocument)
             Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(doc.NameTable)
 
             ' Every prefix used in the XPath expressions below must be registered here before

@@ -260,15 +260,15 @@ Partial Public Class RequestInvoices
     Public Function getInvoice(index As Integer) As invoice
         ' Every part is read from the same row of the summary table, so index must be a valid row
         ' position. Each line calls GetSummaryTable again.
-        Dim invIssuer As issuer = ParseIssuer(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5704))))
-        Dim invCounterpart As counterpart = ParseCounterpart(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5708))))
-        Dim invElements As elements = ParseInvoices(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5712))))
-        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5716))))
-        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5720))))
-        Dim invTotals As invoiceTotals = ReadInvoiceTotals(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5724))))
-        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5728))))
-        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5732))))
-        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetSummaryTable()), index), EmbeddedResources.ReadInt32(5736))))
+        Dim invIssuer As issuer = ParseIssuer(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5704))))
+        Dim invCounterpart As counterpart = ParseCounterpart(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5708))))
+        Dim invElements As elements = ParseInvoices(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5712))))
+        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5716))))
+        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5720))))
+        Dim invTotals As invoiceTotals = ReadInvoiceTotals(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5724))))
+        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5728))))
+        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5732))))
+        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5736))))
         ' The amounts parsed with the elements are overwritten by the totals section, so on the
         ' returned invoice these eight figures always come from the totals.
         invElements.netValue = invTotals.netValue

@@ -14,14 +14,14 @@ Partial Public Class RequestInvoices
     ''' </summary>
     Private Sub FetchInvoiceBatch(aade_user_id As String, subscription_key As String, issu_afm As String, RF As String, RFD As String, mh As Boolean, iPage As Integer, iTy As Integer, Optional mark As String = "", Optional datespan As String() = Nothing, Optional backwards As Boolean = False)
 
-        Dim queryService As DataQueryService = _apiClient.GetQueryService()
-        Dim aadeuser As Object = _apiClient.GetAadeUser()
+        Dim queryService As DataQueryService = _apiClient.CreateEntry()
+        Dim aadeuser As Object = _apiClient.GetPathValue()
         Dim QueryString As Specialized.NameValueCollection
         Dim request As WebRequest
         If aadeuser = "" Then
-            _apiClient.AddIncomingData("")
+            _apiClient.SetSeparator("")
         ElseIf DataQueryService.CategoryCode.StartsWith("") Then
-            _apiClient.AddIncomingData(DataQueryService.CategoryCode)
+            _apiClient.SetSeparator(DataQueryService.CategoryCode)
         Else
             ' Values outside 1..2 are reset to 1; for example, 0 and 3 both become 1.
             If iPage < 1 Then iPage = 1 Else If iPage > 2 Then iPage = 1
@@ -45,7 +45,7 @@ Partial Public Class RequestInvoices
                 End If
                 ' datespan(2) only switches this parameter on; the value sent is always the
                 ' client's own VAT number.
-                If datespan(2) <> "" Then QueryString.Add("AA", CStr(_apiClient.GetVatNumber()))
+                If datespan(2) <> "" Then QueryString.Add("AA", CStr(_apiClient.GetDefaultNote()))
                 If datespan(3) <> "" Then
                     If datespan(3) = "" Then datespan(3) = ""
                     QueryString.Add("invoiceStatus", datespan(3))
@@ -57,7 +57,7 @@ Partial Public Class RequestInvoices
             If RF <> "" Then QueryString.Add("ReceiverVatNumber", RF)
             If RFD <> "" Then QueryString.Add("ReceiverCountry", RFD)
 
-            Dim probe As ConnectionProbe = _apiClient.GetConnectionProbe()
+            Dim probe As ConnectionProbe = _apiClient.CreateBuilder()
             Dim uriString As String = ""
             If mh Then
                 If iTy = 1 Then uriString = "" & QueryString.ToString() Else If iTy = 2 Then uriString = "" & QueryString.ToString()
@@ -76,17 +76,17 @@ Partial Public Class RequestInvoices
             Try
                 Dim response As WebResponse = request.GetResponse()
                 Dim ReadStream As StreamReader = New StreamReader(response.GetResponseStream())
-                _apiClient.AddIncomingData(ReadStream.ReadToEnd)
-                If _apiClient.LastIncomingData <> "" Then
+                _apiClient.SetSeparator(ReadStream.ReadToEnd)
+                If _apiClient.GetMetaValue() <> "" Then
                     ' A body that is not well-formed XML throws XmlException here, which the
                     ' WebException handler does not catch.
-                    Dim xmlString As XDocument = XDocument.Parse(CStr(_apiClient.LastIncomingData))
-                    If _apiClient.LastIncomingData.ToString().Contains("") Then
+                    Dim xmlString As XDocument = XDocument.Parse(CStr(_apiClient.GetMetaValue()))
+                    If _apiClient.GetMetaValue().ToString().Contains("") Then
                         Dim xmlread As XmlReader = xmlString.CreateReader()
                         Dim xmlDoc As New XmlDocument
                         Dim nsmgr As XmlNamespaceManager
                         xmlDoc.Load(xmlread)
-                        _apiClient.AddIncomingData(xmlDoc)
+                        _apiClient.SetBoxedValue(xmlDoc)
                         RF = ""
                         RFD = ""
                         nsmgr = New XmlNamespaceManager(xmlDoc.NameTable)
@@ -113,13 +113,13 @@ Partial Public Class RequestInvoices
                                 cont = cont & "║" & bCount & "║" & probe.ToTextValue(invMARK)
                             End If
                         Next
-                        If cont <> "" Then _apiClient.AddIncomingData(cont)
+                        If cont <> "" Then _apiClient.SetSeparator(cont)
                     Else
                         Dim xmlread As XmlReader = xmlString.CreateReader()
                         Dim xmlDoc As New XmlDocument
                         Dim nsmgr As XmlNamespaceManager
                         xmlDoc.Load(xmlread)
-                        _apiClient.AddIncomingData(xmlDoc)
+                        _apiClient.SetBoxedValue(xmlDoc)
                         nsmgr = New XmlNamespaceManager(xmlDoc.NameTable)
                         nsmgr.AddNamespace("asd", "http://www.aade.gr/myDATA/invoice/v1.0")
                         nsmgr.AddNamespace("", "")
@@ -139,13 +139,13 @@ Partial Public Class RequestInvoices
                         ' The paging keys travel in the RF and RFD slots, so the next call sends
                         ' them under the receiver parameter names. Recursion stops when either key
                         ' is empty or the stored page count equals iPage.
-                        If RF <> "" And RFD <> "" And Not (_apiClient.GetIncomingPages().Count = iPage) Then FetchInvoiceBatch(aade_user_id, subscription_key, issu_afm, RF, RFD, mh, iPage, iTy, mark, datespan, backwards)
+                        If RF <> "" And RFD <> "" And Not (_apiClient.GetRowList().Count = iPage) Then FetchInvoiceBatch(aade_user_id, subscription_key, issu_afm, RF, RFD, mh, iPage, iTy, mark, datespan, backwards)
                         RF = ""
                         RFD = ""
                         request.Abort()
                         ' This runs after any deeper pages have returned, so it is stored after
                         ' their data.
-                        _apiClient.AddIncomingData(StringHolder.Text)
+                        _apiClient.SetSeparator(StringHolder.Text)
                     End If
                 End If
 
@@ -154,21 +154,21 @@ Partial Public Class RequestInvoices
                 ' Status codes are matched as text in the exception message, such as "(401)", and
                 ' the first match wins.
                 If exc.Message.Contains("(400)") Then
-                    If backwards Then _apiClient.AddIncomingData("Erroneous request. 400") Else _apiClient.AddIncomingData("Erroneous request. 400")
+                    If backwards Then _apiClient.SetSeparator("Erroneous request. 400") Else _apiClient.SetSeparator("Erroneous request. 400")
                 ElseIf exc.Message.Contains("(401)") Then
-                    If backwards Then _apiClient.AddIncomingData("Ticket expired. 401") Else _apiClient.AddIncomingData("Ticket expired. 401")
+                    If backwards Then _apiClient.SetSeparator("Ticket expired. 401") Else _apiClient.SetSeparator("Ticket expired. 401")
                 ElseIf exc.Message.Contains("(405)") Then
-                    If backwards Then _apiClient.AddIncomingData("Data occurance exceeded. 405") Else _apiClient.AddIncomingData("Data occurance exceeded. 405")
+                    If backwards Then _apiClient.SetSeparator("Data occurance exceeded. 405") Else _apiClient.SetSeparator("Data occurance exceeded. 405")
                 ElseIf exc.Message.Contains("(500)") Then
-                    If backwards Then _apiClient.AddIncomingData("Critical error on invoice processing. 500") Else _apiClient.AddIncomingData("Critical error on invoice processing. 500")
+                    If backwards Then _apiClient.SetSeparator("Critical error on invoice processing. 500") Else _apiClient.SetSeparator("Critical error on invoice processing. 500")
                 ElseIf exc.Message.Contains("") Then
-                    If backwards Then _apiClient.AddIncomingData("") Else _apiClient.AddIncomingData("")
+                    If backwards Then _apiClient.SetSeparator("") Else _apiClient.SetSeparator("")
                 ElseIf exc.Message.Contains("") Then
-                    If backwards Then _apiClient.AddIncomingData("") Else _apiClient.AddIncomingData("")
+                    If backwards Then _apiClient.SetSeparator("") Else _apiClient.SetSeparator("")
                 Else
                     ' Any other WebException message is stored unchanged. Exceptions of other
                     ' types propagate to the caller.
-                    _apiClient.AddIncomingData(exc.Message)
+                    _apiClient.SetSeparator(exc.Message)
                 End If
 
             End Try

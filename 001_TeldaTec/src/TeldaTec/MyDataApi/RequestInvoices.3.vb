@@ -18,13 +18,13 @@ Partial Public Class RequestInvoices
         dtData = _apiClient.GetResponseTable().Copy()
         dtData.Rows.Clear()
 
-        Dim transactions As ConnectionProbe = _apiClient.GetTransactions()
-        Dim markData As DataQueryService = _apiClient.GetMarkData()
+        Dim transactions As ConnectionProbe = _apiClient.CreateBuilder()
+        Dim markData As DataQueryService = _apiClient.CreateEntry()
         Dim loadedData As Object = _apiClient.ReadMarkData()
         ' loadedData is replaced by the filtered operations only when both bounds equal their
         ' table entries.
-        If _apiClient.GetOperationFrom() = StringTable.GetString(8087) And _apiClient.GetOperationUntil() = StringTable.GetString(8116) Then
-            loadedData = markData.FilterOperations(_apiClient.GetOperationFrom(), _apiClient.GetOperationUntil())
+        If _apiClient.GetCaption() = StringTable.GetString(8087) And _apiClient.GetTitle() = StringTable.GetString(8116) Then
+            loadedData = markData.FilterOperations(_apiClient.GetCaption(), _apiClient.GetTitle())
         End If
 
         Dim codeTable, categoryTable As DataTable
@@ -61,10 +61,10 @@ Partial Public Class RequestInvoices
                 tmp = DataTableHolder.Table
                 dtData.Rows.Clear()
 
-                lastIndex = _apiClient.GetResponseDocuments().Count - EmbeddedResources.ReadInt32(3132)
+                lastIndex = _apiClient.GetRowList().Count - EmbeddedResources.ReadInt32(3132)
                 For docIndex = EmbeddedResources.ReadInt32(3136) To lastIndex
                     xmlDoc = New XmlDocument
-                    xmlDoc = CType(_apiClient.GetResponseDocuments()(docIndex), XmlDocument)
+                    xmlDoc = CType(_apiClient.GetRowList()(docIndex), XmlDocument)
 
                     ' A namespace manager is tied to one document's NameTable, so it is rebuilt
                     ' for every document. The XPath queries below depend on these prefixes.
@@ -178,7 +178,7 @@ Partial Public Class RequestInvoices
                         ' separator, "15", separator.
                         row(StringTable.GetString(10422)) = docIndex & StringTable.GetString(14190) & sequence & StringTable.GetString(14190)
 
-                        Dim ownVat As Object = _apiClient.GetCompanyVatNumber()
+                        Dim ownVat As Object = _apiClient.GetDefaultNote()
                         ' The company's own VAT number decides which side the invoice belongs to.
                         ' The issuer is checked first, then the counterpart, and when neither
                         ' matches a fixed value is used. A missing node compares as Nothing and
@@ -186,7 +186,7 @@ Partial Public Class RequestInvoices
                         If ownVat = invoiceNode.SelectSingleNode(StringTable.GetString(13111), nsManager)?.InnerText.Trim() Then
                             row(StringTable.GetString(10429)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(14193), nsManager)?.InnerText.Trim(), "")
                         Else
-                            Dim ownVatAgain As Object = _apiClient.GetCompanyVatNumber()
+                            Dim ownVatAgain As Object = _apiClient.GetDefaultNote()
                             If ownVatAgain = invoiceNode.SelectSingleNode(StringTable.GetString(14139), nsManager)?.InnerText.Trim() Then
                                 row(StringTable.GetString(10429)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(14228), nsManager)?.InnerText.Trim(), "")
                             Else
@@ -231,7 +231,7 @@ Partial Public Class RequestInvoices
 
                 ' Helper columns are dropped only when both bounds differ from their entries. If
                 ' either one matches, they stay in the returned table.
-                If _apiClient.GetOperationFrom() <> StringTable.GetString(8087) And _apiClient.GetOperationUntil() <> StringTable.GetString(8116) Then
+                If _apiClient.GetCaption() <> StringTable.GetString(8087) And _apiClient.GetTitle() <> StringTable.GetString(8116) Then
                     dtData.Columns.Remove(StringTable.GetString(10422))
                     dtData.Columns.Remove(StringTable.GetString(10319))
                     dtData.Columns.Remove(StringTable.GetString(10292))

@@ -26,9 +26,9 @@ Partial Public Class RequestInvoices
 
         ' All three settings come from the same store and section. A missing entry yields an empty
         ' string.
-        Dim strTargetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim strQuerySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim strFormatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.StorageKey), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim strTargetSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim strQuerySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim strFormatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
         _apiClient.SetTarget(connector.FormatHeader(EmbeddedResources.ReadInt32(5740), strTargetSetting))
         _apiClient.SetQuery(connector.FormatHeader(EmbeddedResources.ReadInt32(5744), strQuerySetting))

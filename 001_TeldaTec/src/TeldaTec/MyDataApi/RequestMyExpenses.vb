@@ -47,9 +47,9 @@ Public Class RequestMyExpenses
         RequestContext.SetSource(Key)
         RequestContext.SetSeparator(StringHolder.Text)
         ' A missing setting reads as "" and is passed through Transform like any other value.
-        Dim targetSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim querySetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim formatSetting As String = CStr(ApplicationSettings.Default.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim targetSetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim querySetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim formatSetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
         RequestContext.SetTarget(sU.Transform(EmbeddedResources.ReadInt32(1284), targetSetting))
         RequestContext.SetQuery(sU.Transform(EmbeddedResources.ReadInt32(1288), querySetting))
         RequestContext.SetFormat(sU.Transform(EmbeddedResources.ReadInt32(1292), formatSetting))

@@ -14,18 +14,18 @@ Namespace TeldaTec.MyDataApi
 
         Private Sub RequestVatInfo(AfmCalledBy As String, AfmCalledFor As String, TargetCountry As String, TargetSeries As String, ExceptionIfNotRegisteredForOneOfTheTypes As Boolean, ExceptionIfEmptyResponse As Boolean, Iteration As Integer, Optional ErrorMessageIfAuthenticationFails As String = "", Optional ByVal ExtraParameters As String() = Nothing, Optional NoExceptions As Boolean = False)
 
-            Dim DataQuery As DataQueryService = _client.GetDataQueryService()
-            Dim CallState As Object = _client.GetCall()
+            Dim DataQuery As DataQueryService = _client.CreateEntry()
+            Dim CallState As Object = _client.GetPathValue()
 
             If CallState = "" Then
-                _client.Done("Could not get certificates")
+                _client.SetSeparator("Could not get certificates")
             Else
 
                 If DataQueryService.CategoryCode.StartsWith("") Then
-                    _client.Done(DataQueryService.CategoryCode)
+                    _client.SetSeparator(DataQueryService.CategoryCode)
                 Else
                     ' Iteration is clamped into 0..3, so -2 becomes 0 and 7 becomes 3. Paging
-                    ' stops once _client.Results.Count equals this value.
+                    ' stops once _client.GetRowList().Count equals this value.
                     If Iteration < 0 Then
                         Iteration = 0
                     ElseIf Iteration > 3 Then
@@ -72,7 +72,7 @@ Namespace TeldaTec.MyDataApi
                         Parameters.Add("pvBrCode", TargetSeries)
                     End If
 
-                    Dim Probe As ConnectionProbe = _client.GetConnectionProbe()
+                    Dim Probe As ConnectionProbe = _client.CreateBuilder()
 
                     Dim UrlVatRequest As String = ""
                     If ExceptionIfEmptyResponse Then
@@ -95,23 +95,23 @@ Namespace TeldaTec.MyDataApi
 
                         Dim reader As StreamReader = New StreamReader(ResponseVatRequest.GetResponseStream())
 
-                        _client.XmlResponseString = reader.ReadToEnd()
+                        _client.SetCaption(reader.ReadToEnd())
 
                         ' When the body is empty, nothing is reported to _client.
-                        If (_client.XmlResponseString <> "") Then
+                        If (_client.GetDefaultValue() <> "") Then
 
-                            Dim respReq = XDocument.Parse(CStr(_client.XmlResponseString))
+                            Dim respReq = XDocument.Parse(CStr(_client.GetDefaultValue()))
 
                             ' A "not found" reply still carries per-taxpayer entries. These are
                             ' joined as "code,middleName" pairs separated by "|", for example
                             ' "0,Name|12,Other".
-                            If _client.XmlResponseString.ToString().Contains("Not found data for this request") Then
+                            If _client.GetDefaultValue().ToString().Contains("Not found data for this request") Then
 
                                 Dim readerV = respReq.CreateReader()
                                 Dim xmlDocV As New XmlDocument()
 
                                 xmlDocV.Load(readerV)
-                                _client.XmlResponseDocument = xmlDocV
+                                _client.SetBoxedValue(xmlDocV)
 
                                 TargetCountry = ""
                                 TargetSeries = ""
@@ -140,7 +140,7 @@ Namespace TeldaTec.MyDataApi
 
                                 ' With no vatInfoType entries, Done is not called on this path.
                                 If catr <> "" Then
-                                    _client.Done(catr)
+                                    _client.SetSeparator(catr)
                                 End If
                             Else
 
@@ -148,7 +148,7 @@ Namespace TeldaTec.MyDataApi
                                 Dim xmlDocPage As New XmlDocument()
 
                                 xmlDocPage.Load(readerPage)
-                                _client.XmlResponseDocument = xmlDocPage
+                                _client.SetBoxedValue(xmlDocPage)
 
                                 Dim nsmanagerPage As New XmlNamespaceManager(xmlDocPage.NameTable)
                                 nsmanagerPage.AddNamespace("rep", "http://www.osfi.gr/schema/reports/simple")
@@ -174,7 +174,7 @@ Namespace TeldaTec.MyDataApi
 
                                 ' Another page is requested only when both keys are present and
                                 ' the result count has not yet reached Iteration.
-                                If TargetCountry <> "" And TargetSeries <> "" And _client.Results.Count <> Iteration Then
+                                If TargetCountry <> "" And TargetSeries <> "" And _client.GetRowList().Count <> Iteration Then
                                     RequestVatInfo(AfmCalledBy, AfmCalledFor, TargetCountry, TargetSeries, ExceptionIfEmptyResponse, ExceptionIfNotRegisteredForOneOfTheTypes, Iteration, ErrorMessageIfAuthenticationFails, ExtraParameters, NoExceptions)
                                 End If
 
@@ -183,7 +183,7 @@ Namespace TeldaTec.MyDataApi
                                 TargetCountry = ""
                                 TargetSeries = ""
                                 WebRequestVat.Abort()
-                                _client.Done(StringHolder.Text)
+                                _client.SetSeparator(StringHolder.Text)
                             End If
 
                         End If
@@ -194,49 +194,49 @@ Namespace TeldaTec.MyDataApi
                         ' will not match and falls through to the final branch.
                         If exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         ElseIf exWebException.Message.Contains("The remote server returned an error: (404) Not Found.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         ElseIf exWebException.Message.Contains("The remote server returned an error: (406) Not acceptable.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         ElseIf exWebException.Message.Contains("The remote server returned an error: (500) Internal Server Error.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         ElseIf exWebException.Message.Contains("The remote server returned an error: (501) Not Implemented.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         ElseIf exWebException.Message.Contains("The remote server returned an error: (502) Bad Gatway.") Then
                             If NoExceptions Then
-                                _client.Done("")
+                                _client.SetSeparator("")
                             Else
-                                _client.Done("")
+                                _client.SetSeparator("")
                             End If
 
                         Else
                             ' Any other web error passes its message text through unchanged.
-                            _client.Done(exWebException.Message)
+                            _client.SetSeparator(exWebException.Message)
                         End If
 
                     End Try

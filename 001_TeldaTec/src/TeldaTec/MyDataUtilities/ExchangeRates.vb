@@ -29,11 +29,11 @@ Public Class ExchangeRates
         Dim dalnono As DataQueryService = exchangeRate.CreateEntry()
 
         ' A missing setting yields an empty string rather than an exception.
-        Dim ErApiUser As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196211), ""))
-        Dim ErApiKey As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-        Dim ErApiKey2 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8060), ""))
-        Dim ErApiKey3 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8069), ""))
-        Dim ErApiKey4 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Instance), StringTable.GetString(7959), StringTable.GetString(8078), ""))
+        Dim ErApiUser As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
+        Dim ErApiKey As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
+        Dim ErApiKey2 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
+        Dim ErApiKey3 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
+        Dim ErApiKey4 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
         exchangeRate.SetDescription(dalnono.Resolve(EmbeddedResources.ReadInt32(29996), ErApiUser))
         exchangeRate.SetSource(dalnono.Resolve(EmbeddedResources.ReadInt32(30000), ErApiKey))

@@ -9,13 +9,13 @@ Partial Public Class ProvCyvetor
     ''' to BuildCardPayment.
     ''' </summary>
     Private Function BuildInvoicePayload(myData As MyDataApi.SendInvoices.invoice, CyvetorRow As MyDataApi.SendInvoices.cyvetorData, appInfo As appInfo, Optional ByVal paymentCount As Int32 = 3) As String
-        Dim data = New MyDataUtilities.myDATATools(_apiClient.GetPrimaryValue(), _apiClient.GetSecondaryValue())
+        Dim data = New MyDataUtilities.myDATATools(_apiClient.GetCaption(), _apiClient.GetTitle())
         Dim queryService As New DataQueryService
         ' Two requests are built: P1 from the invoice as given and P2 from the merged lines. Only
         ' the signature uses P2; every other section reads P1.
         Dim src As MyDataApi.SendInvoices.invoice = MergeInvoiceLines(myData)
-        Dim P1 As String = BuildInvoiceRequest(myData, _apiClient.GetPrimaryValue().ToString, _apiClient.GetSecondaryValue().ToString)
-        Dim P2 As String = BuildInvoiceRequest(src, _apiClient.GetPrimaryValue().ToString, _apiClient.GetSecondaryValue().ToString)
+        Dim P1 As String = BuildInvoiceRequest(myData, _apiClient.GetCaption().ToString, _apiClient.GetTitle().ToString)
+        Dim P2 As String = BuildInvoiceRequest(src, _apiClient.GetCaption().ToString, _apiClient.GetTitle().ToString)
         ' One counter serves both retry loops and is not reset between them, so attempts made in
         ' the first loop count toward the second loop's limit.
         Dim i As Int32 = EmbeddedResources.ReadInt32(207636)
