@@ -4,8 +4,6 @@ Imports System.Xml.XPath
 
 Namespace TeldaTec.MyDataApi
 Partial Public Class RequestVatInfo
-    <DebuggerBrowsable(DebuggerBrowsableState.RootHidden)>
-    Private _client As Singletons.ReportGateway
     Private Function ReadVatPair() As String()
 
         Dim CoName As String = ""

@@ -15,8 +15,6 @@ Namespace TeldaTec.MyDataUtilities
 
 Partial Public Class myDATATools
 
-    <System.Diagnostics.DebuggerBrowsable(System.Diagnostics.DebuggerBrowsableState.RootHidden)>
-    Private _session As Singletons.LicenseState
 
     ''' <summary>
     ''' Get Dictionary with key: cpv_code & value: cpv DESCRIPTION based on language
