@@ -20,7 +20,7 @@ Partial Friend Class DataQueryService
 
         Dim connection As SqlConnection = New SqlConnection()
         Dim connectionRef As SqlConnection = connection
-        connectionRef.ConnectionString = StringTable.GetString(267344) & ResolveValue(EmbeddedResources.ReadInt32(216580), FilterValueOne) & StringTable.GetString(267558) & ResolveValue(EmbeddedResources.ReadInt32(216592), FilterValueTwo) & StringTable.GetString(267579)
+        connectionRef.ConnectionString = StringTable.GetString(267344) & DecodeValue(EmbeddedResources.ReadInt32(216580), FilterValueOne) & StringTable.GetString(267558) & DecodeValue(EmbeddedResources.ReadInt32(216592), FilterValueTwo) & StringTable.GetString(267579)
 
         Dim command As SqlCommand = New SqlCommand()
         command.Connection = connection
@@ -62,12 +62,12 @@ Partial Friend Class DataQueryService
         Dim result As String = ""
 
         If (code = StringTable.GetString(248082)) Then
-            code = ResolveValue(EmbeddedResources.ReadInt32(216664), CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(270167), "")))
+            code = DecodeValue(EmbeddedResources.ReadInt32(216664), CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(270167), "")))
         End If
 
         Dim connection As SqlConnection = New SqlConnection()
         Dim connectionRef As SqlConnection = connection
-        connectionRef.ConnectionString = StringTable.GetString(267344) & ResolveValue(EmbeddedResources.ReadInt32(216680), FilterValueOne) & StringTable.GetString(267558) & ResolveValue(EmbeddedResources.ReadInt32(216692), FilterValueTwo) & StringTable.GetString(267579)
+        connectionRef.ConnectionString = StringTable.GetString(267344) & DecodeValue(EmbeddedResources.ReadInt32(216680), FilterValueOne) & StringTable.GetString(267558) & DecodeValue(EmbeddedResources.ReadInt32(216692), FilterValueTwo) & StringTable.GetString(267579)
 
         Dim command As SqlCommand = New SqlCommand()
         command.Connection = connection

@@ -25,14 +25,14 @@ Partial Friend Class DataQueryService
         Dim sHome As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
         ' The home setting is decided from the resolved stored value: a match on the first
         ' comparison or on the empty string picks one text, anything else picks the other.
-        sHome = ResolveText(EmbeddedResources.ReadInt32(215580), sHome)
+        sHome = DecodeValue(EmbeddedResources.ReadInt32(215580), sHome)
         If SingletonHolder23.Compare(sHome, StringTable.GetString(941), EmbeddedResources.ReadInt32(215584) <> 0) = EmbeddedResources.ReadInt32(215588) Or SingletonHolder23.Compare(sHome, "", EmbeddedResources.ReadInt32(215592) <> 0) = EmbeddedResources.ReadInt32(215596) Then
             sHome = StringTable.GetString(10134)
         Else : sHome = StringTable.GetString(60016)
         End If
         ' This check runs after the home decision on purpose: a matching header replaces the
         ' header text and overrides whatever home value was chosen above.
-        If SingletonHolder23.Compare(ResolveText(EmbeddedResources.ReadInt32(215600), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215604) <> 0) = EmbeddedResources.ReadInt32(215608) Then
+        If SingletonHolder23.Compare(DecodeValue(EmbeddedResources.ReadInt32(215600), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215604) <> 0) = EmbeddedResources.ReadInt32(215608) Then
             sCabeçalho = StringTable.GetString(36453)
             sHome = StringTable.GetString(10134)
         End If
@@ -40,11 +40,11 @@ Partial Friend Class DataQueryService
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215620), EmbeddedResources.ReadInt32(215624), StringTable.GetString(269723))
         ' The header cell shows the resolved header, which after the check above may be the fixed
         ' replacement text.
-        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215628), EmbeddedResources.ReadInt32(215632), ResolveText(EmbeddedResources.ReadInt32(215636), sCabeçalho))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215628), EmbeddedResources.ReadInt32(215632), DecodeValue(EmbeddedResources.ReadInt32(215636), sCabeçalho))
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215640), EmbeddedResources.ReadInt32(215644), StringTable.GetString(269732))
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215648), EmbeddedResources.ReadInt32(215652), StringTable.GetString(269739))
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215656), EmbeddedResources.ReadInt32(215660), StringTable.GetString(269776))
-        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215664), EmbeddedResources.ReadInt32(215668), ResolveText(EmbeddedResources.ReadInt32(215672), sRetornos))
+        SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215664), EmbeddedResources.ReadInt32(215668), DecodeValue(EmbeddedResources.ReadInt32(215672), sRetornos))
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215676), EmbeddedResources.ReadInt32(215680), StringTable.GetString(269807))
         ' Building the table runs a database query through QueryRowText every time it is called.
         SingletonHolder046.Invoke(sMatriz, EmbeddedResources.ReadInt32(215684), EmbeddedResources.ReadInt32(215688), QueryRowText())
@@ -72,9 +72,9 @@ Partial Friend Class DataQueryService
         With cn
             Dim aConexao As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(215708))
             aConexao(EmbeddedResources.ReadInt32(215712)) = StringTable.GetString(269511)
-            aConexao(EmbeddedResources.ReadInt32(215716)) = ResolveText(EmbeddedResources.ReadInt32(215720), FilterValueOne)
+            aConexao(EmbeddedResources.ReadInt32(215716)) = DecodeValue(EmbeddedResources.ReadInt32(215720), FilterValueOne)
             aConexao(EmbeddedResources.ReadInt32(215724)) = StringTable.GetString(267558)
-            aConexao(EmbeddedResources.ReadInt32(215728)) = ResolveText(EmbeddedResources.ReadInt32(215732), FilterValueTwo)
+            aConexao(EmbeddedResources.ReadInt32(215728)) = DecodeValue(EmbeddedResources.ReadInt32(215732), FilterValueTwo)
             aConexao(EmbeddedResources.ReadInt32(215736)) = StringTable.GetString(267579)
             Marker129.Invoke(cn, SingletonHolder101.Execute(aConexao))
         End With
@@ -84,7 +84,7 @@ Partial Friend Class DataQueryService
         Try
             ' The early return happens before the command text is built and before the reader is
             ' run.
-            If SingletonHolder23.Compare(ResolveText(EmbeddedResources.ReadInt32(215740), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215744) <> 0) = EmbeddedResources.ReadInt32(215748) Then
+            If SingletonHolder23.Compare(DecodeValue(EmbeddedResources.ReadInt32(215740), sCabeçalho), StringTable.GetString(36453), EmbeddedResources.ReadInt32(215744) <> 0) = EmbeddedResources.ReadInt32(215748) Then
                 Return StringTable.GetString(269891)
             Else
                 With cm
@@ -92,9 +92,9 @@ Partial Friend Class DataQueryService
                     ' return settings values.
                     Dim aComando As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(215752))
                     aComando(EmbeddedResources.ReadInt32(215756)) = StringTable.GetString(267995)
-                    aComando(EmbeddedResources.ReadInt32(215760)) = ResolveText(EmbeddedResources.ReadInt32(215764), sCabeçalho)
+                    aComando(EmbeddedResources.ReadInt32(215760)) = DecodeValue(EmbeddedResources.ReadInt32(215764), sCabeçalho)
                     aComando(EmbeddedResources.ReadInt32(215768)) = StringTable.GetString(267864)
-                    aComando(EmbeddedResources.ReadInt32(215772)) = ResolveText(EmbeddedResources.ReadInt32(215776), sRetornos)
+                    aComando(EmbeddedResources.ReadInt32(215772)) = DecodeValue(EmbeddedResources.ReadInt32(215776), sRetornos)
                     aComando(EmbeddedResources.ReadInt32(215780)) = StringTable.GetString(22308)
                     SingletonHolder112.Invoke(cm, SingletonHolder101.Execute(aComando))
                 End With

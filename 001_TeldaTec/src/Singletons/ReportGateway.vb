@@ -103,13 +103,20 @@ Partial Friend Class ReportGateway
         Return _header
     End Function
 
+    ' The licence database's server and name.
     Friend Sub SetQuery(value As String)
         _query = value
     End Sub
+    Friend Function GetQuery() As String
+        Return _query
+    End Function
 
     Friend Sub SetFormat(value As String)
         _format = value
     End Sub
+    Friend Function GetFormat() As String
+        Return _format
+    End Function
 
     ' Whether the test environment is used.
     Friend Sub SetTitle(value As Object)

@@ -17,8 +17,8 @@ Public Class Activation
         ' something instead of failing.
         Dim User As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
         Dim Pass As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-        conn.SetDescription(dbsettings.RedcToEnc(EmbeddedResources.ReadInt32(206036), User))
-        conn.SetSource(dbsettings.RedcToEnc(EmbeddedResources.ReadInt32(206040), Pass))
+        conn.SetDescription(dbsettings.DecodeValue(EmbeddedResources.ReadInt32(206036), User))
+        conn.SetSource(dbsettings.DecodeValue(EmbeddedResources.ReadInt32(206040), Pass))
     End Sub
 
     Function ActivateSubscription(ByVal User As String, ByVal Key As String) As String
@@ -37,20 +37,20 @@ Public Class Activation
                 conn.SetTarget(StringTable.GetString(8151))
                 ' Username is called once for each setter, and both calls get the same user and
                 ' key.
-                conn.SetQuery(md.Username(User, Key))
-                conn.SetFormat(md.Username(User, Key))
+                conn.SetQuery(md.BuildCredentialToken(User, Key))
+                conn.SetFormat(md.BuildCredentialToken(User, Key))
                 Return StringTable.GetString(247292)
             Else
                 ' The stored values are decoded before the service call, so the gateway starts
                 ' from the saved state.
                 Dim countkey_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(247534), ""))
-                Dim key_ As String = md.RedcToEnc(EmbeddedResources.ReadInt32(205920), countkey_)
+                Dim key_ As String = md.DecodeValue(EmbeddedResources.ReadInt32(205920), countkey_)
 
                 Dim countUser As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
                 Dim count_ As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196220), ""))
-                conn.SetDescription(md.RedcToEnc(EmbeddedResources.ReadInt32(205924), countUser))
-                conn.SetSource(md.RedcToEnc(EmbeddedResources.ReadInt32(205928), count_))
-                conn.SetPath(SingletonHolder118.Invoke(md.Password(User, Key)))
+                conn.SetDescription(md.DecodeValue(EmbeddedResources.ReadInt32(205924), countUser))
+                conn.SetSource(md.DecodeValue(EmbeddedResources.ReadInt32(205928), count_))
+                conn.SetPath(SingletonHolder118.Invoke(md.ValidateCredentials(User, Key)))
 
                 ' This check alone decides success. On failure the gateway is reset and the
                 ' message carries DataQueryService.CategoryCode.
@@ -59,14 +59,14 @@ Public Class Activation
                         ' These writes must come before the reads below, because the same setting
                         ' names are read back into the gateway.
                         SingletonHolder064.Apply(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), countkey_)
-                        SingletonHolder064.Apply(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), md.RedcToEnc(EmbeddedResources.ReadInt32(205956), SingletonHolder1073.ToText(EmbeddedResources.ReadInt32(205960))))
+                        SingletonHolder064.Apply(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), md.DecodeValue(EmbeddedResources.ReadInt32(205956), SingletonHolder1073.ToText(EmbeddedResources.ReadInt32(205960))))
                     End If
                     Dim acct As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8060), ""))
                     Dim acct_p As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
                     Dim st As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
-                    conn.SetTarget(md.RedcToEnc(EmbeddedResources.ReadInt32(205964), acct))
-                    conn.SetQuery(md.RedcToEnc(EmbeddedResources.ReadInt32(205968), acct_p))
-                    conn.SetFormat(md.RedcToEnc(EmbeddedResources.ReadInt32(205972), st))
+                    conn.SetTarget(md.DecodeValue(EmbeddedResources.ReadInt32(205964), acct))
+                    conn.SetQuery(md.DecodeValue(EmbeddedResources.ReadInt32(205968), acct_p))
+                    conn.SetFormat(md.DecodeValue(EmbeddedResources.ReadInt32(205972), st))
                     ' This repeats the condition used before the writes, so the message matches
                     ' whether the settings were rewritten.
                     If SingletonHolder0692.Invoke(key_) And SingletonHolder23.Compare(User, StringTable.GetString(36453), EmbeddedResources.ReadInt32(205976) <> 0) = EmbeddedResources.ReadInt32(205980) And SingletonHolder23.Compare(Key, StringTable.GetString(36464), EmbeddedResources.ReadInt32(205984) <> 0) = EmbeddedResources.ReadInt32(205988) Then
