@@ -51,6 +51,7 @@ Namespace Singletons
             filename = filename & StringTable.GetString(216855)
             If If(Directory.Exists(filename), 1, 0) = EmbeddedResources.ReadInt32(198488) Then
                 Dim Di As DirectoryInfo = New DirectoryInfo(filename)
+                Di.Create()
             End If
 
             If File.Exists(filename & StringTable.GetString(218123) & localFileName) Then

@@ -59,7 +59,7 @@ Partial Friend Class ConnectionProbe
             text = SingletonHolder0703.Invoke(text, StringTable.GetString(8184), StringTable.GetString(183368), EmbeddedResources.ReadInt32(198804), EmbeddedResources.ReadInt32(198808), CType(EmbeddedResources.ReadInt32(198812), CompareMethod))
             text = SingletonHolder0703.Invoke(text, StringTable.GetString(8187), StringTable.GetString(183391), EmbeddedResources.ReadInt32(198816), EmbeddedResources.ReadInt32(198820), CType(EmbeddedResources.ReadInt32(198824), CompareMethod))
         End If
-        Return ""
+        Return text
     End Function
 
     <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)> _
