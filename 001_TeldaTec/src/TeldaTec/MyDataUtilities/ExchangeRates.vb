@@ -35,11 +35,11 @@ Public Class ExchangeRates
         Dim ErApiKey3 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
         Dim ErApiKey4 As String = CStr(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
-        exchangeRate.SetDescription(dalnono.Resolve(EmbeddedResources.ReadInt32(29996), ErApiUser))
-        exchangeRate.SetSource(dalnono.Resolve(EmbeddedResources.ReadInt32(30000), ErApiKey))
-        exchangeRate.SetTarget(dalnono.Resolve(EmbeddedResources.ReadInt32(30004), ErApiKey2))
-        exchangeRate.SetQuery(dalnono.Resolve(EmbeddedResources.ReadInt32(30008), ErApiKey3))
-        exchangeRate.SetFormat(dalnono.Resolve(EmbeddedResources.ReadInt32(30012), ErApiKey4))
+        exchangeRate.SetDescription(dalnono.DecodeValue(EmbeddedResources.ReadInt32(29996), ErApiUser))
+        exchangeRate.SetSource(dalnono.DecodeValue(EmbeddedResources.ReadInt32(30000), ErApiKey))
+        exchangeRate.SetTarget(dalnono.DecodeValue(EmbeddedResources.ReadInt32(30004), ErApiKey2))
+        exchangeRate.SetQuery(dalnono.DecodeValue(EmbeddedResources.ReadInt32(30008), ErApiKey3))
+        exchangeRate.SetFormat(dalnono.DecodeValue(EmbeddedResources.ReadInt32(30012), ErApiKey4))
 
         exchangeRate.SetCount(method)
 
@@ -58,8 +58,8 @@ Public Class ExchangeRates
             exchangeRate.SetDescription(DalnonoUser)
             exchangeRate.SetSource(DalnonoKey)
             exchangeRate.SetTarget(StringTable.GetString(8151))
-            exchangeRate.SetQuery(dalnono.BuildConnection(DalnonoUser, DalnonoKey))
-            exchangeRate.SetFormat(dalnono.BuildConnection(DalnonoUser, DalnonoKey))
+            exchangeRate.SetQuery(dalnono.BuildCredentialToken(DalnonoUser, DalnonoKey))
+            exchangeRate.SetFormat(dalnono.BuildCredentialToken(DalnonoUser, DalnonoKey))
         End If
 
     End Sub
@@ -80,7 +80,7 @@ Public Class ExchangeRates
 
         ' The pair is stored before the date checks, so it is set even when those checks return
         ' early.
-        Currencies.SetPair(exchangeRate.GetCaption(), exchangeRate.GetTitle())
+        Currencies.Verify(exchangeRate.GetCaption(), exchangeRate.GetTitle())
 
         Dim rateDate, today, tempDate As Date
         ' With no value present, one is derived from the current UTC date so the CDate below has
@@ -137,20 +137,20 @@ Public Class ExchangeRates
             ' The status value picks the URL shape. An unmatched value returns before any network
             ' call.
             If exchangeRate.GetStatusValue() = EmbeddedResources.ReadInt32(29712) Then
-                request = WebRequest.Create(StringTable.GetString(196776) & Currencies.Resolve(EmbeddedResources.ReadInt32(29720), service) & StringTable.GetString(196847))
+                request = WebRequest.Create(StringTable.GetString(196776) & Currencies.DecodeValue(EmbeddedResources.ReadInt32(29720), service) & StringTable.GetString(196847))
             ElseIf exchangeRate.GetStatusValue() = EmbeddedResources.ReadInt32(29724) Then
                 ' CallByName reads these members late-bound, so a missing member throws and the
                 ' outer Catch returns its message.
-                Dim url As Object = StringTable.GetString(196776) & Currencies.Resolve(EmbeddedResources.ReadInt32(29740), service) & StringTable.GetString(196873) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196892), CallType.Get).ToString() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196901), CallType.Get).ToString() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196912), CallType.Get).ToString() & filter
+                Dim url As Object = StringTable.GetString(196776) & Currencies.DecodeValue(EmbeddedResources.ReadInt32(29740), service) & StringTable.GetString(196873) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196892), CallType.Get).ToString() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196901), CallType.Get).ToString() & StringTable.GetString(36450) & CallByName(exchangeRate.GetPropertiesValue(), StringTable.GetString(196912), CallType.Get).ToString() & filter
                 request = CType(NewLateBinding.LateGet(Nothing, GetType(WebRequest), StringTable.GetString(196860), New Object() {url}, Nothing, Nothing, Nothing), WebRequest)
             ElseIf exchangeRate.GetStatusValue() = EmbeddedResources.ReadInt32(29756) Then
-                Dim url As Object = StringTable.GetString(196776) & Currencies.Resolve(EmbeddedResources.ReadInt32(29772), service) & StringTable.GetString(196919) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & exchangeRate.GetLocationValue()
+                Dim url As Object = StringTable.GetString(196776) & Currencies.DecodeValue(EmbeddedResources.ReadInt32(29772), service) & StringTable.GetString(196919) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & exchangeRate.GetLocationValue()
                 request = CType(NewLateBinding.LateGet(Nothing, GetType(WebRequest), StringTable.GetString(196860), New Object() {url}, Nothing, Nothing, Nothing), WebRequest)
             ElseIf exchangeRate.GetStatusValue() = EmbeddedResources.ReadInt32(29776) Then
-                Dim url As Object = StringTable.GetString(196776) & Currencies.Resolve(EmbeddedResources.ReadInt32(29792), service) & StringTable.GetString(196940) & exchangeRate.GetTypeValue()
+                Dim url As Object = StringTable.GetString(196776) & Currencies.DecodeValue(EmbeddedResources.ReadInt32(29792), service) & StringTable.GetString(196940) & exchangeRate.GetTypeValue()
                 request = CType(NewLateBinding.LateGet(Nothing, GetType(WebRequest), StringTable.GetString(196860), New Object() {url}, Nothing, Nothing, Nothing), WebRequest)
             ElseIf exchangeRate.GetStatusValue() = EmbeddedResources.ReadInt32(29796) Then
-                Dim url As Object = StringTable.GetString(196776) & Currencies.Resolve(EmbeddedResources.ReadInt32(29812), service) & StringTable.GetString(196957) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & exchangeRate.GetLocationValue() & filter
+                Dim url As Object = StringTable.GetString(196776) & Currencies.DecodeValue(EmbeddedResources.ReadInt32(29812), service) & StringTable.GetString(196957) & exchangeRate.GetTypeValue() & StringTable.GetString(36450) & exchangeRate.GetLocationValue() & filter
                 request = CType(NewLateBinding.LateGet(Nothing, GetType(WebRequest), StringTable.GetString(196860), New Object() {url}, Nothing, Nothing, Nothing), WebRequest)
             Else
                 Return StringTable.GetString(196970)

@@ -57,7 +57,7 @@ Namespace TeldaTec.MyDataUtilities
 
             ' The access key has to be set before the test override below, because that override
             ' replaces target, query and format but not the path.
-            client.SetPath(Trim(queryService.ComposeAccessKey(DalnonoUser, DalnonoKey)))
+            client.SetPath(Trim(queryService.ValidateCredentials(DalnonoUser, DalnonoKey)))
             client.SetDescription(DalnonoUser)
             client.SetSource(DalnonoKey)
 
@@ -67,8 +67,8 @@ Namespace TeldaTec.MyDataUtilities
                 client.SetDescription(DalnonoUser)
                 client.SetSource(DalnonoKey)
                 client.SetTarget(StringTable.GetString(8151))
-                client.SetQuery(queryService.GetTestValue(DalnonoUser, DalnonoKey))
-                client.SetFormat(queryService.GetTestValue(DalnonoUser, DalnonoKey))
+                client.SetQuery(queryService.BuildCredentialToken(DalnonoUser, DalnonoKey))
+                client.SetFormat(queryService.BuildCredentialToken(DalnonoUser, DalnonoKey))
             End If
 
             Dim serviceKey As String
@@ -84,8 +84,8 @@ Namespace TeldaTec.MyDataUtilities
                 ' A missing setting reads as an empty string. It is then trimmed and passed
                 ' through ApplyMode before the test override can replace it.
                 serviceKey = Trim(ApplicationSettings.Current.Open().ReadValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
-                serviceKey = queryService.ApplyMode(EmbeddedResources.ReadInt32(23616), serviceKey)
-                If DalnonoUser = StringTable.GetString(8087) And DalnonoKey = StringTable.GetString(8116) Then serviceKey = queryService.GetTestValue(DalnonoUser, DalnonoKey)
+                serviceKey = queryService.DecodeValue(EmbeddedResources.ReadInt32(23616), serviceKey)
+                If DalnonoUser = StringTable.GetString(8087) And DalnonoKey = StringTable.GetString(8116) Then serviceKey = queryService.BuildCredentialToken(DalnonoUser, DalnonoKey)
                 ' When the service key equals this fixed value, the method returns one message
                 ' line and no lookup is made.
                 If serviceKey = StringTable.GetString(941) Then

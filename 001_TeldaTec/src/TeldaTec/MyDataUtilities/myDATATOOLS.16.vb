@@ -32,7 +32,7 @@ Partial Public Class myDATATools
             Return E3TypeList
         End If
         'start check if in specific dates tje doc is within the allowed range and skip eventing
-        Dim check As Boolean = coy.EnableByExeptionDate(_session.GetCaption(), _session.GetTitle())
+        Dim check As Boolean = coy.Verify(_session.GetCaption(), _session.GetTitle())
         If _session.GetHeaderValue() = "" Then
             _session.SetTarget(CStr(Date.Now.AddDays(1)))
         End If
@@ -72,16 +72,16 @@ Partial Public Class myDATATools
                 Else
                     ' Outside code "True" with category 158, this mode's key omits Type, so
                     ' combinations differing only in Type share one entry.
-                    If checker.ContainsKey(combs(i).Code & "|" & combs(i).Category) = False Then checker.Add(combs(i).Code & "|" & combs(i).Category, True)
+                    If checker.ContainsKey(combs(i).Code & "|" & combs(i).Category) = False Then checker.Add(combs(i).Code & "|" & combs(i).Category, False)
                 End If
             Else
                 If checker.ContainsKey(combs(i).Type & "|" & combs(i).Code & "|" & combs(i).Category) = False Then
-                    checker.Add(combs(i).Type & "|" & combs(i).Code & "|" & combs(i).Category, True)
+                    checker.Add(combs(i).Type & "|" & combs(i).Code & "|" & combs(i).Category, False)
                 End If
             End If
             For j As Integer = 0 To xlist.Count - 1
                 If combs(i).Code = "True" And combs(i).Category.Equals("158") Then
-                    checker(combs(i).Code & "|" & combs(i).Category) = True
+                    checker(combs(i).Type & "|" & combs(i).Code & "|" & combs(i).Category) = True
                 ElseIf OnlyE3Category Then
                     If Replace(Replace(CStr(xlist(j + 1)), "[", ""), "]", "") = combs(i).Code And Replace(Replace(CStr(xlist(j + 2)), "[", ""), "]", "") = combs(i).Category Then
                         checker(combs(i).Code & "|" & combs(i).Category) = True

@@ -93,7 +93,7 @@ Partial Public Class myDATATools
         Dim DateAfterOrEqualToqUIQPayRegistrationDate As Boolean = (Now) >= allworksNeedQuiqPaySuccess
         ' When PRODUCTION_KEY is "0", the registration date is ignored, and an invalid UB ID alone
         ' leads to type "16".
-        If GET_GENERIC_SETTINGS_VALUE(PRODUCTION_KEY) = "0" Then
+        If DB_Handler.GET_GENERIC_SETTINGS_VALUE(PRODUCTION_KEY) = "0" Then
             DateAfterOrEqualToqUIQPayRegistrationDate = True
         End If
         If Not (uBDataValid) AndAlso DateAfterOrEqualToqUIQPayRegistrationDate Then

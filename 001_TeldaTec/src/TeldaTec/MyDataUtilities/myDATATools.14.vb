@@ -31,7 +31,7 @@ Partial Public Class myDATATools
             myREturn.AddMulti("5.1", DataQueryService.CategoryCode)
             Return myREturn
         Else
-            xRequest.ConditionalSetDateCertainty()
+            xRequest.CheckIfIdentificationIsSet()
 
             Dim ActionAsDocDate As DateTime
             Dim xExpires As DateTime

@@ -14,13 +14,13 @@ Partial Public Class myDATATools
         Dim upr As DataQueryService = _session.CreateEntry()
 
         If getField(_session.GetPathValue()) = classification_type_E3_561_001 Then
-            addFieldValue(specialInvoiceCategory, "003", geInvoicesTranslation(25515))
+            addFieldValue(specialInvoiceCategory, "003", StringTable.GetString(25515))
         ElseIf DataQueryService.ProcessedFlag = True Then
-            addFieldValue(specialInvoiceCategory, "003", geInvoicesTranslation(27126))
+            addFieldValue(specialInvoiceCategory, "003", StringTable.GetString(27126))
         ElseIf Not DataQueryService.CategoryCode = "-1" Then
             addFieldValue(specialInvoiceCategory, "003", DataQueryService.CategoryCode)
         Else
-            upr.loadPreferences()
+            upr.CheckIfIdentificationIsSet()
 
             Dim invoicedate As DateTime
             Dim dataprosel As DateTime
@@ -33,12 +33,12 @@ Partial Public Class myDATATools
 
             If (_session.GetCaption() = "" Or _session.GetTitle() = "") And
                     Not _session.GetHeaderValue() = "" Then
-                addFieldValue(specialInvoiceCategory, "003", geInvoicesTranslation(25515))
+                addFieldValue(specialInvoiceCategory, "003", StringTable.GetString(25515))
             ElseIf (Replace(Format(invoicedate, "yyyy-MM-dd"), "-", "") >
                     Replace(Format(Now, "yyyy-MM-dd"), "-", "")) = True Then
                 ' Invoice dates after today end here. Both dates are formatted as fixed-width
                 ' yyyyMMdd strings, so string order matches date order.
-                addFieldValue(specialInvoiceCategory, "003", geInvoicesTranslation(27126))
+                addFieldValue(specialInvoiceCategory, "003", StringTable.GetString(27126))
             Else
                 ' Replaces the dictionary built so far with the full list for the chosen language.
                 specialInvoiceCategory = modelloadLANG(English)
@@ -66,7 +66,7 @@ Partial Public Class myDATATools
             Return True
         End If
 
-        upr.loadPreferences(_session.GetCaption(), _session.GetTitle())
+        upr.Verify(_session.GetCaption(), _session.GetTitle())
 
         ' An empty header date is replaced with the server form of today before it is converted.
         If _session.GetHeaderValue() = "" Then

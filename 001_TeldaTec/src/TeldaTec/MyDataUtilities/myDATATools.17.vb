@@ -30,7 +30,7 @@ Partial Public Class myDATATools
             Data.Add("B2B", DataQueryService.CategoryCode)
             Return Data
         Else
-            entry.Initialize(_session.GetCaption(), _session.GetTitle())
+            entry.Verify(_session.GetCaption(), _session.GetTitle())
             Dim invDate, today As Date
             Dim headerData, result As Dictionary(Of String, Object)
             Dim firstRun As Boolean

@@ -57,7 +57,7 @@ Namespace TeldaTec.MyDataUtilities
                 buildingFloorCodes.Add(37, My.Resources.MyDataResources.FC4)
                 buildingFloorCodes.Add(38, My.Resources.MyDataResources.FC5)
                 buildingFloorCodes.Add(39, My.Resources.MyDataResources.FC6)
-                buildingFloorCodes.Add(40, My.Resources.MyDataResources.FC7_EN)
+                buildingFloorCodes.Add(40, My.Resources.MyDataResources.FC7)
                 buildingFloorCodes.Add(41, My.Resources.MyDataResources.FC8)
                 buildingFloorCodes.Add(42, My.Resources.MyDataResources.FC9)
                 buildingFloorCodes.Add(43, My.Resources.MyDataResources.FC10)
@@ -117,14 +117,14 @@ Namespace TeldaTec.MyDataUtilities
             ' Added before the codes, under the same duplicate-key rule as the fuel list.
             AddEmptyOption(dclVehicleMovementPurpose)
             If English = True Then
-                dclVehicleMovementPurpose.Add(76, My.Resources.MyDataResources.CST1_EN)
+                dclVehicleMovementPurpose.Add(76, My.Resources.MyDataResources.VMP1_EN)
                 dclVehicleMovementPurpose.Add(77, My.Resources.MyDataResources.VMP2_EN)
                 dclVehicleMovementPurpose.Add(78, My.Resources.MyDataResources.VMP3_EN)
                 dclVehicleMovementPurpose.Add(79, My.Resources.MyDataResources.VMP4_EN)
                 dclVehicleMovementPurpose.Add(80, My.Resources.MyDataResources.VMP5_EN)
 
             Else
-                dclVehicleMovementPurpose.Add(81, My.Resources.MyDataResources.CST1)
+                dclVehicleMovementPurpose.Add(81, My.Resources.MyDataResources.VMP1)
                 dclVehicleMovementPurpose.Add(82, My.Resources.MyDataResources.VMP2)
 
                 dclVehicleMovementPurpose.Add(83, My.Resources.MyDataResources.VMP3)

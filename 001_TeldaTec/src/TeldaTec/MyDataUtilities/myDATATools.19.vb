@@ -11,7 +11,7 @@ Namespace TeldaTec.MyDataUtilities
             ' The default entries go in first. Dictionary.Add throws ArgumentException if any
             ' xmlTags key below repeats one already present, so every key must be distinct from
             ' the defaults and from each other.
-            addDClDefault(dcl)
+            AddEmptyOption(dcl)
             If (English) Then
                 dcl.Add(xmlTags.xmlDatamisoPareshMiafor_descr, "Provision of goods - VAT 13%")
                 dcl.Add(xmlTags.xmlDatamisoPareshTriafor_descr, "Provision of goods - Other reason for no issue of tax document")
@@ -32,7 +32,7 @@ Namespace TeldaTec.MyDataUtilities
 
         Public Function getDclInvoiceKind(Optional English As Boolean = False) As Dictionary(Of Integer, String)
             Dim dcl As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)()
-            addDClDefault(dcl)
+            AddEmptyOption(dcl)
             If (English) Then
                 dcl.Add(xmlTags.xmlTyposParastatikouParastatiko_descr, "Parastatiko")
                 dcl.Add(xmlTags.xmlTyposParastatikouPistotiko_descr, "Pistotiko")
@@ -50,7 +50,7 @@ Namespace TeldaTec.MyDataUtilities
 
         Public Function getDclOffSiteProvidedServiceType(Optional English As Boolean = False) As Dictionary(Of Integer, String)
             Dim dcl As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)()
-            addDClDefault(dcl)
+            AddEmptyOption(dcl)
             If (English) Then
                 dcl.Add(xmlTags.xmlPaspoudosEkkremousPaspudesEkkremaOnLine_descr, "Goods sold via distance selling or electronic means")
                 dcl.Add(xmlTags.xmlPaspoudosEkkremousPaspudosAllo_descr, "Goods sold through other distance trading or electronic means without a physical presence")
@@ -64,7 +64,7 @@ Namespace TeldaTec.MyDataUtilities
 
         Public Function getDclReasonNonIssueType(Optional English As Boolean = False) As Dictionary(Of Integer, String)
             Dim dcl As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)()
-            addDClDefault(dcl)
+            AddEmptyOption(dcl)
             If (English) Then
                 dcl.Add(xmlTags.xmlEidosEkdosisKatharoEsodoPistotiko_descr, "Credit Note")
                 dcl.Add(xmlTags.xmlEidosEkdosisKatharoEsodoPistotikoTokou_descr, "Credit note for interest")

@@ -27,7 +27,7 @@ Partial Public Class myDATATools
         ElseIf DataQueryService.CategoryCode <> CLASSIFY_USERTYPE_MEMBER Then
             c = {DataQueryService.CategoryCode}
         Else
-            objUserClassification.Initialize()
+            objUserClassification.CheckIfIdentificationIsSet()
             Dim lastAccessTime, currentTime As DateTime
             Dim categories As String()
             If _session.GetHeaderValue() = "" Then

@@ -52,7 +52,7 @@ Partial Public Class myDATATools
 
         ' The setup checks above run before this update, so a failed check returns without
         ' updating.
-        saas.UPDATE()
+        saas.CheckIfIdentificationIsSet()
         If _session.GetHeaderValue() = "" Then
             ' CDate below throws on an empty string, so an empty value gets a target of UTC now
             ' plus the configured day count.
@@ -117,7 +117,7 @@ Partial Public Class myDATATools
             Return j
         End If
 
-        saas.UPDATE()
+        saas.CheckIfIdentificationIsSet()
         If _session.GetHeaderValue() = "" Then 'if its the first time it is getting done
             _session.SetTarget(CStr(UTCnow.AddDays(FixDays(Fields.LOAD_SALES_DATA_EVERY_DAYS))))
         End If

@@ -53,7 +53,7 @@ Namespace TeldaTec.MyDataUtilities
                 ' Refresh runs only once the path, ProcessedFlag and CategoryCode guards have all
                 ' passed. Moving it above them would refresh the query service even for calls that
                 ' end up returning an error.
-                queryService.Refresh()
+                queryService.CheckIfIdentificationIsSet()
                 Dim expiryDate, today As Date
                 Dim content As String
                 Dim lines As String()
@@ -67,7 +67,7 @@ Namespace TeldaTec.MyDataUtilities
                 End If
                 expiryDate = SingletonHolder141.Invoke(_session.GetHeaderValue())
                 today = SingletonHolder131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
-                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29112) <> 0) = EmbeddedResources.ReadInt32(29116)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29120) <> 0) = EmbeddedResources.ReadInt32(29124))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29128) <> 0)) Then
+                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29112) <> 0) = EmbeddedResources.ReadInt32(29116)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29120) <> 0) = EmbeddedResources.ReadInt32(29124)), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29128) <> 0))) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142689))
                     Return response
                 ElseIf If(SingletonHolder23.Compare(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29132), EmbeddedResources.ReadInt32(29136), CType(EmbeddedResources.ReadInt32(29140), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29144), EmbeddedResources.ReadInt32(29148), CType(EmbeddedResources.ReadInt32(29152), CompareMethod)), EmbeddedResources.ReadInt32(29156) <> 0) > EmbeddedResources.ReadInt32(29160), 1, 0) = EmbeddedResources.ReadInt32(29164) Then
@@ -132,7 +132,7 @@ Namespace TeldaTec.MyDataUtilities
             Else
                 ' As in getPeppolMeasurmentUnit, Refresh runs only after the first three guards
                 ' have passed.
-                queryService.Refresh()
+                queryService.CheckIfIdentificationIsSet()
                 Dim expiryDate, today As Date
                 Dim content As String
                 Dim lines As String()
@@ -143,7 +143,7 @@ Namespace TeldaTec.MyDataUtilities
                 End If
                 expiryDate = SingletonHolder141.Invoke(_session.GetHeaderValue())
                 today = SingletonHolder131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
-                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29240) <> 0) = EmbeddedResources.ReadInt32(29244)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29248) <> 0) = EmbeddedResources.ReadInt32(29252))), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29256) <> 0)) Then
+                If SingletonHolder0612.Invoke(SingletonHolder086.Invoke((SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(29240) <> 0) = EmbeddedResources.ReadInt32(29244)) Or (SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(29248) <> 0) = EmbeddedResources.ReadInt32(29252)), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(29256) <> 0))) Then
                     SingletonHolder03.Call(response, StringTable.GetString(142662), StringTable.GetString(142689))
                     Return response
                 ElseIf If(SingletonHolder23.Compare(SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(expiryDate, StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29260), EmbeddedResources.ReadInt32(29264), CType(EmbeddedResources.ReadInt32(29268), CompareMethod)), SingletonHolder0703.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(36429)), StringTable.GetString(36450), "", EmbeddedResources.ReadInt32(29272), EmbeddedResources.ReadInt32(29276), CType(EmbeddedResources.ReadInt32(29280), CompareMethod)), EmbeddedResources.ReadInt32(29284) <> 0) > EmbeddedResources.ReadInt32(29288), 1, 0) = EmbeddedResources.ReadInt32(29292) Then

@@ -60,7 +60,7 @@ Partial Public Class myDATATools
     ''' <remarks></remarks>
     Public Function isGov(ByVal greekVatNumber As String) As Boolean
         Dim ret As Boolean = False
-        Dim govList = getGovList()
+        Dim govList = getGovs()
         ' FirstOrDefault yields Nothing when no key matches, so unknown numbers return False.
         Dim govId As String = govList.Keys.FirstOrDefault(Function(k) k = greekVatNumber)
 
@@ -79,7 +79,7 @@ Partial Public Class myDATATools
         ' that key is absent too.
         If String.IsNullOrEmpty(govID) Then govID = "100"
         Dim ret As String = ""
-        Dim govList = getGovList()
+        Dim govList = getGovs()
         Dim govName As String = govList.Keys.FirstOrDefault(Function(k) k = govID)
 
         ' govName holds the matched key, not the name; the name is that key's value. With no match
@@ -88,9 +88,9 @@ Partial Public Class myDATATools
         Return ret
     End Function
 
-    Structure comb
+    Structure CombinationRecord
         <System.ComponentModel.DefaultValue("")> Public Type As String
-        <System.ComponentModel.DefaultValue("")> Public E3 As String
+        <System.ComponentModel.DefaultValue("")> Public Code As String
         <System.ComponentModel.DefaultValue("")> Public Category As String
     End Structure
 

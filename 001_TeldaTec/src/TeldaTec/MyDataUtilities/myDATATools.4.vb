@@ -20,7 +20,7 @@ Namespace TeldaTec.MyDataUtilities
             ElseIf DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then
                 Return {DataQueryService.CategoryCode}
             Else
-                query.Initialize()
+                query.CheckIfIdentificationIsSet()
 
                 Dim expiryDate, todayDate As Date
                 Dim codes As String()

@@ -29,7 +29,7 @@ Partial Public Class myDATATools
             Return results
         End If
 
-        Dim isValid As Boolean = tmpMyData.Validate(_session.GetCaption(), _session.GetTitle())
+        Dim isValid As Boolean = tmpMyData.Verify(_session.GetCaption(), _session.GetTitle())
         Dim expiryDate As DateTime
         Dim today As DateTime
         ' When no header value is stored yet, one is derived from the current date and a stored

@@ -29,7 +29,7 @@ Partial Public Class myDATATools
             returnDict.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return returnDict
         Else
-            Dim isValid As Boolean = dataService.Validate(_session.GetCaption(), _session.GetTitle())
+            Dim isValid As Boolean = dataService.Verify(_session.GetCaption(), _session.GetTitle())
             Dim dtDate As Date
             Dim dtToday As Date
             If _session.GetHeaderValue() = "" Then
@@ -37,7 +37,7 @@ Partial Public Class myDATATools
                 ' offset. Only SetTarget is called here; the header value is read again on the
                 ' next line.
                 Dim today As Date = Now
-                _session.SetTarget(Marker128.Invoke(SingletonHolder029.Invoke(today, EmbeddedResources.ReadDouble(25428))))
+                _session.SetTarget(SingletonHolder128.Invoke(SingletonHolder029.Invoke(today, EmbeddedResources.ReadDouble(25428))))
             End If
             ' CDate parses with the current culture and throws InvalidCastException if the header
             ' value is still empty or not a date. This runs before the empty-field check below.

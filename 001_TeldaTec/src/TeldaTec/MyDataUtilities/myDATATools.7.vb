@@ -56,7 +56,7 @@ Partial Public Class myDATATools
             Return pars
         End If
 
-        u.CheckIdentification(_session.GetCaption(), _session.GetTitle())
+        u.Verify(_session.GetCaption(), _session.GetTitle())
 
         If _session.GetHeaderValue() = "" Then
             ' CStr(Now...) writes the current culture's format, which CDate below reads back;

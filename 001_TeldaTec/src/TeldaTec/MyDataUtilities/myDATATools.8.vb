@@ -40,7 +40,7 @@ Partial Public Class myDATATools
         Else
             ' This runs before the empty caption and title check at 44, so it is called even when
             ' that check later rejects the data.
-            entry.Authorize(_session.GetCaption(), _session.GetTitle())
+            entry.Verify(_session.GetCaption(), _session.GetTitle())
 
             Dim expiryDate, todayDate As Date
             Dim countries As Dictionary(Of String, Object)

@@ -30,7 +30,7 @@ Namespace TeldaTec.MyDataUtilities
                 returnObj.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return returnObj
             Else
-                query.Execute()
+                query.CheckIfIdentificationIsSet()
                 Dim expiryDate, currentDate As DateTime
                 Dim prelValue, vatAmnt, recalcGross As Double
                 Dim result As Dictionary(Of String, Object)
@@ -50,13 +50,13 @@ Namespace TeldaTec.MyDataUtilities
                     returnObj.Add(StringTable.GetString(34383), StringTable.GetString(142580))
                     Return returnObj
                 Else
-                    prelValue = Math.Round(calcNetFromGross(Math.Round(grossValue, EmbeddedResources.ReadInt32(25968)), Math.Round(vatPercent, EmbeddedResources.ReadInt32(25972))), EmbeddedResources.ReadInt32(25976))
+                    prelValue = Math.Round(GetNetFromGross(Math.Round(grossValue, EmbeddedResources.ReadInt32(25968)), Math.Round(vatPercent, EmbeddedResources.ReadInt32(25972))), EmbeddedResources.ReadInt32(25976))
                     vatAmnt = EmbeddedResources.ReadDouble(25980)
-                    recalcGross = Math.Round(calcGrossFromNet(prelValue, vatPercent), EmbeddedResources.ReadInt32(25988))
+                    recalcGross = Math.Round(AddVat(prelValue, vatPercent), EmbeddedResources.ReadInt32(25988))
 
                     ' Double equality is exact, so any rounding drift takes the correction path.
                     If Not (recalcGross = grossValue) Then
-                        vatAmnt = Math.Round(calcVatFromNet(prelValue, vatPercent), EmbeddedResources.ReadInt32(25996))
+                        vatAmnt = Math.Round(GetVatAmount(prelValue, vatPercent), EmbeddedResources.ReadInt32(25996))
                         Dim difference As Double = Math.Round(recalcGross - grossValue, EmbeddedResources.ReadInt32(26000))
                         ' Depending on this threshold, the difference goes either into the VAT or
                         ' off the net, to bring net plus VAT back towards the gross.
@@ -66,7 +66,7 @@ Namespace TeldaTec.MyDataUtilities
                             prelValue -= difference
                         End If
                     Else
-                        vatAmnt = calcVatFromNet(prelValue, vatPercent)
+                        vatAmnt = GetVatAmount(prelValue, vatPercent)
                     End If
 
                     result = New Dictionary(Of String, Object)

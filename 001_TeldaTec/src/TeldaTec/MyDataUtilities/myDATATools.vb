@@ -19,7 +19,7 @@ Partial Public Class myDATATools
         ' formatting on that thread uses it too.
         System.Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("el-GR")
         Dim queryService = _session.CreateEntry()
-        _session.SetPath(SingletonHolder118.Invoke(queryService.GetBasicAuthenticationValueMyData(DalnonoUser, DalnonoKey)))
+        _session.SetPath(SingletonHolder118.Invoke(queryService.ValidateCredentials(DalnonoUser, DalnonoKey)))
         _session.SetDescription(DalnonoUser)
         _session.SetSource(DalnonoKey)
         Dim descriptionSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(196211), ""))
@@ -28,11 +28,11 @@ Partial Public Class myDATATools
         Dim querySetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
         Dim formatSetting = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
         ' These decrypted values replace the description and source set from the arguments above.
-        _session.SetDescription(queryService.Decrypt(EmbeddedResources.ReadInt32(29516), descriptionSetting))
-        _session.SetSource(queryService.Decrypt(EmbeddedResources.ReadInt32(29520), sourceSetting))
-        _session.SetTarget(queryService.Decrypt(EmbeddedResources.ReadInt32(29524), targetSetting))
-        _session.SetQuery(queryService.Decrypt(EmbeddedResources.ReadInt32(29528), querySetting))
-        _session.SetFormat(queryService.Decrypt(EmbeddedResources.ReadInt32(29532), formatSetting))
+        _session.SetDescription(queryService.DecodeValue(EmbeddedResources.ReadInt32(29516), descriptionSetting))
+        _session.SetSource(queryService.DecodeValue(EmbeddedResources.ReadInt32(29520), sourceSetting))
+        _session.SetTarget(queryService.DecodeValue(EmbeddedResources.ReadInt32(29524), targetSetting))
+        _session.SetQuery(queryService.DecodeValue(EmbeddedResources.ReadInt32(29528), querySetting))
+        _session.SetFormat(queryService.DecodeValue(EmbeddedResources.ReadInt32(29532), formatSetting))
 
         ' When both credentials pass this check, the arguments override the stored settings, and
         ' query and format get tokens built from the same pair.
@@ -43,9 +43,9 @@ Partial Public Class myDATATools
 
             _session.SetTarget(StringTable.GetString(8151))
 
-            _session.SetQuery(queryService.CreateToken(DalnonoUser, DalnonoKey))
+            _session.SetQuery(queryService.BuildCredentialToken(DalnonoUser, DalnonoKey))
 
-            _session.SetFormat(queryService.CreateToken(DalnonoUser, DalnonoKey))
+            _session.SetFormat(queryService.BuildCredentialToken(DalnonoUser, DalnonoKey))
 
         End If
     End Sub
@@ -70,18 +70,18 @@ Partial Public Class myDATATools
 
         ' Returns on the shared flag before authenticating.
         If DataQueryService.ProcessedFlag Then Return EmbeddedResources.ReadInt32(24200) <> 0
-        Dim authorized As Boolean = queryService.Authenticate(_session.GetCaption(), _session.GetTitle())
+        Dim authorized As Boolean = queryService.Verify(_session.GetCaption(), _session.GetTitle())
 
 
         Dim periodFrom As DateTime
         Dim periodEnds As DateTime
 
         If SingletonHolder0602.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(24204) <> 0) Then
-            _session.SetTarget(Marker128.Invoke(SingletonHolder029.Invoke(SingletonHolder0833.Invoke(), EmbeddedResources.ReadDouble(24208))))
+            _session.SetTarget(SingletonHolder128.Invoke(SingletonHolder029.Invoke(SingletonHolder0833.Invoke(), EmbeddedResources.ReadDouble(24208))))
         End If
 
-        periodFrom = Marker141.Invoke(_session.GetHeaderValue())
-        periodEnds = Marker131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
+        periodFrom = SingletonHolder141.Invoke(_session.GetHeaderValue())
+        periodEnds = SingletonHolder131.Invoke(SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(8279)))
         If SingletonHolder0612.Invoke(SingletonHolder086.Invoke(SingletonHolder23.Compare(_session.GetCaption(), "", EmbeddedResources.ReadInt32(24216) <> 0) = EmbeddedResources.ReadInt32(24220) Or SingletonHolder23.Compare(_session.GetTitle(), "", EmbeddedResources.ReadInt32(24224) <> 0) = EmbeddedResources.ReadInt32(24228), SingletonHolder0202.Invoke(_session.GetHeaderValue(), "", EmbeddedResources.ReadInt32(24232) <> 0))) Then
             Return EmbeddedResources.ReadInt32(24236) <> 0
         End If

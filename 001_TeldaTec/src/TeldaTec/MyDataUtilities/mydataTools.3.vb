@@ -35,7 +35,7 @@ Partial Public Class myDATATools
         ElseIf DataQueryService.CategoryCode.Contains("rcd") Then
             retDict.Add("word 'not'", DataQueryService.CategoryCode)
         Else
-            queryService.Refresh()
+            queryService.CheckIfIdentificationIsSet()
             Dim lastTokeCheck, currentCheck As DateTime
             If _session.GetHeaderValue() = "" Then
                 _session.SetTarget(CStr(Date.Now.AddHours(23)))
