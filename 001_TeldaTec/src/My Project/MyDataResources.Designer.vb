@@ -1,7 +1,7 @@
 Namespace My.Resources
     ' The texts of MyDataResources.resx.
     Friend NotInheritable Class MyDataResources
-        Private Shared ReadOnly Manager As New Global.System.Resources.ResourceManager("My.Resources.MyDataResources", GetType(MyDataResources).Assembly)
+        Private Shared ReadOnly Manager As New Global.System.Resources.ResourceManager("MyDataResources", GetType(MyDataResources).Assembly)
         Friend Shared ReadOnly Property FC1 As String = Manager.GetString("FC1")
         Friend Shared ReadOnly Property FC1_EN As String = Manager.GetString("FC1_EN")
         Friend Shared ReadOnly Property FC2 As String = Manager.GetString("FC2")
