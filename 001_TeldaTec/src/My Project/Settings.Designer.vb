@@ -9,7 +9,7 @@ Namespace My
 
         ' When the user registered with the QuiqPay payment service.
         <UserScopedSetting(), DefaultSettingValue("")>
-        Friend Property QUIQ_PAY_REG_DATE As String
+        Public Property QUIQ_PAY_REG_DATE As String
             Get
                 Return CStr(Me("QUIQ_PAY_REG_DATE"))
             End Get
