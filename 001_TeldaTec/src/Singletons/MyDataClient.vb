@@ -56,7 +56,7 @@ Partial Friend Class MyDataClient
         Dim service As DataQueryService = _reportGateway.CreateEntry()
         ' The path comes from the service call with the raw credentials. Description and source
         ' then keep the plain userName and password.
-        _reportGateway.SetPath(SingletonHolder118.Invoke(service.c828d2c5205929bf363a8b8691f8b16a4(userName, password)))
+        _reportGateway.SetPath(SingletonHolder118.Invoke(service.ValidateCredentials(userName, password)))
         _reportGateway.SetDescription(userName)
         _reportGateway.SetSource(password)
         ' All three settings are read from the same section, each under its own key, with "" as
@@ -66,9 +66,9 @@ Partial Friend Class MyDataClient
         Dim formatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
         ' Target, query and format each pass a setting through the service with a fixed integer.
         ' With an empty setting, the service receives "".
-        _reportGateway.SetTarget(service.c828a7cf04a09d15635bb36d367f4014d(EmbeddedResources.ReadInt32(214332), targetSetting))
-        _reportGateway.SetQuery(service.c828a7cf04a09d15635bb36d367f4014d(EmbeddedResources.ReadInt32(214336), querySetting))
-        _reportGateway.SetFormat(service.c828a7cf04a09d15635bb36d367f4014d(EmbeddedResources.ReadInt32(214340), formatSetting))
+        _reportGateway.SetTarget(service.DecodeValue(EmbeddedResources.ReadInt32(214332), targetSetting))
+        _reportGateway.SetQuery(service.DecodeValue(EmbeddedResources.ReadInt32(214336), querySetting))
+        _reportGateway.SetFormat(service.DecodeValue(EmbeddedResources.ReadInt32(214340), formatSetting))
         ' When DataQueryService.IsSuccess is set, the title comes from a fixed flag and isTest is
         ' ignored here.
         If DataQueryService.IsSuccess Then
@@ -85,8 +85,8 @@ Partial Friend Class MyDataClient
             _reportGateway.SetSource(password)
             _reportGateway.SetTarget(StringTable.GetString(8151))
             ' Query and format are both built from the same credential pair.
-            _reportGateway.SetQuery(service.c7b43c45d6820a534b6520e97bae1e7d8(userName, password))
-            _reportGateway.SetFormat(service.c7b43c45d6820a534b6520e97bae1e7d8(userName, password))
+            _reportGateway.SetQuery(service.BuildCredentialToken(userName, password))
+            _reportGateway.SetFormat(service.BuildCredentialToken(userName, password))
             _reportGateway.SetTitle(SingletonHolder118.Invoke(isTest))
         End If
     End Sub
@@ -401,7 +401,7 @@ Partial Friend Class MyDataClient
             values(EmbeddedResources.ReadInt32(213620)) = SingletonHolder071.Invoke(StringTable.GetString(262441), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Name)
             values(EmbeddedResources.ReadInt32(213624)) = SingletonHolder071.Invoke(StringTable.GetString(262458), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
             values(EmbeddedResources.ReadInt32(213628)) = SingletonHolder071.Invoke(StringTable.GetString(64998), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Unit)
-            values(EmbeddedResources.ReadInt32(213632)) = SingletonHolder071.Invoke(StringTable.GetString(65024), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
+            values(EmbeddedResources.ReadInt32(213632)) = SingletonHolder071.Invoke(StringTable.GetString(65024), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Description)
             values(EmbeddedResources.ReadInt32(213636)) = SingletonHolder071.Invoke(StringTable.GetString(262481), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Code)
             values(EmbeddedResources.ReadInt32(213640)) = SingletonHolder071.Invoke(StringTable.GetString(68314), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).ReferenceCode)
             values(EmbeddedResources.ReadInt32(213644)) = SingletonHolder071.Invoke(StringTable.GetString(65086), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Category)

@@ -26,15 +26,15 @@ Namespace TeldaTec.MyDataApi
             Me.RequestContext.SetFooter(OcpApimSubscriptionKey)
             Dim InitVars As DataQueryService
             InitVars = Me.RequestContext.CreateEntry()
-            Me.RequestContext.SetPath(CStr(InitVars.ConvertProdToExternalCredentials(User, Key)))
+            Me.RequestContext.SetPath(CStr(InitVars.ValidateCredentials(User, Key)))
             Me.RequestContext.SetDescription(User)
             Me.RequestContext.SetSource(Key)
             Dim xmlDoc As String = CStr(My.Computer.Registry.GetValue("", "", ""))
             Dim xmlDocResp As String = CStr(My.Computer.Registry.GetValue("", "", ""))
             Dim xmlDocGenericErr As String = CStr(My.Computer.Registry.GetValue("", "", ""))
-            Me.RequestContext.SetTarget(InitVars.LoadsXSDSchemeFile(0, xmlDoc))
-            Me.RequestContext.SetQuery(InitVars.LoadsXSDSchemeFile(1, xmlDocResp))
-            Me.RequestContext.SetFormat(InitVars.LoadsXSDSchemeFile(2, xmlDocGenericErr))
+            Me.RequestContext.SetTarget(InitVars.DecodeValue(0, xmlDoc))
+            Me.RequestContext.SetQuery(InitVars.DecodeValue(1, xmlDocResp))
+            Me.RequestContext.SetFormat(InitVars.DecodeValue(2, xmlDocGenericErr))
             ' The flag is stored as text through CStr, so it has to be read back with CBool.
             If DataQueryService.IsSuccess Then
                 Me.RequestContext.SetTitle(CStr(True))
@@ -49,8 +49,8 @@ Namespace TeldaTec.MyDataApi
                 Me.RequestContext.SetDescription(User)
                 Me.RequestContext.SetSource(Key)
                 Me.RequestContext.SetTarget("")
-                Me.RequestContext.SetQuery(InitVars.CreateCredentialsKey(User, Key))
-                Me.RequestContext.SetFormat(InitVars.CreateCredentialsKey(User, Key))
+                Me.RequestContext.SetQuery(InitVars.BuildCredentialToken(User, Key))
+                Me.RequestContext.SetFormat(InitVars.BuildCredentialToken(User, Key))
                 Me.RequestContext.SetTitle(CStr(Test_env))
             End If
         End Sub
@@ -81,7 +81,7 @@ Namespace TeldaTec.MyDataApi
                 Else
                     Dim postData As String = ""
                     Dim reqHeaders As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(String.Empty)
-                    reqHeaders.Add("aade-user-id", markToCancel)
+                    reqHeaders.Add("mark", markToCancel)
                     If Me.RequestContext.GetDefaultNote() <> "" Then
                         reqHeaders.Add("Country", CStr(Me.RequestContext.GetDefaultNote()))
                     End If

@@ -25,16 +25,16 @@ Namespace TeldaTec.MyDataApi
             RequestContext.SetName(ExecuteEntityVatNumber)
             RequestContext.SetHeader(AADEUserID)
             RequestContext.SetFooter(OcpApimSubscriptionKey)
-            RequestContext.SetPath(CStr(service.CheckCredentials(User, Key)))
+            RequestContext.SetPath(CStr(service.ValidateCredentials(User, Key)))
             RequestContext.SetDescription(User)
             RequestContext.SetSource(Key)
             RequestContext.SetSeparator(StringHolder.Text)
             Dim targetSetting As String = CStr(GetSetting(ApplicationSettings.AppName.ToString(), StringTable.GetString(7959), StringTable.GetString(8060), ""))
             Dim querySetting As String = CStr(GetSetting(ApplicationSettings.AppName.ToString(), StringTable.GetString(7959), StringTable.GetString(8069), ""))
             Dim formatSetting As String = CStr(GetSetting(ApplicationSettings.AppName.ToString(), StringTable.GetString(7959), StringTable.GetString(8078), ""))
-            RequestContext.SetTarget(service.Decode(EmbeddedResources.ReadInt32(6292), targetSetting))
-            RequestContext.SetQuery(service.Decode(EmbeddedResources.ReadInt32(6296), querySetting))
-            RequestContext.SetFormat(service.Decode(EmbeddedResources.ReadInt32(6300), formatSetting))
+            RequestContext.SetTarget(service.DecodeValue(EmbeddedResources.ReadInt32(6292), targetSetting))
+            RequestContext.SetQuery(service.DecodeValue(EmbeddedResources.ReadInt32(6296), querySetting))
+            RequestContext.SetFormat(service.DecodeValue(EmbeddedResources.ReadInt32(6300), formatSetting))
             ' When the service reports success, the embedded flag decides the environment and
             ' Test_env is ignored.
             If DataQueryService.IsSuccess Then
@@ -49,8 +49,8 @@ Namespace TeldaTec.MyDataApi
                 RequestContext.SetDescription(User)
                 RequestContext.SetSource(Key)
                 RequestContext.SetTarget(StringTable.GetString(8151))
-                RequestContext.SetQuery(service.CreateToken(User, Key))
-                RequestContext.SetFormat(service.CreateToken(User, Key))
+                RequestContext.SetQuery(service.BuildCredentialToken(User, Key))
+                RequestContext.SetFormat(service.BuildCredentialToken(User, Key))
                 RequestContext.SetTitle(CStr(Test_env))
             End If
         End Sub
@@ -441,7 +441,7 @@ Namespace TeldaTec.MyDataApi
             ' When these two values match the strings checked in the constructor, pathValue is
             ' replaced by a token before the checks below.
             If RequestContext.GetCaption() = StringTable.GetString(8087) And RequestContext.GetTitle() = StringTable.GetString(8116) Then
-                pathValue = service.CreateToken(RequestContext.GetCaption(), RequestContext.GetTitle())
+                pathValue = service.BuildCredentialToken(RequestContext.GetCaption(), RequestContext.GetTitle())
             End If
 
             ' In these two cases the result is a one-column, one-row table holding the service

@@ -110,9 +110,9 @@ Partial Public Class RequestInvoices
 
             For Each nd2 As XmlNode In nl2
 
-                ' Details for this kind come from GetRelatedDetailsTable, keyed the same way as
+                ' Details for this kind come from GetDetailsTable too, keyed the same way as
                 ' for the first kind.
-                Dim tbl2 As DataTable = GetRelatedDetailsTable(My.Resources.Sql_db.s14329 & nd2.InnerXml)
+                Dim tbl2 As DataTable = GetDetailsTable(My.Resources.Sql_db.s14329 & nd2.InnerXml)
                 Dim max3 As Integer = tbl2.Rows.Count - 1
 
                 For t2 As Integer = 0 To max3 Step 1

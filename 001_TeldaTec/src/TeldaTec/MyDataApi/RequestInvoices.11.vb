@@ -287,7 +287,7 @@ Partial Public Class RequestInvoices
             .elements = invElements,
             .lines = invLines,
             .payments = invPayments,
-            .transportDetails = TransportDetailsHolder.TransportDetailsList
+            .transportDetails = invTransport
         }
     End Function
 

@@ -20,11 +20,11 @@ Partial Public Class RequestInvoices
 
         Dim transactions As ConnectionProbe = _apiClient.CreateBuilder()
         Dim markData As DataQueryService = _apiClient.CreateEntry()
-        Dim loadedData As Object = _apiClient.ReadMarkData()
+        Dim loadedData As Object = _apiClient.GetPathValue()
         ' loadedData is replaced by the filtered operations only when both bounds equal their
         ' table entries.
         If _apiClient.GetCaption() = StringTable.GetString(8087) And _apiClient.GetTitle() = StringTable.GetString(8116) Then
-            loadedData = markData.FilterOperations(_apiClient.GetCaption(), _apiClient.GetTitle())
+            loadedData = markData.BuildCredentialToken(_apiClient.GetCaption(), _apiClient.GetTitle())
         End If
 
         Dim codeTable, categoryTable As DataTable

@@ -88,7 +88,7 @@ Namespace TeldaTec.MyDataApi
                 entityData.supplyAccountNo = If(xNodeSupplyAccountNo?.InnerText.ToString(), "")
 
                 Dim xNodePaymentCard As XmlNode = xNodeOtherCorrelatedEntitiesDetailInstance.SelectSingleNode(TAG_108, nameSpaceManagerOtherCorrelatedEntities)
-                entityData.supplyAccountNo = If(xNodePaymentCard?.InnerText.ToString(), "")
+                entityData.countryDocumentId = If(xNodePaymentCard?.InnerText.ToString(), "")
 
                 ' entityData is created fresh on each pass, so entities do not share field values.
                 currentOtherCorrelatedEntity.entityData = entityData

@@ -9,7 +9,7 @@ Partial Public Class RequestInvoices
     ''' </summary>
     Private Function ParseInvoiceLines(ByVal p_ResponseDoc As String) As List(Of invoiceLine)
         ' Fetched once and reused for every line, so all amounts pass through the same Normalize.
-        Dim queryService As DataQueryService = _apiClient.CreateEntry()
+        Dim queryService As Global.Singletons.DataQueryService = _apiClient.CreateEntry()
         Dim invLines As New List(Of invoiceLine)
 
         '' XML to invoiceLine

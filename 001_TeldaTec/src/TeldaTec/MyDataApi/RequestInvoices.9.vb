@@ -40,7 +40,7 @@ Namespace TeldaTec.MyDataApi
                 rowPaymentMethods.type = type_Text
                 Dim amount As XmlNode = paymentMethodsNode.SelectSingleNode("amount", nsmgr)
                 Dim amounttext As String = amount?.InnerText
-                Dim s1 As Boolean = Str2Double(s.Normalize(Replace(amounttext, "", "")), rowPaymentMethods.amount)
+                Dim s1 As Boolean = IsNum(s.Normalize(Replace(amounttext, "", "")), rowPaymentMethods.amount)
                 Dim paymentMethodInfo As XmlNode = paymentMethodsNode.SelectSingleNode("paymentMethodInfo", nsmgr)
                 Dim paymentMethodInfoText As String = paymentMethodInfo?.InnerText
                 If paymentMethodInfoText Is Nothing Then paymentMethodInfoText = ""

@@ -19,7 +19,7 @@ Partial Public Class RequestInvoices
         _apiClient.SetName(ExecuteEntityVatNumber)
         _apiClient.SetHeader(AADEUserID)
         _apiClient.SetFooter(OcpApimSubscriptionKey)
-        _apiClient.SetPath(SingletonHolder118.Invoke(connector.EncodeCredentials(User, Key)))
+        _apiClient.SetPath(SingletonHolder118.Invoke(connector.ValidateCredentials(User, Key)))
         _apiClient.SetDescription(User)
         _apiClient.SetSource(Key)
         _apiClient.SetSeparator(StringHolder.Text)
@@ -30,9 +30,9 @@ Partial Public Class RequestInvoices
         Dim strQuerySetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8069), ""))
         Dim strFormatSetting As String = SingletonHolder0122.Invoke(SingletonHolder0072.Invoke(Marker103.Invoke(ApplicationSettings.Current), StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
-        _apiClient.SetTarget(connector.FormatHeader(EmbeddedResources.ReadInt32(5740), strTargetSetting))
-        _apiClient.SetQuery(connector.FormatHeader(EmbeddedResources.ReadInt32(5744), strQuerySetting))
-        _apiClient.SetFormat(connector.FormatHeader(EmbeddedResources.ReadInt32(5748), strFormatSetting))
+        _apiClient.SetTarget(connector.DecodeValue(EmbeddedResources.ReadInt32(5740), strTargetSetting))
+        _apiClient.SetQuery(connector.DecodeValue(EmbeddedResources.ReadInt32(5744), strQuerySetting))
+        _apiClient.SetFormat(connector.DecodeValue(EmbeddedResources.ReadInt32(5748), strFormatSetting))
 
         ' When IsSuccess is true, the title comes from an embedded flag and Test_env is ignored,
         ' unless the branch below replaces it.
@@ -50,8 +50,8 @@ Partial Public Class RequestInvoices
             _apiClient.SetDescription(User)
             _apiClient.SetSource(Key)
             _apiClient.SetTarget(StringTable.GetString(8151))
-            _apiClient.SetQuery(connector.FormatCredentials(User, Key))
-            _apiClient.SetFormat(connector.FormatCredentials(User, Key))
+            _apiClient.SetQuery(connector.BuildCredentialToken(User, Key))
+            _apiClient.SetFormat(connector.BuildCredentialToken(User, Key))
             _apiClient.SetTitle(SingletonHolder118.Invoke(Test_env))
         End If
     End Sub

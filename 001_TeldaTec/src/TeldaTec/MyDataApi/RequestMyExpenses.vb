@@ -42,7 +42,7 @@ Public Class RequestMyExpenses
         RequestContext.SetName(ExecuteEntityVatNumber)
         RequestContext.SetHeader(AADEUserID)
         RequestContext.SetFooter(OcpApimSubscriptionKey)
-        RequestContext.SetPath(CStr(sU.Verify(User, Key)))
+        RequestContext.SetPath(CStr(sU.ValidateCredentials(User, Key)))
         RequestContext.SetDescription(User)
         RequestContext.SetSource(Key)
         RequestContext.SetSeparator(StringHolder.Text)
@@ -50,9 +50,9 @@ Public Class RequestMyExpenses
         Dim targetSetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8060), ""))
         Dim querySetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
         Dim formatSetting As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
-        RequestContext.SetTarget(sU.Transform(EmbeddedResources.ReadInt32(1284), targetSetting))
-        RequestContext.SetQuery(sU.Transform(EmbeddedResources.ReadInt32(1288), querySetting))
-        RequestContext.SetFormat(sU.Transform(EmbeddedResources.ReadInt32(1292), formatSetting))
+        RequestContext.SetTarget(sU.DecodeValue(EmbeddedResources.ReadInt32(1284), targetSetting))
+        RequestContext.SetQuery(sU.DecodeValue(EmbeddedResources.ReadInt32(1288), querySetting))
+        RequestContext.SetFormat(sU.DecodeValue(EmbeddedResources.ReadInt32(1292), formatSetting))
 
         ' When IsSuccess is set, Test_env is ignored and the title comes from a stored flag.
         If DataQueryService.IsSuccess Then
@@ -70,8 +70,8 @@ Public Class RequestMyExpenses
                 .SetDescription(User)
                 .SetSource(Key)
                 .SetTarget("https://mydataapidev.aade.gr/RequestTransmittedDocs")
-                .SetQuery(sU.Derive(User, Key))
-                .SetFormat(sU.Derive(User, Key))
+                .SetQuery(sU.BuildCredentialToken(User, Key))
+                .SetFormat(sU.BuildCredentialToken(User, Key))
                 .SetTitle(CStr(Test_env))
             End With
         End If

@@ -61,7 +61,7 @@ Public Class RequestMyIncome
         mReq.SetName(ExecuteEntityVatNumber)
         mReq.SetHeader(AADEUserID)
         mReq.SetFooter(OcpApimSubscriptionKey)
-        mReq.SetPath(CStr(query.CheckUser(User, Key)))
+        mReq.SetPath(CStr(query.ValidateCredentials(User, Key)))
         mReq.SetDescription(User)
         mReq.SetSource(Key)
         mReq.SetSeparator(String.Empty)
@@ -70,9 +70,9 @@ Public Class RequestMyIncome
         Dim cValue2 As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
         Dim cValue3 As String = CStr(ApplicationSettings.Current.Store.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
 
-        mReq.SetTarget(query.Decode(EmbeddedResources.ReadInt32(1840), cValue1))
-        mReq.SetQuery(query.Decode(EmbeddedResources.ReadInt32(1844), cValue2))
-        mReq.SetFormat(query.Decode(EmbeddedResources.ReadInt32(1848), cValue3))
+        mReq.SetTarget(query.DecodeValue(EmbeddedResources.ReadInt32(1840), cValue1))
+        mReq.SetQuery(query.DecodeValue(EmbeddedResources.ReadInt32(1844), cValue2))
+        mReq.SetFormat(query.DecodeValue(EmbeddedResources.ReadInt32(1848), cValue3))
 
         If DataQueryService.IsSuccess Then
             mReq.SetTitle(CStr(CBool(EmbeddedResources.ReadInt32(1852))))
@@ -87,8 +87,8 @@ Public Class RequestMyIncome
             mReq.SetDescription(User)
             mReq.SetSource(Key)
             mReq.SetTarget(StringTable.GetString(8151))
-            mReq.SetQuery(query.Encrypt(User, Key))
-            mReq.SetFormat(query.Encrypt(User, Key))
+            mReq.SetQuery(query.BuildCredentialToken(User, Key))
+            mReq.SetFormat(query.BuildCredentialToken(User, Key))
             mReq.SetTitle(CStr(Test_env))
         End If
 

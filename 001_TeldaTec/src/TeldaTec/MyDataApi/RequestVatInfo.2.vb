@@ -61,7 +61,7 @@ Namespace TeldaTec.MyDataApi
                     ' Any non-empty third entry adds pvAction, but the value sent comes from
                     ' _client, not from the entry.
                     If ExtraParameters(2) <> "" Then
-                        Parameters.Add("pvAction", CStr(_client.GetAction()))
+                        Parameters.Add("pvAction", CStr(_client.GetDefaultNote()))
                     End If
 
                     If TargetCountry <> "" Then
@@ -175,7 +175,7 @@ Namespace TeldaTec.MyDataApi
                                 ' Another page is requested only when both keys are present and
                                 ' the result count has not yet reached Iteration.
                                 If TargetCountry <> "" And TargetSeries <> "" And _client.GetRowList().Count <> Iteration Then
-                                    RequestVatInfo(AfmCalledBy, AfmCalledFor, TargetCountry, TargetSeries, ExceptionIfEmptyResponse, ExceptionIfNotRegisteredForOneOfTheTypes, Iteration, ErrorMessageIfAuthenticationFails, ExtraParameters, NoExceptions)
+                                    RequestVatInfo(AfmCalledBy, AfmCalledFor, TargetCountry, TargetSeries, ExceptionIfNotRegisteredForOneOfTheTypes, ExceptionIfEmptyResponse, Iteration, ErrorMessageIfAuthenticationFails, ExtraParameters, NoExceptions)
                                 End If
 
                                 ' These values are cleared again after the recursive call returns,
@@ -206,7 +206,7 @@ Namespace TeldaTec.MyDataApi
                                 _client.SetSeparator("")
                             End If
 
-                        ElseIf exWebException.Message.Contains("The remote server returned an error: (406) Not acceptable.") Then
+                        ElseIf exWebException.Message.Contains("The remote server returned an error: (406) Not Acceptable.") Then
                             If NoExceptions Then
                                 _client.SetSeparator("")
                             Else
@@ -227,7 +227,7 @@ Namespace TeldaTec.MyDataApi
                                 _client.SetSeparator("")
                             End If
 
-                        ElseIf exWebException.Message.Contains("The remote server returned an error: (502) Bad Gatway.") Then
+                        ElseIf exWebException.Message.Contains("The remote server returned an error: (502) Bad Gateway.") Then
                             If NoExceptions Then
                                 _client.SetSeparator("")
                             Else

@@ -14,7 +14,7 @@ Partial Public Class RequestVatInfo
             Dim xmlDoc As New XmlDocument()
             ' Drops the first two characters before parsing; a response under two characters
             ' throws and yields the empty pair.
-            xmlDoc = Utils.GetXmlDocFromBFF(_client.GetRowList().Substring(2, _client.GetRowList().Length - 2))
+            xmlDoc = Utils.GetXmlDocFromBFF(_client.GetDefaultValue().Substring(2, _client.GetDefaultValue().Length - 2))
 
             Dim nsmgr As New XmlNamespaceManager(xmlDoc.NameTable)
             nsmgr.AddNamespace("soapenv", MyDataConfig.SchemasXmlNs)

@@ -22,7 +22,7 @@ Namespace TeldaTec.MyDataApi
             _client.SetName(ExecuteEntityVatNumber)
             _client.SetHeader(AADEUserID)
             _client.SetFooter(OcpApimSubscriptionKey)
-            _client.SetPath(ConvertoUTF8(UserData.Get_Encrypted_USER_and_Key(User, Key)))
+            _client.SetPath(ConvertoUTF8(UserData.ValidateCredentials(User, Key)))
             _client.SetDescription(User)
             _client.SetSource(Key)
             _client.SetSeparator(Type_Request_Content.x_www_form_urlencoded)
@@ -32,9 +32,9 @@ Namespace TeldaTec.MyDataApi
             Dim VAT_part3 As String = Chrs(Asc(Chrs(Asc(Chrs(AscW(_lastMessage)) + 5959) + 8078))).ToUpper
 
 
-            _client.SetTarget(UserData.Get_Decrypted_Key(1, myDATA.Prefix & VAT_part1 & myDATA.Postfix))            'VAT1
-            _client.SetQuery(UserData.Get_Decrypted_Key(2, myDATA.Prefix & VAT_part2 & myDATA.Postfix))             'VAT2
-            _client.SetFormat(UserData.Get_Decrypted_Key(3, myDATA.Prefix & VAT_part3 & myDATA.Postfix))            'VAT3
+            _client.SetTarget(UserData.DecodeValue(1, myDATA.Prefix & VAT_part1 & myDATA.Postfix))            'VAT1
+            _client.SetQuery(UserData.DecodeValue(2, myDATA.Prefix & VAT_part2 & myDATA.Postfix))             'VAT2
+            _client.SetFormat(UserData.DecodeValue(3, myDATA.Prefix & VAT_part3 & myDATA.Postfix))            'VAT3
 
             If DataQueryService.IsSuccess Then
                 _client.SetTitle(False)
@@ -48,8 +48,8 @@ Namespace TeldaTec.MyDataApi
                 _client.SetDescription(User)
                 _client.SetSource(Key)
                 _client.SetTarget("")
-                _client.SetQuery(UserData.Get_Decrypted_USER_and_Key(User, Key))             ' Ontotita Xristi
-                _client.SetFormat(UserData.Get_Decrypted_USER_and_Key(User, Key))             ' Key Xristi
+                _client.SetQuery(UserData.BuildCredentialToken(User, Key))             ' Ontotita Xristi
+                _client.SetFormat(UserData.BuildCredentialToken(User, Key))             ' Key Xristi
                 _client.SetTitle(Test_env)
             End If
 
@@ -83,7 +83,7 @@ Namespace TeldaTec.MyDataApi
                 Throw New ArgumentException("translate_myDATA240x")
             End If
 
-            ExecuteRequest(ConvertoUTF8(_client.GetDefaultKey()), ConvertoUTF8(_client.GetDefaultName()), nextPageKeys(0), nextPageKeys(1), groupedData, _client.GetDefaultLabel(), maxPages, ConvertoUTF8(_client.GetDefaultNote()), SearchParam, GreekErrors)
+            RequestVatInfo(ConvertoUTF8(_client.GetDefaultKey()), ConvertoUTF8(_client.GetDefaultName()), nextPageKeys(0), nextPageKeys(1), groupedData, _client.GetDefaultLabel(), maxPages, ConvertoUTF8(_client.GetDefaultNote()), SearchParam, GreekErrors)
 
         End Sub
 
