@@ -253,17 +253,18 @@ Namespace TeldaTec.MyDataApi
         End Structure
 
         ''' <summary>
-        ''' A Class, so a line read from List(Of invoiceLine) is the line in the list.
+        ''' A Class, so a line read from List(Of invoiceLine) is the line in the list. Quantity and
+        ''' the two amounts are Decimal, as the line merges sum them with Decimal.Round.
         ''' </summary>
         Public Class invoiceLine
             Public RecType As Integer
             Public fuelCode As Integer
-            Public Quantity As Double
+            Public Quantity As Decimal
             Public measurementUnit As Integer
             Public invoiceDetailType As Integer
-            Public netValue As Double
+            Public netValue As Decimal
             Public VatCategory As Integer
-            Public VatAmount As Double
+            Public VatAmount As Decimal
             Public vatExemptionCategory As Integer
             Public dienergia As dienergia
             Public discountOption As Boolean
@@ -419,8 +420,8 @@ Namespace TeldaTec.MyDataApi
             Dim peppolMeasurementUnit As String
             Dim itemMeasurementUnit As String
             Dim isService As Boolean
-            Dim discountPercentage As Double?
-            Dim discountAmount As Double?
+            Dim discountPercentage As Double
+            Dim discountAmount As Double
             Dim countryOfOrigin As String
         End Structure
 
