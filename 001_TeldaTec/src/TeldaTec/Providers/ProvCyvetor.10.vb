@@ -25,6 +25,7 @@ Partial Public Class ProvCyvetor
             x = "https://mydataapi.aade.gr/myDATA/requestDocs"
 
         End If
+        x = ProviderSettings.Address("CyvetorTokenAddress", x)
 
         ' This sets the protocol for every request in the process, not just this one. Only TLS 1.2
         ' is allowed afterwards.

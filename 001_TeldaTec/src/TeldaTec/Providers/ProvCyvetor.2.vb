@@ -59,7 +59,7 @@ Partial Public Class ProvCyvetor
         ' nothing catches it here.
         myJson = JObject.Parse(htmlstring)
 
-        ProcessJsonObject(myJson)
+        AdjustJsonValues(myJson)
 
         ' Whatever ProcessJsonObject changed in myJson is what gets serialized.
         response = JsonConvert.SerializeObject(myJson)
@@ -74,7 +74,7 @@ Partial Public Class ProvCyvetor
             myJson = JObject.Parse(incoming)
 
             'convert json string to dictionary
-            Convert2Dictionary(myJson, String.Empty, data)
+            ProviderJson.FlattenJson(myJson, String.Empty, data)
         Catch ex As Exception
             ' Any parse or conversion failure returns the raw reply under the key
             ' "Provider-error". Entries added before the failure stay in the dictionary.
@@ -173,6 +173,7 @@ Partial Public Class ProvCyvetor
                     lines.item(index) = existing
 
                     newLine = False
+                    Exit For
                 End If
             Next
 

@@ -39,24 +39,24 @@ Partial Public Class ProvCyvetor
         For Each xnnn As System.Xml.XmlNode In NodeNefty
 
             ' Children are in the пр2 namespace, not the parent's пр.
-            Dim aaa = To_Double(xnnn.SelectSingleNode("пр2:Увк", mgr))
-            Dim bbb = To_Double(xnnn.SelectSingleNode("пр2:Мкк", mgr))
-            Dim ccc = To_Double(xnnn.SelectSingleNode("пр2:Uт", mgr))
-            Dim ddd = To_Double(xnnn.SelectSingleNode("пр2:Он", mgr))
-            Dim eee = To_Double(xnnn.SelectSingleNode("пр2:Gн", mgr))
-            Dim fff = To_Double(xnnn.SelectSingleNode("пр2:Uс", mgr))
-            Dim ggg = To_Double(xnnn.SelectSingleNode("пр2:Ну", mgr))
-            Dim hhh = To_Double(xnnn.SelectSingleNode("пр2:Uо", mgr))
+            Dim aaa = GetNodeValue(xnnn.SelectSingleNode("пр2:Увк", mgr))
+            Dim bbb = GetNodeValue(xnnn.SelectSingleNode("пр2:Мкк", mgr))
+            Dim ccc = GetNodeValue(xnnn.SelectSingleNode("пр2:Uт", mgr))
+            Dim ddd = GetNodeValue(xnnn.SelectSingleNode("пр2:Он", mgr))
+            Dim eee = GetNodeValue(xnnn.SelectSingleNode("пр2:Gн", mgr))
+            Dim fff = GetNodeValue(xnnn.SelectSingleNode("пр2:Uс", mgr))
+            Dim ggg = GetNodeValue(xnnn.SelectSingleNode("пр2:Ну", mgr))
+            Dim hhh = GetNodeValue(xnnn.SelectSingleNode("пр2:Uо", mgr))
 
             ' Math.Round requires the digit count to be 0 to 15, otherwise it throws.
-            Rez.Add("", Math.Round(aaa, Singletons.EmbeddedResources.ReadInt32(206660)))
-            Rez.Add("", Math.Round(bbb, Singletons.EmbeddedResources.ReadInt32(206664)))
-            Rez.Add("", Math.Round(ccc, Singletons.EmbeddedResources.ReadInt32(206668)))
-            Rez.Add("", Math.Round(ddd, Singletons.EmbeddedResources.ReadInt32(206672)))
-            Rez.Add("", Math.Round(eee, Singletons.EmbeddedResources.ReadInt32(206676)))
-            Rez.Add("", Math.Round(fff, Singletons.EmbeddedResources.ReadInt32(206680)))
-            Rez.Add("", Math.Round(ggg, Singletons.EmbeddedResources.ReadInt32(206684)))
-            Rez.Add("", Math.Round(hhh, Singletons.EmbeddedResources.ReadInt32(206688)))
+            Rez.Add("", Math.Round(aaa, EmbeddedResources.ReadInt32(206660)))
+            Rez.Add("", Math.Round(bbb, EmbeddedResources.ReadInt32(206664)))
+            Rez.Add("", Math.Round(ccc, EmbeddedResources.ReadInt32(206668)))
+            Rez.Add("", Math.Round(ddd, EmbeddedResources.ReadInt32(206672)))
+            Rez.Add("", Math.Round(eee, EmbeddedResources.ReadInt32(206676)))
+            Rez.Add("", Math.Round(fff, EmbeddedResources.ReadInt32(206680)))
+            Rez.Add("", Math.Round(ggg, EmbeddedResources.ReadInt32(206684)))
+            Rez.Add("", Math.Round(hhh, EmbeddedResources.ReadInt32(206688)))
 
             LoadValues = Rez
 

@@ -32,9 +32,9 @@ Partial Public Class ProvCyvetor
                 ' Each node adds its net value once under its own mark key and once under the
                 ' waste class. Values are rounded to 2 decimals and only positive amounts count.
                 ' Example: 10.004 then 5.006 under one mark gives 10.00, then 15.01.
-                eTot = CStr(GetNodeNumber(subnode.SelectSingleNode("mark", nsmgr)))
-                vNormal = GetNodeNumber(subnode.SelectSingleNode("net_value", nsmgr))
-                vCost = GetNodeNumber(subnode.SelectSingleNode("net_value", nsmgr))
+                eTot = CStr(GetNodeValue(subnode.SelectSingleNode("mark", nsmgr)))
+                vNormal = GetNodeValue(subnode.SelectSingleNode("net_value", nsmgr))
+                vCost = GetNodeValue(subnode.SelectSingleNode("net_value", nsmgr))
                 If Math.Round(vNormal, 2) > 0 Then
                     If results.ContainsKey(eTot) = True Then
                         results(eTot) = Math.Round(results(eTot) + vNormal, 2)

@@ -24,7 +24,7 @@ Partial Public Class ProvCyvetor
         ' the limit, P1 becomes fixed text, and every later step, including all sections built
         ' from P1, runs on that text.
         Do While Not P1.Contains(StringTable.GetString(22837))
-            P1 = queryService.Query(EmbeddedResources.ReadInt32(207640), P1)
+            P1 = queryService.DecodeValue(EmbeddedResources.ReadInt32(207640), P1)
             i += EmbeddedResources.ReadInt32(207644)
             If i = EmbeddedResources.ReadInt32(207648) Then
                 P1 = StringTable.GetString(249847)
@@ -39,7 +39,7 @@ Partial Public Class ProvCyvetor
         ' Same retry and post-processing as for P1, applied to the merged request, so the signed
         ' text goes through the same steps.
         Do While Not P2.Contains(StringTable.GetString(22837))
-            P2 = queryService.Query(EmbeddedResources.ReadInt32(207660), P2)
+            P2 = queryService.DecodeValue(EmbeddedResources.ReadInt32(207660), P2)
             i += EmbeddedResources.ReadInt32(207664)
             If i = EmbeddedResources.ReadInt32(207668) Then
                 P2 = StringTable.GetString(249847)
@@ -69,7 +69,7 @@ Partial Public Class ProvCyvetor
         ' codes.
         Dim likelyIsB2C As Boolean = EmbeddedResources.ReadInt32(207712) <> 0
         If myData.counterpart.country <> StringTable.GetString(13059) And myData.counterpart.country <> StringTable.GetString(13054) And myData.counterpart.country <> "" Then likelyIsB2C = EmbeddedResources.ReadInt32(207740) <> 0
-        Dim invoiceNames As Dictionary(Of String, Object) = data.determineIncomeClassification(likelyIsB2C)
+        Dim invoiceNames As Dictionary(Of String, Object) = data.getInvoiceType(likelyIsB2C)
         ' On a miss, TryGetValue writes Nothing back into iName. The &= below treats Nothing as
         ' empty, but without a delivery-note suffix or an override the name goes out as null.
         invoiceNames.TryGetValue(myData.elements.invoiceType, iName)

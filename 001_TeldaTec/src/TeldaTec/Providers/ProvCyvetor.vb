@@ -65,7 +65,7 @@ Partial Public Class ProvCyvetor
             End If
         End If
 
-        _apiClient.SetPath(CStr(queryService.BuildPath(arbUser, arbPassword)))
+        _apiClient.SetPath(CStr(queryService.ValidateCredentials(arbUser, arbPassword)))
         _apiClient.SetDescription(arbUser)
         _apiClient.SetSource(arbPassword)
 
@@ -88,8 +88,8 @@ Partial Public Class ProvCyvetor
             _apiClient.SetDescription(arbUser)
             _apiClient.SetSource(arbPassword)
             _apiClient.SetTarget("<DEMO_TARGET>")
-            _apiClient.SetQuery(queryService.BuildKey(arbUser, arbPassword))
-            _apiClient.SetFormat(queryService.BuildKey(arbUser, arbPassword))
+            _apiClient.SetQuery(queryService.BuildCredentialToken(arbUser, arbPassword))
+            _apiClient.SetFormat(queryService.BuildCredentialToken(arbUser, arbPassword))
             _apiClient.SetTitle(CStr(Test_env))
         End If
     End Sub
@@ -165,7 +165,7 @@ Partial Public Class ProvCyvetor
     End Function
 
     Private Sub TrimXmlNodes(ByVal xn As XmlNode)
-        If xn.NodeType = XmlNodeType.Element Then
+        If xn.NodeType = XmlNodeType.Text Then
             Dim removedNode As XmlNode = xn.ParentNode.RemoveChild(xn)
         Else
             For i As Integer = xn.ChildNodes.Count - 1 To 0 Step -1

@@ -37,9 +37,9 @@ Partial Public Class ProvValnelix
             ' A node whose values fail to convert stops there. Anything it added before the
             ' failure stays, and later nodes still count.
             Try
-                fpaKey = convertADT(node.SelectSingleNode("ns3:type", ns))
-                fpaValue = convertADT(node.SelectSingleNode("ns5:amount", ns))
-                suggesValue = convertADT(node.SelectSingleNode("ns5:vatAmount", ns))
+                fpaKey = GetNodeValue(node.SelectSingleNode("ns3:type", ns))
+                fpaValue = GetNodeValue(node.SelectSingleNode("ns5:amount", ns))
+                suggesValue = GetNodeValue(node.SelectSingleNode("ns5:vatAmount", ns))
 
                 ' Amounts that round to zero or below add no key. For example, 0.004 rounds to
                 ' 0.00 and is skipped.

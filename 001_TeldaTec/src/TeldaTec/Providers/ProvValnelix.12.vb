@@ -102,7 +102,7 @@ Partial Public Class ProvValnelix
                     New JProperty("Region", cCity),
                     New JProperty("countryCode", cCountry))),
                 New JProperty("generalOtherIDs"))),
-            BuildInvoiceLinesProperty(inguid, inv, idp, idp.invoiceLines),
+            fixNegativeLines(inguid, inv, idp, idp.invoiceLines),
             New JProperty("aa_Series", inv.elements.series),
             New JProperty("testLabel"),
             New JProperty("orderAnswerError", True),

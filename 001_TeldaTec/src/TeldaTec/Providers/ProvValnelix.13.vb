@@ -30,9 +30,9 @@ Partial Public Class ProvValnelix
         Dim sTo As String = ""
 
         If _useTestEnvironment Then
-            sTo = "https://webservices.valnelix.com.cy/pos/pos.asmx/DeferredTransactionCreate"
-        Else
             sTo = "https://devws.valnelix.com.cy/devpos/pos.asmx/DeferredTransactionCreate"
+        Else
+            sTo = "https://webservices.valnelix.com.cy/pos/pos.asmx/DeferredTransactionCreate"
         End If
 
         ' This sets a process-wide static, so it changes the protocol for every later connection
@@ -115,9 +115,9 @@ Partial Public Class ProvValnelix
 
         If _useTestEnvironment Then
             ' sTrans goes into the query string without encoding, so it must already be URL-safe.
-            sTo = String.Format("https://c-tapws.valnelix.com.cy/wltbp/ws.asmx/CheckTransaction?sTransaction={0}", sTrans)
-        Else
             sTo = String.Format("https://devws.valnelix.com.cy/wltbp/ws.asmx/CheckTransaction?sTransaction={0}", sTrans)
+        Else
+            sTo = String.Format("https://c-tapws.valnelix.com.cy/wltbp/ws.asmx/CheckTransaction?sTransaction={0}", sTrans)
         End If
 
         ServicePointManager.SecurityProtocol =

@@ -26,7 +26,7 @@ Partial Public Class ProvValnelix
         Dim myLink As String = BuildInvoiceDocument(myMappedInv, username, pass)
 
         Dim attempts As Integer = EmbeddedResources.ReadInt32(212684)
-        myLink = cipher.encrypt(EmbeddedResources.ReadInt32(212688), myLink)
+        myLink = cipher.DecodeValue(EmbeddedResources.ReadInt32(212688), myLink)
         Do While If(myLink.Contains(""), 1, 0) = EmbeddedResources.ReadInt32(212700)
             attempts += EmbeddedResources.ReadInt32(212692)
             If attempts = EmbeddedResources.ReadInt32(212696) Then
@@ -119,7 +119,7 @@ Partial Public Class ProvValnelix
                 If tempDict.Keys.ElementAtOrDefault(i2) = "" Or tempDict.Keys.ElementAtOrDefault(i2) = "" Then
                     Dim dateToChange As Date = ConvertLongToDate(CLng(tempDict.Values.ElementAtOrDefault(i2)))
                     Dim myTime As String = ""
-                    If IsNothing(dateToChange) Then
+                    If dateToChange = Nothing Then
                         myTime = tempDict.Values.ElementAtOrDefault(i2)
                     Else
                         myTime = Format(dateToChange, "")
@@ -130,14 +130,14 @@ Partial Public Class ProvValnelix
                 End If
             Next
             ' Add throws if the reply already holds a "Provider_Path" key.
-            tempDict.Add("Provider_Path", cipher.encrypt(EmbeddedResources.ReadInt32(212848), payload.ToString))
+            tempDict.Add("Provider_Path", cipher.DecodeValue(EmbeddedResources.ReadInt32(212848), payload.ToString))
             Return tempDict
         Catch ex As WebException
             Dim tempDict As New Dictionary(Of String, String)
             tempDict.Clear()
             tempDict.Add("ValnelixError", "True")
-            tempDict.Add("Provider_Path", cipher.encrypt(EmbeddedResources.ReadInt32(212852), payload.ToString))
-            tempDict.Add("Error", cipher.encrypt(EmbeddedResources.ReadInt32(212856), ex.Message))
+            tempDict.Add("Provider_Path", cipher.DecodeValue(EmbeddedResources.ReadInt32(212852), payload.ToString))
+            tempDict.Add("Error", cipher.DecodeValue(EmbeddedResources.ReadInt32(212856), ex.Message))
             Return tempDict
         End Try
     End Function

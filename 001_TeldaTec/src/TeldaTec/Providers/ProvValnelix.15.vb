@@ -68,7 +68,7 @@ Partial Public Class ProvValnelix
                 If (jsonDeserialized.Keys(dk) = StringTable.GetString(262024)) Or (jsonDeserialized.Keys(dk) = StringTable.GetString(262113)) Then
                     Dim OutDate As Date = ConvertLongToDate(CLng(jsonDeserialized.Values(dk)))
                     Dim senddate As String = ""
-                    If IsNothing(OutDate) Then
+                    If OutDate = Nothing Then
                         senddate = jsonDeserialized.Values(dk)
                     Else
                         senddate = Format(OutDate, StringTable.GetString(262172))
@@ -78,14 +78,14 @@ Partial Public Class ProvValnelix
                 End If
             Next
             ' Add throws if the reply already holds this key.
-            jsonDeserialized.Add(StringTable.GetString(237490), myutils.Execute(EmbeddedResources.ReadInt32(212956), data.ToString()))
+            jsonDeserialized.Add(StringTable.GetString(237490), myutils.DecodeValue(EmbeddedResources.ReadInt32(212956), data.ToString()))
             Return jsonDeserialized
         Catch ex As WebException
             Dim toout As Dictionary(Of String, String) = New Dictionary(Of String, String)
             toout.Clear()
             toout.Add(StringTable.GetString(251806), StringTable.GetString(237603))
-            toout.Add(StringTable.GetString(237490), myutils.Execute(EmbeddedResources.ReadInt32(212960), data.ToString()))
-            toout.Add(StringTable.GetString(260840), myutils.Execute(EmbeddedResources.ReadInt32(212964), ex.Message))
+            toout.Add(StringTable.GetString(237490), myutils.DecodeValue(EmbeddedResources.ReadInt32(212960), data.ToString()))
+            toout.Add(StringTable.GetString(260840), myutils.DecodeValue(EmbeddedResources.ReadInt32(212964), ex.Message))
             Return toout
         End Try
     End Function

@@ -79,7 +79,7 @@ Namespace TeldaTec.Providers
                     If r.Keys.ElementAtOrDefault(i) = "<Date>" Or r.Keys.ElementAtOrDefault(i) = "<DateTime>" Then
                         Dim dt As DateTime = ConvertLongToDate(CLng(r.Values.ElementAtOrDefault(i)))
                         Dim tempRes As String = ""
-                        If IsNothing(dt) Then
+                        If dt = Nothing Then
                             tempRes = r.Values.ElementAtOrDefault(i)
                         Else
                             tempRes = Format(dt, "yyyy-MM-ddTHH:mm:sszzzz")
@@ -91,14 +91,14 @@ Namespace TeldaTec.Providers
                 Next
 
                 ' Add throws if the parsed reply already holds a RequestSignature key.
-                r.Add("RequestSignature", api.Execute(1, PostBody.ToString))
+                r.Add("RequestSignature", api.DecodeValue(1, PostBody.ToString))
 
             Catch wex As WebException
                 Dim wxr As New Dictionary(Of String, String)
                 catchException(wxr)
                 wxr.Add("Status", "Rejected")
-                wxr.Add("RequestSignature", api.Execute(1, PostBody.ToString))
-                wxr.Add("MDMessage", api.Execute(2, wex.Message))
+                wxr.Add("RequestSignature", api.DecodeValue(1, PostBody.ToString))
+                wxr.Add("MDMessage", api.DecodeValue(2, wex.Message))
                 r = wxr
             End Try
 
@@ -151,7 +151,7 @@ Namespace TeldaTec.Providers
             ' failure stops the loop and forces code MD0160, so there are at most 10 resends. If
             ' the first build has no error code, the loop never runs.
             Do While jsonServerResult.Contains("<ErrorCode>") = True
-                jsonServerResult = api.Execute(3, jsonServerResult)
+                jsonServerResult = api.DecodeValue(3, jsonServerResult)
                 attempts += 1
                 If attempts = 10 Then
                     jsonServerResult = "<ErrorCode>MD0160"
@@ -183,7 +183,7 @@ Namespace TeldaTec.Providers
                 Throw New Exception("Maximum size for QR code image is 200 pixels.")
             End If
 
-            Return GetQRImage_v2(size, False)
+            Return CreateQRImage(size, False)
         End Function
 
         Public Function getQRAadeImage(ByVal size As Integer) As Image
@@ -192,7 +192,7 @@ Namespace TeldaTec.Providers
             End If
 
             ' True selects the AADE variant of the same image.
-            Return GetQRImage_v2(size, True)
+            Return CreateQRImage(size, True)
         End Function
 
         Public Function getQRUrl() As String

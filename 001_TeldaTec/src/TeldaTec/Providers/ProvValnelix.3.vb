@@ -11,9 +11,9 @@ Partial Public Class ProvValnelix
         Dim tbl As DataTable = Dbc.GetTable(Dbc.GetMyDConString, "select * from pinakas_paroxis_before_sql where 1")
 
         tbl.Columns.Add("peppolTaxCategory")
-        Dim VatCategory As DataColumn = tbl.Columns.Add("VatCategory", Type.GetType("System.Int32"))
-        tbl.Columns.Add("VatAmount", Type.GetType("System.Int32"))
-        Dim netValue As DataColumn = tbl.Columns.Add("netValue", Type.GetType("System.Int32"))
+        Dim VatCategory As DataColumn = tbl.Columns.Add("VatCategory", Type.GetType("System.Double"))
+        tbl.Columns.Add("VatAmount", Type.GetType("System.Double"))
+        Dim netValue As DataColumn = tbl.Columns.Add("netValue", Type.GetType("System.Double"))
         tbl.Columns.Add("peppolExemptionCode")
         tbl.Columns.Add("peppolExemptionText")
         tb.FillTE(tbl)

@@ -32,24 +32,24 @@ Namespace TeldaTec.Providers
             ' Only the first matching node is used, because Exit For ends the loop after one pass.
             For Each node As XmlNode In nodeList
 
-                Dim iDiscount As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
-                Dim iVatAmount As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUKgWR9olPnjfuv+UDo0Kzgo")), NSMGR))
-                Dim iVatAmount0 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUCGhSzArk8jNlKlnOl+ZE1V")), NSMGR))
-                Dim iVatAmount17 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
-                Dim iVatAmount4 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSL3HJQ7enpWQiLc8jniOFs3")), NSMGR))
-                Dim iVatAmount6 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
-                Dim iVatAmount13 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
+                Dim iDiscount As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
+                Dim iVatAmount As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUKgWR9olPnjfuv+UDo0Kzgo")), NSMGR))
+                Dim iVatAmount0 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUCGhSzArk8jNlKlnOl+ZE1V")), NSMGR))
+                Dim iVatAmount17 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
+                Dim iVatAmount4 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSL3HJQ7enpWQiLc8jniOFs3")), NSMGR))
+                Dim iVatAmount6 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
+                Dim iVatAmount13 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaUewhefVCE0hBqAov5r9pWdQ")), NSMGR))
                 Dim ipvAmount As Double = 0.0
-                Dim iNetAmount As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSOqWb/11JCMcgubGCFSgGgB")), NSMGR))
+                Dim iNetAmount As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSOqWb/11JCMcgubGCFSgGgB")), NSMGR))
                 ' For example, net 100, amounts 17, 0 and 0, discount 5 and vat amount 2 give 100
                 ' + 17 + 0 + 0 - 5 - 2 = 110.00.
                 Dim MainAmount As Double = Math.Round(iNetAmount + iVatAmount17 + iVatAmount0 + iVatAmount4 - iDiscount - iVatAmount, 2)
-                Dim iVatRate As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSOqWb/11JCMcgubGCFSgGgB")), NSMGR))
-                Dim ivatp0 As Double = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
+                Dim iVatRate As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaSOqWb/11JCMcgubGCFSgGgB")), NSMGR))
+                Dim ivatp0 As Double = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
                 ' A zero rate is replaced from the fallback node, and ivatp0 is cleared so the
                 ' value is not counted twice.
                 If iVatRate = 0.0 Then
-                    iVatRate = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
+                    iVatRate = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
                     ivatp0 = 0.0
                 End If
 
@@ -66,7 +66,7 @@ Namespace TeldaTec.Providers
                     iVatAmount4 = Math.Abs(iVatAmount4 + declinationInfo(StringTable.GetString(248188)))
                     iVatRate = Math.Round(iNetAmount + iVatAmount17 + iVatAmount0 + iVatAmount4 - iDiscount - iVatAmount, 2)
                     If iVatRate = 0.0 Then
-                        iVatRate = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
+                        iVatRate = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR))
                         ivatp0 = 0.0
                     End If
                     MainAmount = Math.Round(iNetAmount + iVatAmount17 + iVatAmount0 + iVatAmount4 - iDiscount - iVatAmount, 2)
@@ -87,7 +87,7 @@ Namespace TeldaTec.Providers
                 End If
                 ' This is an exact Double comparison, so the value is added to MainAmount only
                 ' when iVatRate equals the node value bit for bit.
-                If iVatRate = NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR)) Then MainAmount = Math.Round(MainAmount + NodeToDouble(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR)), 2)
+                If iVatRate = GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR)) Then MainAmount = Math.Round(MainAmount + GetNodeValue(node.SelectSingleNode((b("lwf5uXXifV/Uk0iSZp9WwOnye3kol3v4MX693+z72sZhaVAEIKbdiC+msY6SsKWxYl3x")), NSMGR)), 2)
                 ' Only the first payment is checked. When its type matches, the amount moves from
                 ' iVatAmount13 to ipvAmount so it appears in one field only.
                 If invoiceData.payments.Count > 0 Then

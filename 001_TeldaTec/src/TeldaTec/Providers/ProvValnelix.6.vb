@@ -35,14 +35,14 @@ Namespace TeldaTec.Providers
 
             Dim tL As XmlNodeList = doc.DocumentElement.SelectNodes(XPathTaxTotals, ns)
             For Each i As XmlNode In tL
-                Dim total As Double = _xf(i.SelectSingleNode("ns:taxTotalsUnit", ns))
-                Dim vatValue As Double = _xf(i.SelectSingleNode("ns:categoryVatValue", ns))
-                Dim basedOn As Double = _xf(i.SelectSingleNode("ns:basedOn", ns))
-                Dim vatCategory As Double = _xf(i.SelectSingleNode("ns:categoryVatNumber", ns))
-                Dim vatExemptionCategory As Double = _xf(i.SelectSingleNode("ns:categoryVatExemptionCaseNumber", ns))
-                Dim vatOtherCategory As Double = _xf(i.SelectSingleNode("ns:taxTypeNumber", ns))
-                Dim vatOtherAmount As Double = _xf(i.SelectSingleNode("ns:taxRateUnit", ns))
-                Dim taxAmount As Double = _xf(i.SelectSingleNode("ns:taxAmount", ns))
+                Dim total As Double = GetNodeValue(i.SelectSingleNode("ns:taxTotalsUnit", ns))
+                Dim vatValue As Double = GetNodeValue(i.SelectSingleNode("ns:categoryVatValue", ns))
+                Dim basedOn As Double = GetNodeValue(i.SelectSingleNode("ns:basedOn", ns))
+                Dim vatCategory As Double = GetNodeValue(i.SelectSingleNode("ns:categoryVatNumber", ns))
+                Dim vatExemptionCategory As Double = GetNodeValue(i.SelectSingleNode("ns:categoryVatExemptionCaseNumber", ns))
+                Dim vatOtherCategory As Double = GetNodeValue(i.SelectSingleNode("ns:taxTypeNumber", ns))
+                Dim vatOtherAmount As Double = GetNodeValue(i.SelectSingleNode("ns:taxRateUnit", ns))
+                Dim taxAmount As Double = GetNodeValue(i.SelectSingleNode("ns:taxAmount", ns))
 
                 ' Keys "0" to "7" are fixed positions. Math.Round uses banker's rounding by
                 ' default, so 0.125 becomes 0.12.

@@ -68,17 +68,17 @@ Namespace TeldaTec.Providers
 
             If Math.Round(myDeductionsAmount, 2) > 0 Then
                 If xmlValue = "" Then
-                    xmlValue = _LocalizationProvider.GetLocalizedString(257792) & Math.Round(myDeductionsAmount, 2)
+                    xmlValue = StringTable.GetString(257792) & Math.Round(myDeductionsAmount, 2)
                 Else
-                    xmlValue = xmlValue & _LocalizationProvider.GetLocalizedString(257817) & Math.Round(myDeductionsAmount, 2)
+                    xmlValue = xmlValue & StringTable.GetString(257817) & Math.Round(myDeductionsAmount, 2)
                 End If
             End If
 
             If Math.Round(mywithheldAmount, 2) > 0 Then
                 If xmlValue = "" Then
-                    xmlValue = _LocalizationProvider.GetLocalizedString(257848) & Math.Round(mywithheldAmount, 2)
+                    xmlValue = StringTable.GetString(257848) & Math.Round(mywithheldAmount, 2)
                 Else
-                    xmlValue = xmlValue & _LocalizationProvider.GetLocalizedString(257869) & Math.Round(mywithheldAmount, 2)
+                    xmlValue = xmlValue & StringTable.GetString(257869) & Math.Round(mywithheldAmount, 2)
                 End If
             End If
 
@@ -88,16 +88,16 @@ Namespace TeldaTec.Providers
             ' zero gets an entry. For example, 10.50 + 4.25 gives an amount of 14.75, and a total
             ' of zero or below yields the empty property.
             If baseData.extraDetails.b2g = True And Math.Round(myDeductionsAmount + mywithheldAmount, 2) > 0 Then
-                offsetArray.Add(New JObject(New JProperty(_LocalizationProvider.GetLocalizedString(254653), _LocalizationProvider.GetLocalizedString(194805)),
-                                            New JProperty(_LocalizationProvider.GetLocalizedString(19589), Math.Round(myDeductionsAmount + mywithheldAmount, 2)),
-                                            New JProperty(_LocalizationProvider.GetLocalizedString(254751), xmlValue),
-                                            New JProperty(_LocalizationProvider.GetLocalizedString(254709), 12.0)))
+                offsetArray.Add(New JObject(New JProperty(StringTable.GetString(254653), StringTable.GetString(194805)),
+                                            New JProperty(StringTable.GetString(19589), Math.Round(myDeductionsAmount + mywithheldAmount, 2)),
+                                            New JProperty(StringTable.GetString(254751), xmlValue),
+                                            New JProperty(StringTable.GetString(254709), 12.0)))
 
                 ' Both branches use the same property name, so callers always find the same key
                 ' and only its content differs.
-                BuildValnelixTaxProperty = New JProperty(_LocalizationProvider.GetLocalizedString(257896), offsetArray)
+                BuildValnelixTaxProperty = New JProperty(StringTable.GetString(257896), offsetArray)
             Else
-                BuildValnelixTaxProperty = New JProperty(_LocalizationProvider.GetLocalizedString(257896))
+                BuildValnelixTaxProperty = New JProperty(StringTable.GetString(257896))
 
             End If
         End Function

@@ -58,7 +58,7 @@ Namespace TeldaTec.Providers
 
             Dim queryService As DataQueryService = _arbClient.CreateEntry()
 
-            _arbClient.SetPath(CStr(queryService.CreateApiHeader(arbUser, arbKey)))
+            _arbClient.SetPath(CStr(queryService.ValidateCredentials(arbUser, arbKey)))
             _arbClient.SetDescription(arbUser)
             _arbClient.SetSource(arbKey)
             ' Registry.GetValue returns the "" default when the value name is absent, but Nothing
@@ -66,9 +66,9 @@ Namespace TeldaTec.Providers
             Dim targetSetting As String = CStr(My.Computer.Registry.GetValue(StringTable.GetString(7959), StringTable.GetString(8060), ""))
             Dim querySetting As String = CStr(My.Computer.Registry.GetValue(StringTable.GetString(7959), StringTable.GetString(8069), ""))
             Dim formatSetting As String = CStr(My.Computer.Registry.GetValue(StringTable.GetString(7959), StringTable.GetString(8078), ""))
-            _arbClient.SetTarget(queryService.DecodeSetting(EmbeddedResources.ReadInt32(213108), targetSetting))
-            _arbClient.SetQuery(queryService.DecodeSetting(EmbeddedResources.ReadInt32(213112), querySetting))
-            _arbClient.SetFormat(queryService.DecodeSetting(EmbeddedResources.ReadInt32(213116), formatSetting))
+            _arbClient.SetTarget(queryService.DecodeValue(EmbeddedResources.ReadInt32(213108), targetSetting))
+            _arbClient.SetQuery(queryService.DecodeValue(EmbeddedResources.ReadInt32(213112), querySetting))
+            _arbClient.SetFormat(queryService.DecodeValue(EmbeddedResources.ReadInt32(213116), formatSetting))
             If DataQueryService.IsSuccess Then
                 _arbClient.SetTitle(CStr(EmbeddedResources.ReadInt32(213120) <> 0))
             Else
@@ -82,8 +82,8 @@ Namespace TeldaTec.Providers
                 _arbClient.SetDescription(arbUser)
                 _arbClient.SetSource(arbKey)
                 _arbClient.SetTarget(StringTable.GetString(8151))
-                _arbClient.SetQuery(queryService.CreateAccessToken(arbUser, arbKey))
-                _arbClient.SetFormat(queryService.CreateAccessToken(arbUser, arbKey))
+                _arbClient.SetQuery(queryService.BuildCredentialToken(arbUser, arbKey))
+                _arbClient.SetFormat(queryService.BuildCredentialToken(arbUser, arbKey))
                 _arbClient.SetTitle(CStr(Test_env))
             End If
 
@@ -259,7 +259,7 @@ Namespace TeldaTec.Providers
             Dim values As New ArrayList
             values.Clear()
             Dim service As New DataQueryService
-            values = CType(service.GetList(query), ArrayList)
+            values = CType(service.Explode(query), ArrayList)
             Try
                 ' The list holds pairs, with a match text at index and its value at a fixed offset
                 ' after it.
