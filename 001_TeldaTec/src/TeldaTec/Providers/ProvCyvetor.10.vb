@@ -75,8 +75,8 @@ Partial Public Class ProvCyvetor
         ' This clears the value that getQRUrl returns.
         _cachedStatus = ""
         Dim sendInvoices As MyDataApi.SendInvoices = New MyDataApi.SendInvoices("", "", AFM, authentication, False, False)
-        sendInvoices.toXMLstring(invoiceXML, False, True)
-        Dim sendData As String = sendInvoices.toXMLstring(invoiceXML, False, True)
+        sendInvoices.PrepareInvoiceAsXml(invoiceXML, False, True)
+        Dim sendData As String = sendInvoices.PrepareInvoiceAsXml(invoiceXML, False, True)
         Return sendInvoices.ToString()
     End Function
 
