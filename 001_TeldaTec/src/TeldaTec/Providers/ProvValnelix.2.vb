@@ -32,9 +32,9 @@ Partial Public Class ProvValnelix
                                 line.VatCategory = Lines(i).VatCategory And line.fuelCode = Lines(i).fuelCode Then
                     ' Each sum is rounded to 5 decimals at every merge, so 1.234564 + 1 stores
                     ' 2.23456.
-                    Lines(i).Quantity = Decimal.Round(Lines(i).Quantity + line.Quantity, 5)
-                    Lines(i).VatAmount = Decimal.Round(Lines(i).VatAmount + line.VatAmount, 5)
-                    Lines(i).netValue = Decimal.Round(Lines(i).netValue + line.netValue, 5)
+                    Lines(i).Quantity = Math.Round(Lines(i).Quantity + line.Quantity, 5)
+                    Lines(i).VatAmount = Math.Round(Lines(i).VatAmount + line.VatAmount, 5)
+                    Lines(i).netValue = Math.Round(Lines(i).netValue + line.netValue, 5)
                     found = 1
                     Exit For
                 End If

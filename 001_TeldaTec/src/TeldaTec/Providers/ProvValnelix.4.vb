@@ -105,8 +105,8 @@ Partial Public Class ProvValnelix
                                     ),
                                     New JProperty(xsums),
                                     New JProperty(xamntUnit, New JObject(
-                                                New JProperty("unitPrice", Math.Round((item.lines(i).netValue + tmpLine.discountAmount) / item.lines(i).Quantity, 8)),
-                                                New JProperty("unitDiscount", Math.Round(tmpLine.discountAmount / item.lines(i).Quantity, 8)),
+                                                New JProperty("unitPrice", Math.Round((item.lines(i).netValue + tmpLine.discountAmount.Value) / item.lines(i).Quantity, 8)),
+                                                New JProperty("unitDiscount", Math.Round(tmpLine.discountAmount.Value / item.lines(i).Quantity, 8)),
                                                 New JProperty("unitPriceWithVat", uvFinal),
                                                 New JProperty("currency", "EUR"),
                                                 New JProperty("unitCode", "")
