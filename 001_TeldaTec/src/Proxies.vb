@@ -466,3 +466,11 @@ Friend NotInheritable Class SingletonHolder0163
     End Function
 End Class
 #End Region
+
+#Region "Project calls"
+Friend NotInheritable Class SingletonHolder0963
+    Friend Shared Function Invoke(AADEUserID As String, OcpApimSubscriptionKey As String, ExecuteEntityVatNumber As String, User As String, Key As String, Test_env As Boolean) As TeldaTec.MyDataApi.CancelInvoice
+        Return New TeldaTec.MyDataApi.CancelInvoice(AADEUserID, OcpApimSubscriptionKey, ExecuteEntityVatNumber, User, Key, Test_env)
+    End Function
+End Class
+#End Region
