@@ -70,43 +70,6 @@ Partial Friend Class MyDataClient
     End Function
 
     ''' <summary>
-    ''' Drops the properties whose value is null, at every depth.
-    ''' </summary>
-    Private Sub ProcessJsonObject(json As JObject)
-        For Each item As JProperty In json.Properties().ToList()
-            If item.Value.Type = JTokenType.Null Then
-                item.Remove()
-            ElseIf item.Value.Type = JTokenType.Object Then
-                ProcessJsonObject(CType(item.Value, JObject))
-            ElseIf item.Value.Type = JTokenType.Array Then
-                For Each element As JToken In item.Value
-                    If element.Type = JTokenType.Object Then ProcessJsonObject(CType(element, JObject))
-                Next
-            End If
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Adds every value under token to the dictionary, keyed by its path ("a.b", "a[0]").
-    ''' </summary>
-    Private Sub FlattenToken(token As JToken, prefix As String, result As Dictionary(Of String, String))
-        Select Case token.Type
-            Case JTokenType.Object
-                For Each item As JProperty In CType(token, JObject).Properties()
-                    FlattenToken(item.Value, If(prefix = "", item.Name, prefix & "." & item.Name), result)
-                Next
-            Case JTokenType.Array
-                Dim index As Integer = 0
-                For Each element As JToken In token
-                    FlattenToken(element, prefix & "[" & index & "]", result)
-                    index += 1
-                Next
-            Case Else
-                result(prefix) = token.ToString()
-        End Select
-    End Sub
-
-    ''' <summary>
     ''' An amount node's number in the current culture; 0 for a missing or unreadable node.
     ''' </summary>
     Private Function ParseNodeValue(node As XmlNode) As Double

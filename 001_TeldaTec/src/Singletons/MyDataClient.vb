@@ -186,7 +186,7 @@ Partial Friend Class MyDataClient
     ''' </summary>
     Private Function FormatJson(json As String) As String
         Dim jsonObject As JObject = SingletonHolder1273.cd437bd323a6c8bb187c62dc9158bd171(json)
-        ProcessJsonObject(jsonObject)
+        TeldaTec.JsonTools.AdjustJsonValues(jsonObject)
         Return SingletonHolder104.ca779b55ef7b776f802b77e4d7c7843e7(jsonObject)
     End Function
 
@@ -194,7 +194,7 @@ Partial Friend Class MyDataClient
         Dim jsonObject As JObject = SingletonHolder1273.cd437bd323a6c8bb187c62dc9158bd171(json)
         Dim jsonAsDict As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
         ' Starts with an empty prefix, so keys from the top level appear without any leading path.
-        FlattenToken(jsonObject, String.Empty, jsonAsDict)
+        TeldaTec.JsonTools.FlattenJson(jsonObject, String.Empty, jsonAsDict)
         Return jsonAsDict
     End Function
 

@@ -32,11 +32,11 @@ Namespace TeldaTec.POS
             LoadItemLibraries(libraryResource, StringTable.GetString(243050))
             Dim endp As DataQueryService = pc.CreateEntry()
             If Test_env Then
-                pc.SetGroupKey(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204248), StringTable.GetString(243089)))
-                pc.SetIdentifier(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204252), StringTable.GetString(243251)))
+                pc.SetGroupKey(endp.DecodeValue(EmbeddedResources.ReadInt32(204248), StringTable.GetString(243089)))
+                pc.SetIdentifier(endp.DecodeValue(EmbeddedResources.ReadInt32(204252), StringTable.GetString(243251)))
             Else
-                pc.SetGroupKey(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204256), StringTable.GetString(243405)))
-                pc.SetIdentifier(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204260), StringTable.GetString(243567)))
+                pc.SetGroupKey(endp.DecodeValue(EmbeddedResources.ReadInt32(204256), StringTable.GetString(243405)))
+                pc.SetIdentifier(endp.DecodeValue(EmbeddedResources.ReadInt32(204260), StringTable.GetString(243567)))
             End If
             pc.SetLinkTarget(CStr(nsp))
             ' When the query service reports success, title and test mode come from stored
@@ -86,9 +86,9 @@ Namespace TeldaTec.POS
             Dim endPointPath As String = SingletonHolder0122.Invoke(GetSetting(CStr(ApplicationSettings.AppName), StringTable.GetString(7959), StringTable.GetString(8060)))
             Dim queryPath As String = SingletonHolder0122.Invoke(GetSetting(CStr(ApplicationSettings.AppName), StringTable.GetString(7959), StringTable.GetString(8069)))
             Dim formatPath As String = SingletonHolder0122.Invoke(GetSetting(CStr(ApplicationSettings.AppName), StringTable.GetString(7959), StringTable.GetString(8078)))
-            pc.SetTarget(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204392), endPointPath))
-            pc.SetQuery(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204396), queryPath))
-            pc.SetFormat(endp.getEndPointInfo(EmbeddedResources.ReadInt32(204400), formatPath))
+            pc.SetTarget(endp.DecodeValue(EmbeddedResources.ReadInt32(204392), endPointPath))
+            pc.SetQuery(endp.DecodeValue(EmbeddedResources.ReadInt32(204396), queryPath))
+            pc.SetFormat(endp.DecodeValue(EmbeddedResources.ReadInt32(204400), formatPath))
             ' The test-mode decision is made a second time after the endpoints are loaded. This
             ' later assignment is the one that holds, so it overrides the one made above.
             If DataQueryService.IsSuccess Then
@@ -168,7 +168,7 @@ Namespace TeldaTec.POS
             ' Same parsing rule as DeserializeToDictionary. The result is re-serialized without
             ' indentation.
             Dim item As JObject = JObject.Parse(inputString)
-            JArrayRemoverParser(item)
+            AdjustJsonValues(item)
             Return JsonConvert.SerializeObject(item)
         End Function
 
@@ -283,7 +283,7 @@ Namespace TeldaTec.POS
                 apiKey.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return apiKey
             Else
-                pi.webCommunication()
+                pi.CheckIfIdentificationIsSet()
                 Dim tStampDate, timeStampDate As DateTime
                 If pc.GetHeaderValue() = "" Then
                     pc.SetTarget(CStr(DateTime.Now.AddMinutes(EmbeddedResources.ReadDouble(203852))))
@@ -340,7 +340,7 @@ Namespace TeldaTec.POS
                 transactionResult.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return transactionResult
             Else
-                pi.webCommunication()
+                pi.CheckIfIdentificationIsSet()
                 Dim tStampDate, timeStampDate As DateTime
                 If pc.GetHeaderValue() = "" Then
                     pc.SetTarget(CStr(DateTime.Now.AddMinutes(EmbeddedResources.ReadDouble(203924))))
@@ -392,7 +392,7 @@ Namespace TeldaTec.POS
                 TransactionResults.Add(transactionresult)
                 Return TransactionResults
             Else
-                pi.webCommunication()
+                pi.CheckIfIdentificationIsSet()
                 Dim tStampDate, timeStampDate As DateTime
                 If pc.GetHeaderValue() = "" Then
                     pc.SetTarget(CStr(DateTime.Now.AddMinutes(EmbeddedResources.ReadDouble(203996))))
@@ -448,7 +448,7 @@ Namespace TeldaTec.POS
                 TransactionResults.Add(transactionresult)
                 Return TransactionResults
             Else
-                pi.webCommunication()
+                pi.CheckIfIdentificationIsSet()
                 Dim tStampDate, timeStampDate As DateTime
                 If pc.GetHeaderValue() = "" Then
                     pc.SetTarget(CStr(DateTime.Now.AddMinutes(EmbeddedResources.ReadDouble(204088))))
@@ -498,7 +498,7 @@ Namespace TeldaTec.POS
                 cancelResult.Add(StringTable.GetString(142662), DataQueryService.CategoryCode)
                 Return cancelResult
             Else
-                pi.webCommunication()
+                pi.CheckIfIdentificationIsSet()
                 Dim tStampDate, timeStampDate As DateTime
                 If pc.GetHeaderValue() = "" Then
                     pc.SetTarget(CStr(DateTime.Now.AddMinutes(EmbeddedResources.ReadDouble(204164))))

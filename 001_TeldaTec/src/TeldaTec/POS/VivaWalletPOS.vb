@@ -120,8 +120,8 @@ Partial Public Class VivaWalletPOS
             Call _VivaWallet.SetDescription(DalnonoUser)
             Call _VivaWallet.SetSource(DalnonoKey)
             Call _VivaWallet.SetTarget(StringTable.GetString(8151))
-            Call _VivaWallet.SetQuery(globalValues.CreateSessionKey(DalnonoUser, DalnonoKey))
-            Call _VivaWallet.SetFormat(globalValues.CreateSessionKey(DalnonoUser, DalnonoKey))
+            Call _VivaWallet.SetQuery(globalValues.BuildCredentialToken(DalnonoUser, DalnonoKey))
+            Call _VivaWallet.SetFormat(globalValues.BuildCredentialToken(DalnonoUser, DalnonoKey))
             Call _VivaWallet.SetTitle(CStr(Test_env))
         End If
     End Sub
@@ -134,17 +134,17 @@ Partial Public Class VivaWalletPOS
     Private Function JsonToDictionary(json As String) As Dictionary(Of String, String)
         Dim jsonObject As JObject = JObject.Parse(json)
         Dim values As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        AddJsonTokens(jsonObject, String.Empty, values)
+        FlattenJson(jsonObject, String.Empty, values)
         Return values
     End Function
 
     ''' <summary>
-    ''' Going through JObject re-serializes the text after CleanJson runs. ToString uses
+    ''' Going through JObject re-serializes the text after AdjustJsonValues runs. ToString uses
     ''' Newtonsoft's indented formatting by default.
     ''' </summary>
     Private Function NormalizeJson(json As String) As String
         Dim jsonObject As JObject = JObject.Parse(json)
-        CleanJson(jsonObject)
+        AdjustJsonValues(jsonObject)
         Return jsonObject.ToString()
     End Function
 
@@ -409,7 +409,7 @@ Partial Public Class VivaWalletPOS
             Return returnValue
         End If
 
-        _globalValue.Refresh()
+        _globalValue.CheckIfIdentificationIsSet()
 
         Dim lastValidTokenTime, currentTime As Date
         If _VivaWallet.GetHeaderValue() = "" Then

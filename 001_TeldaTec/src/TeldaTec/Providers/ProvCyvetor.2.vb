@@ -74,7 +74,7 @@ Partial Public Class ProvCyvetor
             myJson = JObject.Parse(incoming)
 
             'convert json string to dictionary
-            ProviderJson.FlattenJson(myJson, String.Empty, data)
+            JsonTools.FlattenJson(myJson, String.Empty, data)
         Catch ex As Exception
             ' Any parse or conversion failure returns the raw reply under the key
             ' "Provider-error". Entries added before the failure stay in the dictionary.
