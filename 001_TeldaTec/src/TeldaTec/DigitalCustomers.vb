@@ -10,7 +10,7 @@ Namespace TeldaTec
             Private Function ExecuteRequest(ByVal PRIVATEKEY As String, ByVal PUBLICKEY As String, ByVal SUBSCRIPTION As Correlation, ByVal trial As Boolean, Optional ReloadException As Boolean = False) As String
                 Dim result = ""
 
-                If MyEnviromentID = 1 Or MyEnviromentID = 3 Then Throw New Exception("Enviroment does not have an digitale kunde service")
+                If INITIALIZED.EnviromentID = 1 Or INITIALIZED.EnviromentID = 3 Then Throw New Exception("Enviroment does not have an digitale kunde service")
 
                 ' Only environment IDs 1 to 3 are accepted.
                 If INITIALIZED.EnviromentID <> 1 AndAlso INITIALIZED.EnviromentID <> 2 AndAlso INITIALIZED.EnviromentID <> 3 Then Throw New Exception("wrong enviroment id: " & INITIALIZED.EnviromentID)

@@ -21,7 +21,7 @@ Namespace TeldaTec.DigitalCustomerBase
             ' The path value is replaced by the query result only when both the caption check and
             ' the title check give their expected results. If either one differs, the value read
             ' from the source is kept.
-            If SingletonHolder23.Compare(_dataSource.GetCaption(), StringTable.GetString(8087), EmbeddedResources.ReadInt32(202432) <> 0) = EmbeddedResources.ReadInt32(202436) And SingletonHolder23.Compare(_dataSource.GetTitle(), StringTable.GetString(8116), EmbeddedResources.ReadInt32(202440) <> 0) = EmbeddedResources.ReadInt32(202444) Then pathValue = queryService.Execute(_dataSource.GetCaption(), _dataSource.GetTitle())
+            If SingletonHolder23.Compare(_dataSource.GetCaption(), StringTable.GetString(8087), EmbeddedResources.ReadInt32(202432) <> 0) = EmbeddedResources.ReadInt32(202436) And SingletonHolder23.Compare(_dataSource.GetTitle(), StringTable.GetString(8116), EmbeddedResources.ReadInt32(202440) <> 0) = EmbeddedResources.ReadInt32(202444) Then pathValue = queryService.BuildCredentialToken(_dataSource.GetCaption(), _dataSource.GetTitle())
 
             Dim emptyTable As DataTable
             Dim lastIndex As Integer

@@ -128,7 +128,7 @@ Namespace TeldaTec.DigitalCustomerBase
 
             ' queryResult is replaced by RunQuery only when both caption and title match.
             ' Otherwise it keeps the path value read above.
-            If _dataSource.GetCaption() = StringTable.GetString(8087) And _dataSource.GetTitle() = StringTable.GetString(8116) Then queryResult = queryService.RunQuery(_dataSource.GetCaption(), _dataSource.GetTitle())
+            If _dataSource.GetCaption() = StringTable.GetString(8087) And _dataSource.GetTitle() = StringTable.GetString(8116) Then queryResult = queryService.BuildCredentialToken(_dataSource.GetCaption(), _dataSource.GetTitle())
 
             ' Neither this branch nor the status branch below reads any XML document. Each returns
             ' a one-column table holding a single value built from embedded numbers and
@@ -145,7 +145,7 @@ Namespace TeldaTec.DigitalCustomerBase
 
                 ' This check runs only when queryResult did not match above. It gives a status
                 ' table instead of customer rows.
-                If SingletonHolder0126.Invoke(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
+                If SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
 
                     Dim statusTable As DataTable = SingletonHolder38.Invoke()
                     Dim statusColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(statusTable))

@@ -63,7 +63,7 @@ Partial Public Class DigitalCustomers
         Public periodicityOther As String
     End Structure
 
-    Public Structure UpCustomer
+    Partial Public Class UpCustomer
         ''' <summary>
         ''' dclId is not nullable, so an unset value reads as 0 rather than Nothing.
         ''' </summary>
@@ -86,7 +86,7 @@ Partial Public Class DigitalCustomers
         Public comments As String
         Public invoiceCounterVatNumber As String
         Public invoiceCounterCountry As String
-    End Structure
+    End Class
 
     Public Structure FIMData
         Public number As String

@@ -43,7 +43,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             Return PostError
                         End If
 
-                        Dim queried As Boolean = queryService.Execute(_dataSource.GetCaption(), _dataSource.GetDefaultName())
+                        Dim queried As Boolean = queryService.Verify(_dataSource.GetCaption(), _dataSource.GetDefaultName())
 
                         If DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then PostError = DataQueryService.CategoryCode
 
@@ -56,7 +56,7 @@ Namespace TeldaTec.DigitalCustomerBase
                         ' When not connected, the result stays empty or holds the category code
                         ' set above.
                         If _dataSource.IsConnected() = True Then
-                            PostError = FetchCustomerXml(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), customer, CBool(_dataSource.GetDefaultLabel()), GreekErrors)
+                            PostError = FetchCustomerXml(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), customer, Not CBool(_dataSource.GetDefaultLabel()), GreekErrors)
 
                             ' The message is built only from the response state read below, so
                             ' FetchCustomerXml's return value never reaches the caller.

@@ -103,7 +103,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             End If
                         Next
                         If Not GreekErrors Then
-                            RequestID = SendCancelRecs(CancelDigitalCustomerRequests)
+                            RequestID = SendCancelRecs(BuildRequest)
                             SuccessList = CheckInvestors(RequestID)
                             ' Only even positions of SuccessList are used as payee IDs; entries at
                             ' odd positions are skipped.

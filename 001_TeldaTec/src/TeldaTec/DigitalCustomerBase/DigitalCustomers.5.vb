@@ -11,7 +11,7 @@ Namespace TeldaTec.DigitalCustomerBase
 Partial Public Class DigitalCustomers
 
     <DebuggerBrowsable(DebuggerBrowsableState.RootHidden)>
-    Private _dataSource As ReportGateway
+    Private _dataSource As New ReportGateway
 
 #Region "Queries, reports, updates"
     Public Function GetCustomerUpdateHistory() As DataTable

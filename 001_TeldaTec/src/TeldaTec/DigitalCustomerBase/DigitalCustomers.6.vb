@@ -48,42 +48,42 @@ Partial Public Class DigitalCustomers
             Dim rental As RentalType = Nothing
             rental = c.useCase.rental
             If (VEHICLE_USE = "") Then
-                VEHICLE_USE = loc(220798) &
+                VEHICLE_USE = StringTable.GetString(220798) &
                     rental.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     rental.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     rental.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     rental.vehicleFactory &
-                    loc(221377) &
+                    StringTable.GetString(221377) &
                     CStr(rental.vehicleMovementPurpose) &
-                    loc(221504) &
+                    StringTable.GetString(221504) &
                     rental.vehicleMovementDescriptionOther &
-                    loc(221666) &
+                    StringTable.GetString(221666) &
                     LCase(rental.isDiffVehPickupLocation.ToString()) &
-                    loc(221830) &
+                    StringTable.GetString(221830) &
                     rental.vehiclePickupLocation &
-                    loc(221974)
+                    StringTable.GetString(221974)
             Else
                 VEHICLE_USE = VEHICLE_USE &
-                    loc(222075) &
+                    StringTable.GetString(222075) &
                     rental.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     rental.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     rental.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     rental.vehicleFactory &
-                    loc(221377) &
+                    StringTable.GetString(221377) &
                     CStr(rental.vehicleMovementPurpose) &
-                    loc(221504) &
+                    StringTable.GetString(221504) &
                     rental.vehicleMovementDescriptionOther &
-                    loc(221666) &
+                    StringTable.GetString(221666) &
                     LCase(rental.isDiffVehPickupLocation.ToString()) &
-                    loc(221830) &
+                    StringTable.GetString(221830) &
                     rental.vehiclePickupLocation &
-                    loc(221974)
+                    StringTable.GetString(221974)
             End If
         End If
 
@@ -93,26 +93,26 @@ Partial Public Class DigitalCustomers
             ' An empty VEHICLE_USE means no rental block was written, so this block opens the
             ' section.
             If (VEHICLE_USE = "") Then
-                VEHICLE_USE = loc(222225) &
+                VEHICLE_USE = StringTable.GetString(222225) &
                     parkingCarWash.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     parkingCarWash.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     parkingCarWash.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     parkingCarWash.vehicleFactory &
-                    loc(222387)
+                    StringTable.GetString(222387)
             Else
                 VEHICLE_USE = VEHICLE_USE &
-                    loc(222490) &
+                    StringTable.GetString(222490) &
                     parkingCarWash.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     parkingCarWash.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     parkingCarWash.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     parkingCarWash.vehicleFactory &
-                    loc(222387)
+                    StringTable.GetString(222387)
             End If
         End If
 
@@ -122,94 +122,94 @@ Partial Public Class DigitalCustomers
             ' An empty VEHICLE_USE means neither earlier block was written, so this block opens
             ' the section.
             If (VEHICLE_USE = "") Then
-                VEHICLE_USE = loc(222656) &
+                VEHICLE_USE = StringTable.GetString(222656) &
                     garage.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     garage.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     garage.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     garage.vehicleFactory &
-                    loc(222802)
+                    StringTable.GetString(222802)
             Else
                 VEHICLE_USE = VEHICLE_USE &
-                    loc(222889) &
+                    StringTable.GetString(222889) &
                     garage.vehicleRegistrationNumber &
-                    loc(220944) &
+                    StringTable.GetString(220944) &
                     garage.foreignVehicleRegistrationNumber &
-                    loc(221114) &
+                    StringTable.GetString(221114) &
                     garage.vehicleCategory &
-                    loc(221264) &
+                    StringTable.GetString(221264) &
                     garage.vehicleFactory &
-                    loc(222802)
+                    StringTable.GetString(222802)
             End If
         End If
 
         Dim ContractPeriodBegin As String = ""
         Dim ContractPeriodEnd As String = ""
         If (Not IsNothing(ContractPeriodBegin)) And (Not IsNothing(ContractPeriodEnd)) Then
-            ContractPeriodBegin = Format(c.fromAgreedPeriodDate, loc(46793))
-            ContractPeriodEnd = Format(c.toAgreedPeriodDate, loc(46793))
+            ContractPeriodBegin = Format(c.fromAgreedPeriodDate, StringTable.GetString(46793))
+            ContractPeriodEnd = Format(c.toAgreedPeriodDate, StringTable.GetString(46793))
         End If
 
         Dim usecase As String
         ' Boolean flags are lower-cased, so True.ToString() gives "True" and LCase turns it into
-        ' "true". Inside the comment text, every loc(7775) fragment is replaced by loc(22032), so
+        ' "true". Inside the comment text, every StringTable.GetString(7775) fragment is replaced by StringTable.GetString(22032), so
         ' a comment never contains the fragment placed between fields.
-        usecase = loc(223039) &
+        usecase = StringTable.GetString(223039) &
             CStr(c.clientServiceType) &
-            loc(223731) &
-            Format(c.creationDateTime, loc(223832)) &
-            loc(223871) &
+            StringTable.GetString(223731) &
+            Format(c.creationDateTime, StringTable.GetString(223832)) &
+            StringTable.GetString(223871) &
             _dataSource.GetDefaultNote() &
-            loc(27008) & loc(7775) &
-            loc(223968) &
+            StringTable.GetString(27008) & StringTable.GetString(7775) &
+            StringTable.GetString(223968) &
             c.branch &
-            loc(224005) & loc(7775) &
-            loc(224024) &
+            StringTable.GetString(224005) & StringTable.GetString(7775) &
+            StringTable.GetString(224024) &
             LCase(c.recurringService.ToString()) &
-            loc(224081) & loc(7775) &
-            loc(224120) &
+            StringTable.GetString(224081) & StringTable.GetString(7775) &
+            StringTable.GetString(224120) &
             LCase(c.continuousService.ToString()) &
-            loc(224179) & loc(7775) &
-            loc(224220) &
-            Format(c.fromAgreedPeriodDate, loc(46793)) &
-            loc(224285) & loc(7775) &
-            loc(224332) &
-            Format(c.toAgreedPeriodDate, loc(46793)) &
-            loc(224393) & loc(7775) &
-            loc(224436) &
+            StringTable.GetString(224179) & StringTable.GetString(7775) &
+            StringTable.GetString(224220) &
+            Format(c.fromAgreedPeriodDate, StringTable.GetString(46793)) &
+            StringTable.GetString(224285) & StringTable.GetString(7775) &
+            StringTable.GetString(224332) &
+            Format(c.toAgreedPeriodDate, StringTable.GetString(46793)) &
+            StringTable.GetString(224393) & StringTable.GetString(7775) &
+            StringTable.GetString(224436) &
             LCase(c.mixedService.ToString()) &
-            loc(224485) & loc(7775) &
-            loc(224516) &
+            StringTable.GetString(224485) & StringTable.GetString(7775) &
+            StringTable.GetString(224516) &
             c.customerVatNumber &
-            loc(224575) & loc(7775) &
-            loc(224616) &
+            StringTable.GetString(224575) & StringTable.GetString(7775) &
+            StringTable.GetString(224616) &
             c.customerCountry &
-            loc(224671) & loc(7775) &
-            loc(224708) &
+            StringTable.GetString(224671) & StringTable.GetString(7775) &
+            StringTable.GetString(224708) &
             c.transmissionFailure &
-            loc(43087) & loc(7775) &
-            loc(224771) &
+            StringTable.GetString(43087) & StringTable.GetString(7775) &
+            StringTable.GetString(224771) &
             c.correlatedDclId &
-            loc(224826) & loc(7775) &
-            loc(224863) &
-            Replace(c.comments, loc(7775), loc(22032)) &
-            loc(224904) & loc(7775) &
-            loc(224927) & loc(7775) &
-            VEHICLE_USE & loc(7775) &
-            loc(224966) & loc(7775) &
-            loc(224987) &
+            StringTable.GetString(224826) & StringTable.GetString(7775) &
+            StringTable.GetString(224863) &
+            Replace(c.comments, StringTable.GetString(7775), StringTable.GetString(22032)) &
+            StringTable.GetString(224904) & StringTable.GetString(7775) &
+            StringTable.GetString(224927) & StringTable.GetString(7775) &
+            VEHICLE_USE & StringTable.GetString(7775) &
+            StringTable.GetString(224966) & StringTable.GetString(7775) &
+            StringTable.GetString(224987) &
             c.periodicity &
-            loc(225034) & loc(7775) &
-            loc(225063) &
+            StringTable.GetString(225034) & StringTable.GetString(7775) &
+            StringTable.GetString(225063) &
             LCase(c.continuousLeaseService.ToString()) &
-            loc(225132) & loc(7775) &
-            loc(225183) &
+            StringTable.GetString(225132) & StringTable.GetString(7775) &
+            StringTable.GetString(225183) &
             c.periodicityOther &
-            loc(225240) & loc(7775) &
-            loc(225279) & loc(7775) &
-            loc(225328)
+            StringTable.GetString(225240) & StringTable.GetString(7775) &
+            StringTable.GetString(225279) & StringTable.GetString(7775) &
+            StringTable.GetString(225328)
 
         Return CStr(ToXmlObject(ToFormattedXml(usecase)))
     End Function

@@ -35,7 +35,7 @@ Partial Public Class DigitalCustomers
         Dim xmlDoc As XmlDocument = New XmlDocument()
         xmlDoc.XmlResolver = Nothing
         xmlDoc.LoadXml(xmlString)
-        ToXmlObject(xmlDoc.DocumentElement)
+        ProcessNodeTree(xmlDoc.DocumentElement)
         Dim sw = New StringBuilder
         ' Compact output. Default settings write an XML declaration, and a StringBuilder target
         ' gives it encoding utf-16.

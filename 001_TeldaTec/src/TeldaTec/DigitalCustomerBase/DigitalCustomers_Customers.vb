@@ -19,7 +19,7 @@ Partial Public Class DigitalCustomers
             ' A failed first validation stops before TransCustomer is filled. MText is logged and
             ' returned, and is never translated to Greek.
             If Not MtextRes = "" Then
-                ErrorLoging(MText)
+                appendlog(MText)
                 Return MText
 
             End If
@@ -60,7 +60,7 @@ Partial Public Class DigitalCustomers
 
         Catch ex As Exception
             ' Only the exception message is logged, and the caller receives the generic text.
-            ErrorLoging(ex.Message)
+            appendlog(ex.Message)
             Return Mc.ApplicationError
         End Try
 

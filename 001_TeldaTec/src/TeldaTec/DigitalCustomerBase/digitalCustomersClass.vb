@@ -42,7 +42,7 @@ Partial Public Class DigitalCustomers
                 ' Nothing.
                 rental.vehicleMovementPurpose = CInt(If(xnode.SelectSingleNode(StringTable.GetString(234039), xnsMngr)?.InnerText.Trim(), String.Empty))
                 rental.vehicleMovementDescriptionOther = If(xnode.SelectSingleNode(StringTable.GetString(234166), xnsMngr)?.InnerText.Trim(), "")
-                rental.isDiffVehPickupLocation = ToNullableBoolean(CStr(If(xnode.SelectSingleNode(StringTable.GetString(234312), xnsMngr)?.InnerText.Trim(), DBNull.Value)))
+                rental.isDiffVehPickupLocation = ToNullableBoolean(CStr(If(xnode.SelectSingleNode(StringTable.GetString(234312), xnsMngr)?.InnerText.Trim(), "")))
                 rental.vehiclePickupLocation = If(xnode.SelectSingleNode(StringTable.GetString(234442), xnsMngr)?.InnerText.Trim(), "")
                 parkingWash.vehicleRegistrationNumber = If(xnode.SelectSingleNode(StringTable.GetString(230669), xnsMngr)?.InnerText.Trim(), "")
                 parkingWash.foreignVehicleRegistrationNumber = If(xnode.SelectSingleNode(StringTable.GetString(230819), xnsMngr)?.InnerText.Trim(), "")
