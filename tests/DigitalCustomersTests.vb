@@ -41,4 +41,12 @@ Public Class DigitalCustomersTests
     Public Sub SendCustomerCorrelationsRefusesTheDemoUser()
         Assert.Equal("The demo user cannot send correlations.", _register.SendCustomerCorrelations(_register.newCorrelation()))
     End Sub
+
+    ' A refusal is the last error, and the export then reports it instead of writing the file.
+    <Fact>
+    Public Sub TheLastErrorStopsTheValidationExport()
+        _register.SendCustomerCorrelations(_register.newCorrelation())
+        Assert.Equal("The demo user cannot send correlations.", _register.GetErrorMessage())
+        Assert.StartsWith("Παρουσιάστηκαν σφάλματα", _register.ExportDataForValidation())
+    End Sub
 End Class
