@@ -45,7 +45,8 @@ Partial Public NotInheritable Class PageEditorForm
             connection.Close()
             If exists = False Then
                 With cmd
-                    .CommandText = StringTable.GetString(3287) & NullHolder.NullValueHolder.Current.Page.Code & StringTable.GetString(3406) & UserTextBox.Text & StringTable.GetString(3406) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3436)
+                    .CommandText = StringTable.GetString(3287) & NullHolder.NullValueHolder.Current.Page.Code & StringTable.GetString(3406) & "@user" & StringTable.GetString(3406) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3436)
+                    .Parameters.AddWithValue("@user", UserTextBox.Text)
                 End With
                 connection.Open()
                 cmd.ExecuteNonQuery()

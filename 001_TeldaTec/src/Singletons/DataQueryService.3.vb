@@ -26,7 +26,8 @@ Partial Friend Class DataQueryService
         command.Connection = connection
 
         Try
-            command.CommandText = StringTable.GetString(270995) & source & StringTable.GetString(271538)
+            command.CommandText = StringTable.GetString(270995) & "@source" & StringTable.GetString(271538)
+            command.Parameters.AddWithValue("@source", source)
             connection.Open()
             Dim reader As SqlDataReader = command.ExecuteReader()
 
@@ -75,16 +76,18 @@ Partial Friend Class DataQueryService
         Try
             If (mode = EmbeddedResources.ReadInt32(216700)) Then
 
-                command.CommandText = StringTable.GetString(271575) & source & StringTable.GetString(271634) & code & StringTable.GetString(22308)
+                command.CommandText = StringTable.GetString(271575) & "@source" & StringTable.GetString(271634) & "@code" & StringTable.GetString(22308)
             ElseIf (mode = EmbeddedResources.ReadInt32(216728)) Then
-                command.CommandText = StringTable.GetString(271663) & source & StringTable.GetString(271634) & code & StringTable.GetString(22308)
+                command.CommandText = StringTable.GetString(271663) & "@source" & StringTable.GetString(271634) & "@code" & StringTable.GetString(22308)
             End If
+            command.Parameters.AddWithValue("@source", source)
+            command.Parameters.AddWithValue("@code", code)
 
             connection.Open()
             Dim reader As SqlDataReader = command.ExecuteReader()
             Dim hasRow As Boolean = reader.Read()
 
-            If (Marker018.Invoke(reader(StringTable.GetString(270288)), EmbeddedResources.ReadInt32(216756), EmbeddedResources.ReadInt32(216760) <> 0)) Then
+            If (hasRow AndAlso Marker018.Invoke(reader(StringTable.GetString(270288)), EmbeddedResources.ReadInt32(216756), EmbeddedResources.ReadInt32(216760) <> 0)) Then
                 result = CStr(Marker102.Invoke(reader(StringTable.GetString(270288)), StringTable.GetString(271726)))
             Else
                 result = StringTable.GetString(271759)

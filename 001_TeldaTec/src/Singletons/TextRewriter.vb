@@ -10,10 +10,9 @@ Namespace Singletons
     Friend Class TextRewriter
 
         ''' <summary>
-        ''' Shared across all instances but assigned in the instance constructor. Constructing any
-        ''' instance replaces the table that every existing instance reads in Translate.
+        ''' Each instance's own pattern table, chosen in its constructor and read in Translate.
         ''' </summary>
-        Private Shared _sensitiveData As New Dictionary(Of String, String)
+        Private _sensitiveData As New Dictionary(Of String, String)
 
         ''' <summary>
         ''' The flag only chooses which pattern table gets installed; it defaults to False. Both

@@ -83,8 +83,9 @@ Partial Public Class VivaWalletPOS
         Thread.CurrentThread.CurrentCulture = New CultureInfo("el-GR")
         _VivaWallet.Initialize()
 
-        ' Every new instance attaches one more handler. All of them return the same cached
-        ' assembly, so the repeats give the same result.
+        ' The handler is shared; one attached by an earlier instance is taken off first, so it
+        ' stands once.
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveLibs
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveLibs
 
         ' The second argument must equal the simple assembly name plus ".dll", the same form
