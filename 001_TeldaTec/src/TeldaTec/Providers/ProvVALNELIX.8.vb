@@ -46,20 +46,20 @@ Namespace TeldaTec.Providers
                 Next
 
                 For Each item As XmlNode In p
-                    totalNetValue += CDbl(item.SelectSingleNode(P_.inv_lineNetValue, xmlManager).InnerText)
-                    totalVatAmount += CDbl(item.SelectSingleNode(P_.inv_lineVatAmount, xmlManager).InnerText)
+                    totalNetValue += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineNetValue, xmlManager).InnerText)
+                    totalVatAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineVatAmount, xmlManager).InnerText)
                 Next
             Else
                 For Each item As XmlNode In p
                     ' Every invoiceDetail node must hold each of these elements, or reading
                     ' InnerText throws.
-                    TotalDeductionAmount += CDbl(item.SelectSingleNode(P_.inv_lineDeductionAmount, xmlManager).InnerText)
-                    TotalWithheldAmount += CDbl(item.SelectSingleNode(P_.inv_lineWithheldAmount, xmlManager).InnerText)
-                    TotalStampDutyAmount += CDbl(item.SelectSingleNode(P_.inv_lineStampDutyAmount, xmlManager).InnerText)
-                    TotalFeesAmount += CDbl(item.SelectSingleNode(P_.inv_lineFeesAmount, xmlManager).InnerText)
-                    TotalOtherTaxes += CDbl(item.SelectSingleNode(P_.inv_lineOtherTaxesAmount, xmlManager).InnerText)
-                    totalNetValue += CDbl(item.SelectSingleNode(P_.inv_lineNetValue, xmlManager).InnerText)
-                    totalVatAmount += CDbl(item.SelectSingleNode(P_.inv_lineVatAmount, xmlManager).InnerText)
+                    TotalDeductionAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineDeductionAmount, xmlManager).InnerText)
+                    TotalWithheldAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineWithheldAmount, xmlManager).InnerText)
+                    TotalStampDutyAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineStampDutyAmount, xmlManager).InnerText)
+                    TotalFeesAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineFeesAmount, xmlManager).InnerText)
+                    TotalOtherTaxes += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineOtherTaxesAmount, xmlManager).InnerText)
+                    totalNetValue += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineNetValue, xmlManager).InnerText)
+                    totalVatAmount += XmlConvert.ToDouble(item.SelectSingleNode(P_.inv_lineVatAmount, xmlManager).InnerText)
                 Next
 
             End If

@@ -108,7 +108,7 @@ Partial Public Class ProvValnelix
             New JProperty("orderAnswerError", True),
             BuildCorrelatedInvoicesProperty(inv, idp.extraDetails),
             New JProperty("generalAPISchemaCode"),
-            New JProperty("sentOn", Format(Now, "yyyy-MM-dd") & "T" & Format(Now, "HH:mm:ss")),
+            New JProperty("sentOn", Format(Now, "yyyy-MM-ddTHH:mm:ss")),
             New JProperty("aa_AgencyCodeGuid", inv.issuer.vatNumber & "_" & Format(inv.elements.issueDate, "yyyyMMdd") & "_" & CStr(inv.issuer.branch) & "_" & inv.elements.invoiceType & "_" & inv.elements.series & "_" & CStr(inv.elements.aa)),
             BuildPaymentsProperty(inv, idp.extraDetails),
             BuildPaymentTypeProperty(inv),

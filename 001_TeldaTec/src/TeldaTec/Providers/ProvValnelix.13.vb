@@ -49,8 +49,8 @@ Partial Public Class ProvValnelix
 
         Try
 
-            req.ContentType = "application/x-www-form-urlencoded"
-            req.Accept = "application/x-www-form-urlencoded"
+            req.ContentType = "application/json; charset=utf-8"
+            req.Accept = "application/json; charset=utf-8"
             req.Method = WebRequestMethods.Http.Post
 
             Dim bytes = Encoding.UTF8.GetBytes(sPost)
@@ -68,6 +68,8 @@ Partial Public Class ProvValnelix
 
             Dim sr As StreamReader = New StreamReader(resp.GetResponseStream())
             Dim sResponse As String = sr.ReadToEnd()
+            sr.Close()
+            resp.Close()
             Dim ch As String = ""
 
             Dim dictResponse As Dictionary(Of String, String) = ParseJsonToDictionary(sResponse)

@@ -111,6 +111,8 @@ Partial Public Class ProvValnelix
             Dim response As WebResponse = request.GetResponse
             Dim streamIn As New StreamReader(response.GetResponseStream)
             Dim inString = streamIn.ReadToEnd
+            streamIn.Close()
+            response.Close()
 
             Dim tempDict As Dictionary(Of String, String)
 

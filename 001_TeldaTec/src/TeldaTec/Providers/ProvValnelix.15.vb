@@ -61,6 +61,8 @@ Partial Public Class ProvValnelix
             '------------------------
             Dim myReqResp As New System.IO.StreamReader(response.GetResponseStream())
             Dim ReqResp As String = myReqResp.ReadToEnd()
+            myReqResp.Close()
+            response.Close()
             Dim responseStr As String = ""
             Dim jsonDeserialized As Dictionary(Of String, String) = ParseJsonToDictionary(ReqResp)
             Dim dk As Integer = 0

@@ -69,6 +69,8 @@ Namespace TeldaTec.Providers
                 Dim Resp_Post As WebResponse = Req_Post.GetResponse()
                 Dim sr As StreamReader = New StreamReader(Resp_Post.GetResponseStream())
                 Dim Resp_Text As String = sr.ReadToEnd()
+                sr.Close()
+                Resp_Post.Close()
                 Dim respParams As String = ""
                 r = ParseJsonToDictionary(Resp_Text)
 
@@ -153,14 +155,16 @@ Namespace TeldaTec.Providers
             Do While jsonServerResult.Contains("<ErrorCode>") = True
                 jsonServerResult = api.DecodeValue(3, jsonServerResult)
                 attempts += 1
-                If attempts = 10 Then
+                If attempts = 10 And jsonServerResult.Contains("<ErrorCode>") Then
                     jsonServerResult = "<ErrorCode>MD0160"
                     Exit Do
                 End If
             Loop
 
-            ' InStr gives the 1-based position of the tag as text, or "0" when the tag is absent.
+            ' The mark is the text between <InvoiceMark> and </InvoiceMark>, or "0" when the tag is
+            ' absent.
             Dim mark As String = CStr(InStr(jsonServerResult, "<InvoiceMark>"))
+            If mark <> "0" Then mark = Split(Mid(jsonServerResult, CInt(mark) + Len("<InvoiceMark>")), "</InvoiceMark>")(0)
             jsonServerResult = jsonServerResult & cacheInvoice(mark)
 
             jsonServerResult = getMydataParams(jsonServerResult, valnelixData)

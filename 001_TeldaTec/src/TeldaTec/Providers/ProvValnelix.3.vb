@@ -109,7 +109,7 @@ Partial Public Class ProvValnelix
                     End If
                 Next
                 If Not IsNeg Then
-                    TaxesLines1.Add(New JObject(New JProperty("peppolTaxCategory", ln("vatCategory")), New JProperty("VatCategory", ln("VatCategory")), New JProperty("VatAmount", 0.0), New JProperty("netValue", CDbl("-" & ln("VatAmount").ToString())), New JProperty("peppolExemptionCode"), New JProperty("peppolExemptionText")))
+                    TaxesLines1.Add(New JObject(New JProperty("peppolTaxCategory", ln("vatCategory")), New JProperty("VatCategory", ln("VatCategory")), New JProperty("VatAmount", 0.0), New JProperty("netValue", -ln("VatAmount").Value(Of Double)()), New JProperty("peppolExemptionCode"), New JProperty("peppolExemptionText")))
                 End If
             Next
         End If

@@ -54,7 +54,7 @@ Partial Public Class ProvValnelix
             ' This branch changes item.lines(i) in place, setting category 8. The later vatPercent
             ' and unitPrice reads use these changed values, but uvFinal does not. All other lines
             ' get an empty vats property.
-            If item.lines(i).netValue = 0 And item.lines(i).VatAmount = 0 Then
+            If item.lines(i).netValue = 0 And Not item.lines(i).VatAmount = 0 Then
                 item.lines(i).VatCategory = 8
                 item.lines(i).netValue = item.lines(i).VatAmount
                 item.lines(i).VatAmount = 0

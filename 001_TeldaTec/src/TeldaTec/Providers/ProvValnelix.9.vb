@@ -46,19 +46,19 @@ Namespace TeldaTec.Providers
                 Next
 
                 For Each inv As XmlNode In ListOflines
-                    myGoods += GetNodeValue(inv.SelectSingleNode("[ns:netValue]", nsmgr))
-                    myServices += GetNodeValue(inv.SelectSingleNode("[ns:vatAmount]", nsmgr))
+                    myGoods += GetNodeValue(inv.SelectSingleNode("ns:netValue", nsmgr))
+                    myServices += GetNodeValue(inv.SelectSingleNode("ns:vatAmount", nsmgr))
 
                 Next
             Else
                 For Each inv As XmlNode In ListOflines
-                    myGoods += GetNodeValue(inv.SelectSingleNode("[ns:netValue]", nsmgr))
-                    myServices += GetNodeValue(inv.SelectSingleNode("[ns:vatAmount]", nsmgr))
-                    myDeductionsAmount += GetNodeValue(inv.SelectSingleNode("[ns:incomeClassification]/ns:deductionsAmount", nsmgr))
-                    mywithheldAmount += GetNodeValue(inv.SelectSingleNode("[ns:incomeClassification]/ns:withheldAmount", nsmgr))
-                    mystampDutyAmount += GetNodeValue(inv.SelectSingleNode("[ns:incomeClassification]/ns:stampDutyAmount", nsmgr))
-                    myfeesAmount += GetNodeValue(inv.SelectSingleNode("[ns:incomeClassification]/ns:feesAmount", nsmgr))
-                    myotherTaxesAmount += GetNodeValue(inv.SelectSingleNode("[ns:incomeClassification]/ns:otherTaxesAmount", nsmgr))
+                    myGoods += GetNodeValue(inv.SelectSingleNode("ns:netValue", nsmgr))
+                    myServices += GetNodeValue(inv.SelectSingleNode("ns:vatAmount", nsmgr))
+                    myDeductionsAmount += GetNodeValue(inv.SelectSingleNode("self::*[ns:incomeClassification]/ns:deductionsAmount", nsmgr))
+                    mywithheldAmount += GetNodeValue(inv.SelectSingleNode("self::*[ns:incomeClassification]/ns:withheldAmount", nsmgr))
+                    mystampDutyAmount += GetNodeValue(inv.SelectSingleNode("self::*[ns:incomeClassification]/ns:stampDutyAmount", nsmgr))
+                    myfeesAmount += GetNodeValue(inv.SelectSingleNode("self::*[ns:incomeClassification]/ns:feesAmount", nsmgr))
+                    myotherTaxesAmount += GetNodeValue(inv.SelectSingleNode("self::*[ns:incomeClassification]/ns:otherTaxesAmount", nsmgr))
                 Next
             End If
 
