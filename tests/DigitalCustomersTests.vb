@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports TeldaTec.DigitalCustomerBase
 
 Public Class DigitalCustomersTests
@@ -21,7 +22,14 @@ Public Class DigitalCustomersTests
         update.dclId = 7
         Assert.Equal("The customer's VAT number is missing.", _register.UpdateCustomer(update))
         update.Branch = "094019245"
+        update.Name = "Papadopoulos"
+        update.Town = "Athens"
+        update.Postal = "10558"
         Assert.Equal("Application error while updating the customer.", _register.UpdateCustomer(update))
+        ' The master data the update sent: the customer's name, and the town as its area.
+        Dim sent = CType(GetType(DigitalCustomers).GetField("TransCustomer", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_register), DigitalCustomers.UpCustomer.TransUpCustomer)
+        Assert.Equal("Papadopoulos", sent.Name)
+        Assert.Equal("Athens", sent.Area)
     End Sub
 
     ' No SQL Server here: the cancellation takes the code's own path for a failed connection.

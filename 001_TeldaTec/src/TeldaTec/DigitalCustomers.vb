@@ -43,9 +43,8 @@ Namespace TeldaTec
                     request.ContentType = "application/xml"
 
 
-                    ' ContentLength must be the encoded byte count, not the string length. ASCII
-                    ' encoding turns any non-ASCII character into '?'.
-                    Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(XDOC)
+                    ' ContentLength must be the encoded byte count, not the string length.
+                    Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(XDOC)
                     request.ContentLength = bytes.Length
                     Dim newStream As IO.Stream = request.GetRequestStream()
                     newStream.Write(bytes, 0, bytes.Length)
@@ -58,6 +57,8 @@ Namespace TeldaTec
 
                     Dim sr As IO.StreamReader = New IO.StreamReader(response.GetResponseStream())
                     appendlog(sr.ReadToEnd)
+                    sr.Close()
+                    response.Close()
                     appendlog(CPAR(My.Request.ServerVariables, "LOGON_USER", "", My.Request.ServerVariables.Count, StringComparison.CurrentCultureIgnoreCase))
 
 

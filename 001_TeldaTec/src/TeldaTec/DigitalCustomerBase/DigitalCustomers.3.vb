@@ -113,9 +113,11 @@ Namespace TeldaTec.DigitalCustomerBase
                                 SQLHelper.UpdateSQLValuesByID(Connection, tblPayees, SuccessList(i), "d05", "EnKindBenefitType")
                                 SQLHelper.UpdateSQLValuesByID(Connection, tblPayees, SuccessList(i), "d08", "InvestorType")
                             Next
+                        Else
+                            ' With GreekErrors the failed entries are returned, one a line; none
+                            ' gives an empty string.
+                            RequestID = String.Join(vbNewLine, ErrorsList.ToArray())
                         End If
-                        ' With GreekErrors, RequestID is never assigned, so an empty string is
-                        ' returned.
                         Return RequestID.ToString
                 End Select
             Catch ex As Exception

@@ -85,6 +85,8 @@ Partial Public Class DigitalCustomers
                     Dim stIn As StreamReader = New StreamReader(respGet.GetResponseStream())
                     ''REQ S11 - Go to Respond function with the responded raw string.
                     _dataSource.SetCaption(stIn.ReadToEnd)
+                    stIn.Close()
+                    respGet.Close()
                     ' Replace starts at the first character, with count -1 and Binary, so it
                     ' removes every case-sensitive occurrence of ResponseMarker.
                     _dataSource.SetCaption(Replace(CStr(_dataSource.GetDefaultValue()), TeldaTec.DigitalCustomerBase.Resources.Communication.ResponseMarker, "", 1, -1, CompareMethod.Binary))
@@ -209,6 +211,8 @@ Partial Public Class DigitalCustomers
                     Dim stIn As StreamReader = New StreamReader(respGet.GetResponseStream())
                     ''REQ S11 - Go to Respond function with the responded raw string.
                     _dataSource.SetCaption(stIn.ReadToEnd)
+                    stIn.Close()
+                    respGet.Close()
                     _dataSource.SetCaption(Replace(CStr(_dataSource.GetDefaultValue()), TeldaTec.DigitalCustomerBase.Resources.Communication.ResponseMarker, "", 1, -1, CompareMethod.Binary))
                     Dim FinalResponse As String = CStr(_dataSource.GetDefaultValue())
                     _dataSource.SetCaption(FinalResponse)

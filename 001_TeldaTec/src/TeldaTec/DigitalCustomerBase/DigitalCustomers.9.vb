@@ -80,6 +80,8 @@ Namespace TeldaTec.DigitalCustomerBase
                         ' The raw reply is stored before the replacement step below reads
                         ' GetDefaultValue.
                         _dataSource.SetCaption(sr.ReadToEnd())
+                        sr.Close()
+                        myResp.Close()
 
                         _dataSource.SetCaption(Replace(CStr(_dataSource.GetDefaultValue()), StringTable.GetString(1646), "", EmbeddedResources.ReadInt32(202088), EmbeddedResources.ReadInt32(202092), CType(EmbeddedResources.ReadInt32(202096), CompareMethod)))
 

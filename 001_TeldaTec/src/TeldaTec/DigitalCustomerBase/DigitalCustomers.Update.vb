@@ -5,6 +5,7 @@ Partial Public Class DigitalCustomers
     Partial Public Class UpCustomer
         Public Branch As String
         Public exCode As String
+        Public Name As String
         Public Town As String
         Public Address As String
         Public Postal As String

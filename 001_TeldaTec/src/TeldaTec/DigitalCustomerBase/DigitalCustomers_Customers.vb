@@ -26,9 +26,9 @@ Partial Public Class DigitalCustomers
             With TransCustomer
                 .Vat = customer.Branch
                 .Tin = customer.exCode
-                .Name = customer.Town
+                .Name = customer.Name
                 .Address = customer.Address
-                .Area = customer.Postal
+                .Area = customer.Town
                 .PostalCode = customer.Postal
                 .Email = customer.Email
                 .Contact = customer.ContactName

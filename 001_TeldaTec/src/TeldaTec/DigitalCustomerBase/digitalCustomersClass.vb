@@ -37,10 +37,8 @@ Partial Public Class DigitalCustomers
                 rental.foreignVehicleRegistrationNumber = If(xnode.SelectSingleNode(StringTable.GetString(230297), xnsMngr)?.InnerText.Trim(), "")
                 rental.vehicleCategory = If(xnode.SelectSingleNode(StringTable.GetString(230445), xnsMngr)?.InnerText.Trim(), "")
                 rental.vehicleFactory = If(xnode.SelectSingleNode(StringTable.GetString(230558), xnsMngr)?.InnerText.Trim(), "")
-                ' Unlike the nullable fields, this one goes through CInt. A missing or empty
-                ' element makes CInt throw, and the Catch then discards the whole record as
-                ' Nothing.
-                rental.vehicleMovementPurpose = CInt(If(xnode.SelectSingleNode(StringTable.GetString(234039), xnsMngr)?.InnerText.Trim(), String.Empty))
+                ' This one is nullable: a missing or empty element leaves it Nothing.
+                rental.vehicleMovementPurpose = ToNullableInteger(If(xnode.SelectSingleNode(StringTable.GetString(234039), xnsMngr)?.InnerText.Trim(), String.Empty))
                 rental.vehicleMovementDescriptionOther = If(xnode.SelectSingleNode(StringTable.GetString(234166), xnsMngr)?.InnerText.Trim(), "")
                 rental.isDiffVehPickupLocation = ToNullableBoolean(CStr(If(xnode.SelectSingleNode(StringTable.GetString(234312), xnsMngr)?.InnerText.Trim(), "")))
                 rental.vehiclePickupLocation = If(xnode.SelectSingleNode(StringTable.GetString(234442), xnsMngr)?.InnerText.Trim(), "")
