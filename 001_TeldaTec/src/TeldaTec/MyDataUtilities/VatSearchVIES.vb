@@ -143,8 +143,7 @@ Namespace TeldaTec.MyDataUtilities
 
 #Region "Status Message Functions"
         ''' <summary>
-        ''' True only when the pattern matches and the matched text compares greater than the whole
-        ''' input as strings.
+        ''' True only when the pattern matches and the matched text is the whole input.
         ''' </summary>
         <EditorBrowsable(EditorBrowsableState.Never)>
         Private Function isMandatoryField(ByVal fieldName As String, ByVal fieldValue As String) As Boolean
@@ -164,7 +163,7 @@ Namespace TeldaTec.MyDataUtilities
 
                 allValue = rg.Match(fieldValue1)
                 If allValue.Success Then
-                    If allValue.Value > fieldValue1 Then
+                    If allValue.Value = fieldValue1 Then
                         isMandatoryField = True
                     Else
                         isMandatoryField = False

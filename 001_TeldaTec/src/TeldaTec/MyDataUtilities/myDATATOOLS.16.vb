@@ -38,7 +38,7 @@ Partial Public Class myDATATools
         End If
         ' CDate throws on an empty string, so the header value must hold a date by this point.
         Dim consolidation As Date = CDate(_session.GetHeaderValue())
-        Dim currentDate As Date = CDate(Format(Date.Now, "dd/MM/yyyy"))
+        Dim currentDate As Date = Date.Today
         If _session.GetCaption() = "" Or _session.GetTitle() = "" Or _session.GetHeaderValue() = "" Then
             E3TypeList.Add("E32", True)
             Return E3TypeList

@@ -34,7 +34,7 @@ Partial Public Class myDATATools
                 _session.SetTarget(CStr(DateTime.Now.AddDays(CLASSIFY_DEFAULT_ACCESS_OFFSET_DAYS)))
             End If
             lastAccessTime = CDate(_session.GetHeaderValue())
-            currentTime = CDate(Format(DateTime.Now, DEF_DATE_FORMAT))
+            currentTime = DateTime.Now
             If _session.GetCaption() = "" Or _session.GetTitle() = "" Or _session.GetHeaderValue() = "" Then
                 c = {CONSISTENCY_ERR_INVALID_ADMIN_ACCESS_TIMESTAMP}
             ElseIf Replace(Format(lastAccessTime, DEF_COMPACT_DATE_FORMAT), DEF_DATE_SEPARATOR, "") >

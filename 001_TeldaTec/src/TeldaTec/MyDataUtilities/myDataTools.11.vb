@@ -81,8 +81,8 @@ Partial Public Class myDATATools
 
         ' Only a Revenue transaction gets a default invoice date, the issue date plus 15 days, so
         ' an issue on 10 March gives 25 March. The value is written back to Company_Profile, so it
-        ' stays set after this call. For any other transaction the empty date reaches the
-        ' comparisons below.
+        ' stays set after this call. For any other transaction the date stays empty, and the
+        ' comparisons below that read it do not hold.
         If Company_Profile.InvoiceFinancialDetails.invoiceDate = "" Then
 
             If myDataEn.GetRecord_Key("TRANSACTION_IMPACT").ToString = "Revenue" Then
@@ -122,6 +122,7 @@ Partial Public Class myDATATools
         ' culture reads day or month first.
         If (issuer.Address.countryID = "GR") AndAlso
                        (Company_Profile.Address.countryID <> "GR") AndAlso
+                       Company_Profile.InvoiceFinancialDetails.invoiceDate <> "" AndAlso
                        Company_Profile.InvoiceFinancialDetails.invoiceDate >=
                        CDate("01/01/2022 00:00:00") AndAlso
                        MyInvoice.InvoiceHeader.issueDate >= CDate("01/01/2022 00:00:00") Or
@@ -138,6 +139,7 @@ Partial Public Class myDATATools
         ' issuer.Address.i_date_modeUTC must convert with CDate even when the first group already
         ' holds. And binds tighter than Or, so either group alone selects section Z.
         If DateDiff(DateInterval.Minute, CDate(MyInvoice.InvoiceHeader.issueDate), eTimeOfIssueDate) > 0 And
+            Company_Profile.InvoiceFinancialDetails.invoiceDate <> "" AndAlso
             Company_Profile.InvoiceFinancialDetails.invoiceDate < CDate("01/01/2022 00:00:00") Or
                 DateDiff(DateInterval.Minute, CDate(issuer.Address.i_date_modeUTC), eTimeOfIssueDate) > 0 And
                 MyInvoice.InvoiceHeader.issueDate < CDate("01/01/2022 00:00:00") Then

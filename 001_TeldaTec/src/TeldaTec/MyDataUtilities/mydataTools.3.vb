@@ -41,7 +41,7 @@ Partial Public Class myDATATools
                 _session.SetTarget(CStr(Date.Now.AddHours(23)))
             End If
             lastTokeCheck = CDate(_session.GetHeaderValue())
-            currentCheck = CDate(Format(Date.Now, "dd/MM/yyyy HH:mm:ss"))
+            currentCheck = Date.Now
 
             If _session.GetCaption() = "" Or _session.GetTitle() = "" Or _session.GetHeaderValue() = "" Then
                 retDict.Add("word 'not'", "PROGRAMS DEFAULT: finding a token")
