@@ -119,6 +119,8 @@ Namespace TeldaTec.MyDataApi
                         Dim response As WebResponse = request.GetResponse()
                         Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
                         Me.RequestContext.SetCaption(sr.ReadToEnd())
+                        sr.Close()
+                        response.Close()
                         Me.RequestContext.SetCaption(Replace(CStr(Me.RequestContext.GetDefaultValue()), "", ""))
                         Dim ResMsg As String = CStr(Me.RequestContext.GetDefaultValue())
                         Me.RequestContext.SetCaption(ResMsg)
@@ -413,10 +415,10 @@ Namespace TeldaTec.MyDataApi
                     End If
                 End If
             Next
-            ' The second pass sends every numeric entry, including duplicates, so a repeated mark
-            ' is cancelled again and its last result is the one kept.
+            ' The second pass sends each numeric mark once, at its first entry, so a repeated mark
+            ' is not cancelled again.
             For TmpInd = 0 To MarksToCancel.Count - 1
-                If IsNumeric(MarksToCancel(TmpInd)) Then
+                If IsNumeric(MarksToCancel(TmpInd)) AndAlso MarksToCancel.IndexOf(MarksToCancel(TmpInd)) = TmpInd Then
                     Dim CancelMarkNum As String = Cancel(MarksToCancel(TmpInd), GreekErrors)
 
                     If InvoicesWithAFMErrors.ContainsKey(MarksToCancel(TmpInd)) Then

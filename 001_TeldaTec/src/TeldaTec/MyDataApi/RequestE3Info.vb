@@ -77,6 +77,7 @@ Namespace TeldaTec.MyDataApi
                 completedParams(0) = ""
                 completedParams(1) = ""
                 completedParams(2) = CStr(RequestContext.GetDefaultNote())
+                SearchParam.CopyTo(completedParams, 0)
                 SearchParam = completedParams
             End If
             If IsNothing(nextPageKeys) Then
@@ -272,7 +273,7 @@ Namespace TeldaTec.MyDataApi
                     params.Add(StringTable.GetString(8300), Format(dateToValue, StringTable.GetString(8279)))
                 End If
                 If SearchParam(2) <> "" Then
-                    params.Add(StringTable.GetString(1031), CStr(RequestContext.GetDefaultNote()))
+                    params.Add(StringTable.GetString(1031), SearchParam(2))
                 End If
                 If grouped Then
                     params.Add(StringTable.GetString(21605), StringTable.GetString(10134))
@@ -309,6 +310,8 @@ Namespace TeldaTec.MyDataApi
                     ' The reading of the response was made using a readable stream
                     Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
                     RequestContext.SetCaption(sr.ReadToEnd())
+                    sr.Close()
+                    response.Close()
 
                     If RequestContext.GetDefaultValue() <> "" Then
                         Dim doc As XDocument = XDocument.Parse(CStr(RequestContext.GetDefaultValue()))

@@ -77,6 +77,8 @@ Partial Public Class RequestInvoices
                 Dim response As WebResponse = request.GetResponse()
                 Dim ReadStream As StreamReader = New StreamReader(response.GetResponseStream())
                 _apiClient.SetSeparator(ReadStream.ReadToEnd)
+                ReadStream.Close()
+                response.Close()
                 If _apiClient.GetMetaValue() <> "" Then
                     ' A body that is not well-formed XML throws XmlException here, which the
                     ' WebException handler does not catch.
@@ -92,7 +94,7 @@ Partial Public Class RequestInvoices
                         nsmgr = New XmlNamespaceManager(xmlDoc.NameTable)
                         nsmgr.AddNamespace("asd", "http://www.aade.gr/myDATA/invoice/v1.0")
 
-                        Dim xmlCatcher As XmlNodeList = xmlDoc.SelectNodes("ResponseDoc/Response", nsmgr)
+                        Dim xmlCatcher As XmlNodeList = xmlDoc.SelectNodes("asd:ResponseDoc/asd:Response", nsmgr)
 
                         Dim cont As String = ""
                         Dim bCount As Integer

@@ -60,9 +60,9 @@ Partial Public Class RequestInvoices
             Invoice.currency = currency
 
             Dim exchangeRate As String = xmlInvoice1.SelectSingleNode("ns:invoiceHeader/ns:exchangeRate", nsMgr)?.InnerText
-            ' Dots become commas before Normalize, and Decimal.TryParse uses the current culture,
-            ' so "1.0865" is read as "1,0865"; a failed parse leaves 0.
-            Decimal.TryParse(dbRequests.Normalize(Replace(exchangeRate, ".", ",", 1, -1, CompareMethod.Binary)), Invoice.exchangeRate)
+            ' The rate is read in the invariant culture, so "1.0865" is 1.0865 under any culture; a
+            ' failed parse leaves 0.
+            Decimal.TryParse(dbRequests.Normalize(exchangeRate), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, Invoice.exchangeRate)
 
             ' SelectSingleNode takes only the first correlatedInvoices element, and InnerText
             ' joins the text of all its children.

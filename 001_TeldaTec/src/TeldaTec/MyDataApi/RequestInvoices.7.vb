@@ -223,10 +223,10 @@ Partial Public Class RequestInvoices
                 If c1Val Is Nothing Then c1Val = ""
                 .otherMeasurementTitle = c1Val
 
-                ' Both classifications receive this node's inner markup as a string and parse it
+                ' Both classifications receive this node's markup as a string and parse it
                 ' themselves, so nsmgr does not apply to them.
-                .incomeClassification = ReadIncomeClassification(nodeLine.InnerXml)
-                .expensesClassification = getExpenseClass(nodeLine.InnerXml)
+                .incomeClassification = ReadIncomeClassification(nodeLine.OuterXml)
+                .expensesClassification = getExpenseClass(nodeLine.OuterXml)
 
                 ' The line is added only after every field is set, and the list keeps the document
                 ' order of the nodes.

@@ -6,7 +6,7 @@ Namespace TeldaTec.MyDataApi
     Partial Public Class RequestInvoices
 
         ''' <summary>
-        ''' Returns the classification from the last paymentMethodDetails node. Each loop pass
+        ''' Returns the classification from the last incomeClassification node. Each loop pass
         ''' overwrites both fields, so earlier nodes are discarded. Absent elements give "".
         ''' </summary>
         Private Function ReadIncomeClassification(ByVal p_xmlStr As String) As incomeClassification
@@ -34,7 +34,7 @@ Namespace TeldaTec.MyDataApi
             nm.AddNamespace("aade-book", "https://www.aade.gr/myDATA/incomeClassificaton/v1.0")
             nm.AddNamespace("xsd2", "http://www.w3.org/2001/XMLSchema")
 
-            Dim incomeClassificationRequest As XmlNodeList = xmlDoc.SelectNodes("/m:invoicesDoc/m:paymentMethods/m:paymentMethodDetails", nm)
+            Dim incomeClassificationRequest As XmlNodeList = xmlDoc.SelectNodes("//m:incomeClassification", nm)
 
             For Each node As XmlNode In incomeClassificationRequest
                 Dim n1 As XmlNode = node.SelectSingleNode("aade-book:classificationType", nm)

@@ -47,11 +47,10 @@ Namespace TeldaTec.MyDataApi
                 rowPaymentMethods.paymentMethodInfo = paymentMethodInfoText
                 Dim tipAmountScheme As XmlNode = paymentMethodsNode.SelectSingleNode("tipAmount", nsmgr)
                 Dim tipAmount_Text As Object = tipAmountScheme?.InnerText
-                ' Only a missing tipAmount element defaults to 0. A present but empty element, or
-                ' any non-numeric text, makes CDbl throw InvalidCastException, which aborts the
-                ' whole parse. CDbl also reads the text with the current culture.
+                ' A missing, empty or non-numeric tipAmount gives 0. The text is read in the
+                ' invariant culture.
                 If tipAmount_Text Is Nothing Then tipAmount_Text = 0
-                rowPaymentMethods.tipAmount = CDbl(tipAmount_Text)
+                Double.TryParse(tipAmount_Text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, rowPaymentMethods.tipAmount)
                 Dim transactionIDScheme As XmlNode = paymentMethodsNode.SelectSingleNode("transactionID", nsmgr)
                 Dim transactionID_Text As String = transactionIDScheme?.InnerText
                 If transactionID_Text Is Nothing Then transactionID_Text = ""
@@ -93,11 +92,11 @@ Namespace TeldaTec.MyDataApi
         ''' </summary>
         Private Function BuildInvoiceTable2() As DataTable
             Dim invoices As New DataTable("Invoice")
-            ' The columns are typed, so each stored text must convert to Long, or to DateTime for
-            ' SessionNumber. Otherwise the assignment throws.
-            Dim ProviderSignatureSingningAuthor As DataColumn = invoices.Columns.Add("ProviderSignatureSingningAuthor", GetType(Long))
-            Dim ProviderSignatureSignature As DataColumn = invoices.Columns.Add("ProviderSignatureSignature", GetType(Long))
-            Dim SessionNumber As DataColumn = invoices.Columns.Add("SessionNumber", GetType(DateTime))
+            ' The columns hold the texts as they are, as the signature and token fields of
+            ' paymentMethod do.
+            Dim ProviderSignatureSingningAuthor As DataColumn = invoices.Columns.Add("ProviderSignatureSingningAuthor", GetType(String))
+            Dim ProviderSignatureSignature As DataColumn = invoices.Columns.Add("ProviderSignatureSignature", GetType(String))
+            Dim SessionNumber As DataColumn = invoices.Columns.Add("SessionNumber", GetType(String))
 
             Dim ip As New ConnectionProbe
             Dim ips As New ArrayList

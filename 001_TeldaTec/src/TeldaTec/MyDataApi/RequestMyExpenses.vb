@@ -181,6 +181,8 @@ Public Class RequestMyExpenses
                 Dim response As WebResponse = request.GetResponse()
                 Dim reader As New StreamReader(response.GetResponseStream())
                 RequestContext.SetCaption(reader.ReadToEnd())
+                reader.Close()
+                response.Close()
 
                 If RequestContext.GetDefaultValue() <> "" Then
                     ' The XDocument is copied into an XmlDocument so the namespace-aware XPath

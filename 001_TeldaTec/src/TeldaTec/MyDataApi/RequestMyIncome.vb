@@ -181,6 +181,8 @@ Public Class RequestMyIncome
                 Dim rStream As WebResponse = oRequest.GetResponse
                 Dim sReader As StreamReader = New StreamReader(rStream.GetResponseStream)
                 mReq.SetCaption(sReader.ReadToEnd)
+                sReader.Close()
+                rStream.Close()
 
                 If mReq.GetDefaultValue() <> "" Then
                     ' A malformed body raises an XmlException. The WebException handler below does

@@ -96,6 +96,8 @@ Namespace TeldaTec.MyDataApi
                         Dim reader As StreamReader = New StreamReader(ResponseVatRequest.GetResponseStream())
 
                         _client.SetCaption(reader.ReadToEnd())
+                        reader.Close()
+                        ResponseVatRequest.Close()
 
                         ' When the body is empty, nothing is reported to _client.
                         If (_client.GetDefaultValue() <> "") Then

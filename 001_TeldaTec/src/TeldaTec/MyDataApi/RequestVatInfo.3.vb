@@ -39,8 +39,8 @@ Partial Public Class RequestVatInfo
         Catch ex As Exception
 
         End Try
-        ' Upper bound 2 gives three slots; only two are filled.
-        Dim resultXmlParse(2) As String
+        ' Upper bound 1 gives the two slots that Request takes back as its page keys.
+        Dim resultXmlParse(1) As String
         resultXmlParse(0) = CoName
         resultXmlParse(1) = CoActivity
         Return resultXmlParse

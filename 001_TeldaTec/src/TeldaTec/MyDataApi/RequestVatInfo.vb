@@ -72,6 +72,7 @@ Namespace TeldaTec.MyDataApi
                 Params(0) = ""
                 Params(1) = ""
                 Params(2) = ConvertoUTF8(_client.GetDefaultNote())
+                SearchParam.CopyTo(Params, 0)
                 SearchParam = Params
             End If
             If IsNothing(nextPageKeys) Then
