@@ -59,6 +59,8 @@ Partial Public Class ProvCyvetor
             Dim response As WebResponse = request.GetResponse()
             Dim LogReader As StreamReader = New StreamReader(response.GetResponseStream())
             Dim codeContent As String = LogReader.ReadToEnd()
+            LogReader.Close()
+            response.Close()
             ' The raw response body becomes the token. On a WebException both stay "", because the
             ' token was cleared on entry.
             _authToken = codeContent

@@ -53,10 +53,10 @@ Partial Public Class ProvCyvetor
             End Try
         Next
 
-        ' Runs when line data is set or when the document's net total is zero. Only a positive net
-        ' total is added to the waste class.
-        If inv.elements.lineData = True Or LoadValues(xmlData)(totalDataTransfer.totals_netValue) = 0 Then
-            Dim totalvalues As Dictionary(Of String, Double) = LoadValues(xmlData)
+        ' Runs when line data is set or when the document's net total is zero, and only when
+        ' LoadValues finds the totals. Only a positive net total is added to the waste class.
+        Dim totalvalues As Dictionary(Of String, Double) = LoadValues(xmlData)
+        If totalvalues IsNot Nothing AndAlso (inv.elements.lineData = True OrElse totalvalues(totalDataTransfer.totals_netValue) = 0) Then
             If totalvalues(totalDataTransfer.totals_netValue) > 0 Then
                 If results.ContainsKey(ECD_B2G_WASTE_CLASS) = True Then
                     results(ECD_B2G_WASTE_CLASS) = Math.Round(results(ECD_B2G_WASTE_CLASS) + totalvalues(totalDataTransfer.totals_netValue), 2)

@@ -11,6 +11,8 @@ Namespace TeldaTec.Providers
         Private Function BuildTaxSummary(inv As invoice, para As String, eData As cyvetorData) As JProperty
             Dim cyvetorDic = LoadValues(para)
             Dim rows = New JArray
+            ' Without the totals that LoadValues reads, "rows" is an empty array.
+            If cyvetorDic Is Nothing Then Return New JProperty("rows", rows)
             ' Rows for #PARA_69 and #PARA_61 are sent only for public-sector customers, and they
             ' come before the other rows.
             If eData.extraDetails.b2g = True Then
@@ -64,7 +66,7 @@ Namespace TeldaTec.Providers
                 rows.Add(New JObject(
                     New JProperty("RecordTypePara", True),
                     New JProperty("Account70Para", ""),
-                    New JProperty("FixedAssetCodePara", "PARA_CODE_2"),
+                    New JProperty("FixedAssetCodePara", "PARA_CODE_7"),
                     New JProperty("AmountPara", cyvetorDic("#PARA_7")),
                     New JProperty("Account70TypeCddPara", "PARA_TYPE_CDD"),
                     New JProperty("RemarksPara", ""),

@@ -35,7 +35,7 @@ Namespace TeldaTec.Providers
       ' Only the earlier invoice number is given; its send date has no value.
       items.Add(New JObject(
                   New JProperty("senderInvoiceNumber", cyvetorInfo.extraDetails.correlatedInvoice),
-                  New JProperty("senderInvoicedAt")))
+                  New JProperty("senderInvoicedAt", Nothing)))
       Return New JProperty("invoicesSentBefore", items)
     End If
 

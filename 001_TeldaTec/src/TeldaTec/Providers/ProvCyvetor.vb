@@ -22,17 +22,18 @@ Partial Public Class ProvCyvetor
         ' timestamp parses back on read.
         Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
         Dim assemblyName As String = "DocMapping_classes"
-        LoadEmbeddedAssembly(assemblyName, "TeldaTec.Providers.CyvetorREST.DocMapping_classes.DocMapping")
+        LoadEmbeddedAssembly(assemblyName, assemblyName & ".dll")
     End Sub
     Public Sub New(ByVal providerUser As String, ByVal providerPassword As String, ByVal arbUser As String, ByVal arbPassword As String, ByVal Test_env As Boolean)
         Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
         ListAssemblyNames()
         ' The resolver is registered before the embedded assembly loads, so later references to it
         ' can be answered from the shared cache.
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveCachedAssembly
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveCachedAssembly
 
         Dim assemblyName As String = "DocMapping_classes"
-        LoadEmbeddedAssembly(assemblyName, "TeldaTec.Providers.CyvetorREST.DocMapping_classes.DocMapping")
+        LoadEmbeddedAssembly(assemblyName, assemblyName & ".dll")
 
         Dim queryService As DataQueryService = _apiClient.CreateEntry()
         _isTestMode = Test_env
