@@ -180,7 +180,8 @@ Partial Public Class ProvCyvetor
             ' Unmatched lines keep their first-seen order, and an invoice with no lines yields an
             ' empty list.
             If newLine = True Then
-                lines.Add(line)
+                ' A copy is kept, so the sums above leave the caller's line as it was.
+                lines.Add(JsonConvert.DeserializeObject(Of invoiceLine)(JsonConvert.SerializeObject(line)))
             End If
         Next
 
