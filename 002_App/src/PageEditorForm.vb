@@ -38,14 +38,14 @@ Partial Public NotInheritable Class PageEditorForm
         Try
             Dim reader As SqlDataReader
             Dim exists As Boolean = False
-            cmd.CommandText = StringTable.GetString(3195) & NullHolder.NullValueHolder.Current.Page.Code & StringTable.GetString(3284)
+            cmd.CommandText = StringTable.GetString(3195) & EditorContext.Session.Current.Page.Code & StringTable.GetString(3284)
             connection.Open()
             reader = cmd.ExecuteReader()
             If reader.HasRows Then exists = True
             connection.Close()
             If exists = False Then
                 With cmd
-                    .CommandText = StringTable.GetString(3287) & NullHolder.NullValueHolder.Current.Page.Code & StringTable.GetString(3406) & "@user" & StringTable.GetString(3406) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3436)
+                    .CommandText = StringTable.GetString(3287) & EditorContext.Session.Current.Page.Code & StringTable.GetString(3406) & "@user" & StringTable.GetString(3406) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3436)
                     .Parameters.AddWithValue("@user", UserTextBox.Text)
                 End With
                 connection.Open()
@@ -53,7 +53,7 @@ Partial Public NotInheritable Class PageEditorForm
                 connection.Close()
             ElseIf exists Then
                 With cmd
-                    .CommandText = StringTable.GetString(3441) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3504) & NullHolder.NullValueHolder.Current.Page.Code & StringTable.GetString(3284)
+                    .CommandText = StringTable.GetString(3441) & Format(Now, StringTable.GetString(3415)) & StringTable.GetString(3504) & EditorContext.Session.Current.Page.Code & StringTable.GetString(3284)
                 End With
                 connection.Open()
                 cmd.ExecuteNonQuery()

@@ -1,7 +1,7 @@
 ' The context of the editor: the page being edited.
-Friend NotInheritable Class NullHolder
-    Friend NotInheritable Class NullValueHolder
-        Friend Shared ReadOnly Property Current As New NullValueHolder
+Friend NotInheritable Class EditorContext
+    Friend NotInheritable Class Session
+        Friend Shared ReadOnly Property Current As New Session
         Friend ReadOnly Property Page As New EditedPage
     End Class
 
