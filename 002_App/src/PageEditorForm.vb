@@ -6,9 +6,9 @@ Partial Public NotInheritable Class PageEditorForm
     Dim databaseName As String
     Private Function ApplyPaymentPrice(paymentText As String, priceTable As DataTable, Optional rowIndex As Integer = -1) As Boolean
         If rowIndex = -1 Then rowIndex = ItemsGrid.CurrentRow.Index
-        Dim paymentCode As String = GetPaymentCode(paymentText), totalPrice As String = GetPaymentTotal(paymentCode), prices As DataTable = priceTable
-        Dim match As DataRow = prices.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode AndAlso r("total_price").ToString = totalPrice)
-        If match Is Nothing Then match = prices.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode)
+        Dim paymentCode As String = GetPaymentCode(paymentText), totalPrice As String = GetPaymentTotal(paymentCode)
+        Dim match As DataRow = priceTable.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode AndAlso r("total_price").ToString = totalPrice)
+        If match Is Nothing Then match = priceTable.AsEnumerable.FirstOrDefault(Function(r) r("payment_code").ToString = paymentCode)
         If Not match Is Nothing Then
             ItemsGrid.Cells(rowIndex, "price").Value = match.Field(Of String)("price")
             ItemsGrid.Cells(rowIndex, "total_price").Value = match.Field(Of String)("total_price")
