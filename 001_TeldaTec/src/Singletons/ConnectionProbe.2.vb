@@ -16,36 +16,36 @@ Partial Friend Class ConnectionProbe
     Private Function SortList(ByVal source As ArrayList) As ArrayList
 
         ' When this count check holds, the same list object is returned rather than a new one.
-        If SingletonHolder0622.Invoke(source) = EmbeddedResources.ReadInt32(197404) Then Return source
+        If source.Count = EmbeddedResources.ReadInt32(197404) Then Return source
 
-        Dim numbers As ArrayList = SingletonHolder0852.Execute()
+        Dim numbers As New ArrayList
 
-        Dim sorted As ArrayList = SingletonHolder0852.Execute()
+        Dim sorted As New ArrayList
 
-        SingletonHolder1443.Invoke(sorted)
+        sorted.Clear()
 
-        Dim lastIndex As Int32 = SingletonHolder0622.Invoke(source) - EmbeddedResources.ReadInt32(197408)
+        Dim lastIndex As Int32 = source.Count - EmbeddedResources.ReadInt32(197408)
 
         For i As Int32 = EmbeddedResources.ReadInt32(197412) To lastIndex Step EmbeddedResources.ReadInt32(197444)
             ' The text removals here must match those in the comparison inside the nested loop, or
             ' entries will not match their own numbers.
-            Dim number As Int32 = SingletonHolder1093.Execute(SingletonHolder0703.Invoke(SingletonHolder0703.Invoke(SingletonHolder1052.Invoke(SingletonHolder0122.Invoke(Marker080.Invoke(source, i)), EmbeddedResources.ReadInt32(197416)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197420), EmbeddedResources.ReadInt32(197424), EmbeddedResources.ReadInt32(197428)), StringTable.GetString(139200), "", EmbeddedResources.ReadInt32(197432), EmbeddedResources.ReadInt32(197436), EmbeddedResources.ReadInt32(197440)))
+            Dim number As Int32 = CInt(SingletonHolder0703.Invoke(SingletonHolder0703.Invoke(Right(CStr(source(i)), EmbeddedResources.ReadInt32(197416)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197420), EmbeddedResources.ReadInt32(197424), EmbeddedResources.ReadInt32(197428)), StringTable.GetString(139200), "", EmbeddedResources.ReadInt32(197432), EmbeddedResources.ReadInt32(197436), EmbeddedResources.ReadInt32(197440)))
 
-            SingletonHolder1072.Invoke(numbers, number)
+            numbers.Add(number)
         Next
 
-        SingletonHolder076.Invoke(numbers)
+        numbers.Sort()
 
-        Dim lastNumber As Int32 = SingletonHolder0622.Invoke(numbers) - EmbeddedResources.ReadInt32(197448)
+        Dim lastNumber As Int32 = numbers.Count - EmbeddedResources.ReadInt32(197448)
 
         For j As Int32 = EmbeddedResources.ReadInt32(197452) To lastNumber Step EmbeddedResources.ReadInt32(197480)
-            Dim lastItem As Int32 = SingletonHolder0622.Invoke(source) - EmbeddedResources.ReadInt32(197456)
+            Dim lastItem As Int32 = source.Count - EmbeddedResources.ReadInt32(197456)
 
             For i As Int32 = EmbeddedResources.ReadInt32(197460) To lastItem Step EmbeddedResources.ReadInt32(197476)
                 ' Entries are appended in the order of the numbers list, and an entry is added
                 ' once for each number it matches.
-                If Marker124.Check(Marker057.Invoke(SingletonHolder0703.Invoke(SingletonHolder0122.Invoke(Marker080.Invoke(source, i)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197464), EmbeddedResources.ReadInt32(197468), EmbeddedResources.ReadInt32(197472))), SingletonHolder1403.Invoke(StringTable.GetString(139200), SingletonHolder0493.Invoke(Marker080.Invoke(numbers, j)))) Then
-                    SingletonHolder1072.Invoke(sorted, SingletonHolder0233.Invoke(Marker080.Invoke(source, i)))
+                If Trim(SingletonHolder0703.Invoke(CStr(source(i)), StringTable.GetString(218082), "", EmbeddedResources.ReadInt32(197464), EmbeddedResources.ReadInt32(197468), EmbeddedResources.ReadInt32(197472))).Contains(StringTable.GetString(139200) & CStr(numbers(j))) Then
+                    sorted.Add(source(i))
                 End If
             Next
         Next
@@ -59,12 +59,12 @@ Partial Friend Class ConnectionProbe
         Dim result As String = ""
         Dim table(,) As String
         table = GetValueTable()
-        Dim upper As Int32 = SingletonHolder0843.Invoke(table, EmbeddedResources.ReadInt32(197484)) - EmbeddedResources.ReadInt32(197488)
+        Dim upper As Int32 = table.GetLength(EmbeddedResources.ReadInt32(197484)) - EmbeddedResources.ReadInt32(197488)
         For i As Int32 = EmbeddedResources.ReadInt32(197492) To upper Step EmbeddedResources.ReadInt32(197512)
             ' The first matching row wins, and later rows with the same key are never read.
-            If SingletonHolder23.Compare(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197496)), key, EmbeddedResources.ReadInt32(197500) <> 0) = EmbeddedResources.ReadInt32(197504) Then
+            If String.Compare(table(i, EmbeddedResources.ReadInt32(197496)), key, EmbeddedResources.ReadInt32(197500) <> 0) = EmbeddedResources.ReadInt32(197504) Then
                 'found
-                result = SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197508))
+                result = table(i, EmbeddedResources.ReadInt32(197508))
                 Exit For
             End If
         Next i
@@ -79,11 +79,11 @@ Partial Friend Class ConnectionProbe
         Dim result As String = ""
         Dim table(,) As String
         table = GetAlternateValueTable()
-        Dim upper As Int32 = SingletonHolder0843.Invoke(table, EmbeddedResources.ReadInt32(197516)) - EmbeddedResources.ReadInt32(197520)
+        Dim upper As Int32 = table.GetLength(EmbeddedResources.ReadInt32(197516)) - EmbeddedResources.ReadInt32(197520)
         For i As Int32 = EmbeddedResources.ReadInt32(197524) To upper Step EmbeddedResources.ReadInt32(197544)
-            If SingletonHolder23.Compare(SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197528)), key, EmbeddedResources.ReadInt32(197532) <> 0) = EmbeddedResources.ReadInt32(197536) Then
+            If String.Compare(table(i, EmbeddedResources.ReadInt32(197528)), key, EmbeddedResources.ReadInt32(197532) <> 0) = EmbeddedResources.ReadInt32(197536) Then
                 'found
-                result = SingletonHolder0102.Execute(table, i, EmbeddedResources.ReadInt32(197540))
+                result = table(i, EmbeddedResources.ReadInt32(197540))
                 Exit For
             End If
         Next i

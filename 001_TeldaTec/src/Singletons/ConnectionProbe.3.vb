@@ -55,7 +55,7 @@ Namespace Singletons
             End If
 
             If File.Exists(filename & StringTable.GetString(218123) & localFileName) Then
-                Dim FSize As Integer = CInt(StringArrayLength.GetLength(File.ReadAllLines(filename & StringTable.GetString(218123) & localFileName)))
+                Dim FSize As Integer = CInt(File.ReadAllLines(filename & StringTable.GetString(218123) & localFileName).Length)
                 If FSize = EmbeddedResources.ReadInt32(198492) Then
                     Dim sw As StreamWriter = File.AppendText(filename & StringTable.GetString(218123) & localFileName)
                     sw.Write(JSONresult)
@@ -95,7 +95,7 @@ Namespace Singletons
             JSONresult = CStr(CleanResponse(JSONresult))
             entries = New ArrayList
             entries.Clear()
-            entries = ArrayListCaster.Cast(_parser.Explode(JSONresult))
+            entries = CType(_parser.Explode(JSONresult), ArrayList)
             DIDFfiles.Clear()
 
             Dim lnc As Integer = entries.Count - EmbeddedResources.ReadInt32(198520)

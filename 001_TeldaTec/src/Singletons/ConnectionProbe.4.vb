@@ -14,9 +14,9 @@ Partial Friend Class ConnectionProbe
         Dim result As Boolean = EmbeddedResources.ReadInt32(198692) <> 0
         ' The first mode is tested before the second, so a mode meeting both tests takes the first
         ' branch.
-        If SingletonHolder23.Compare(mode, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198696) <> 0) = EmbeddedResources.ReadInt32(198700) Then
+        If String.Compare(mode, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198696) <> 0) = EmbeddedResources.ReadInt32(198700) Then
             result = CompareByFirstMode(value, entry, pattern, strict, EmbeddedResources.ReadInt32(198704) <> 0)
-        ElseIf SingletonHolder23.Compare(mode, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198708) <> 0) = EmbeddedResources.ReadInt32(198712) Then
+        ElseIf String.Compare(mode, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198708) <> 0) = EmbeddedResources.ReadInt32(198712) Then
             result = CompareBySecondMode(value, entry, pattern, strict, EmbeddedResources.ReadInt32(198716) <> 0)
         End If
         Return result
@@ -28,8 +28,8 @@ Partial Friend Class ConnectionProbe
         Dim selected As String = mode
         ' MatchesEntry runs only when the first test is nonzero and the second is zero. With other
         ' nonzero pairs, result keeps its stored default.
-        If SingletonHolder23.Compare(selected, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198724) <> 0) <> 0 Then
-            If SingletonHolder23.Compare(selected, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198728) <> 0) = 0 Then
+        If String.Compare(selected, StringTable.GetString(142558), EmbeddedResources.ReadInt32(198724) <> 0) <> 0 Then
+            If String.Compare(selected, StringTable.GetString(142569), EmbeddedResources.ReadInt32(198728) <> 0) = 0 Then
                 result = MatchesEntry(entry, pattern)
             End If
         Else
@@ -41,14 +41,14 @@ Partial Friend Class ConnectionProbe
     <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)> _
     Friend Function NormalizeText(ByVal text As String) As String
         Dim original As String = text
-        Dim code As Integer = SingletonHolder1283.Invoke(text)
+        Dim code As Integer = Len(text)
         ' The check takes the untouched input, which is kept in original because text is
         ' reassigned on the next line.
-        Dim changed As Boolean = SingletonHolder0923.Invoke(original, code)
-        text = SingletonHolder1073.ToText(code)
+        Dim changed As Boolean = Integer.TryParse(original, code)
+        text = CStr(code)
         If changed Then
             ' Text may be cleared here, before any replacement runs.
-            If If(Not SingletonHolder0213.Invoke(text) <= EmbeddedResources.ReadDouble(198732), 1, 0) = EmbeddedResources.ReadInt32(198740) Then text = ""
+            If If(Not Val(text) <= EmbeddedResources.ReadDouble(198732), 1, 0) = EmbeddedResources.ReadInt32(198740) Then text = ""
             ' Each replacement works on the output of the one before it, so changing their order
             ' can change the result.
             text = SingletonHolder0703.Invoke(text, StringTable.GetString(941), StringTable.GetString(183188), EmbeddedResources.ReadInt32(198744), EmbeddedResources.ReadInt32(198748), CType(EmbeddedResources.ReadInt32(198752), CompareMethod))

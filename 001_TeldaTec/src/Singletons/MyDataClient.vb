@@ -23,7 +23,7 @@ Partial Friend Class MyDataClient
     ''' Shared by every instance and keyed by assembly name, not resource name. An assembly already
     ''' cached is never read from resources again.
     ''' </summary>
-    Private Shared _loadedAssemblies As Dictionary(Of String, Reflection.Assembly) = SingletonHolder0032.cd437bd323a6c8bb187c62dc9158bd171()
+    Private Shared _loadedAssemblies As New Dictionary(Of String, Reflection.Assembly)
 
     ''' <summary>
     ''' Used only from inside this class. It sets the culture and loads the embedded assembly, but
@@ -31,7 +31,7 @@ Partial Friend Class MyDataClient
     ''' _useTestEnvironment keeps its field initializer.
     ''' </summary>
     Private Sub New()
-        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), New Globalization.CultureInfo(StringTable.GetString(7948)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(StringTable.GetString(7948))
         Dim resourceName As String = StringTable.GetString(242979)
         LoadEmbeddedAssembly(resourceName, StringTable.GetString(243050))
     End Sub
@@ -39,11 +39,11 @@ Partial Friend Class MyDataClient
     Public Sub New(userId As String, subscriptionKey As String, userName As String, password As String, isTest As Boolean)
         ' Sets the culture before anything else runs, so later formatting and parsing in this
         ' instance see the same culture the private constructor sets.
-        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), New Globalization.CultureInfo(StringTable.GetString(7948)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(StringTable.GetString(7948))
         ListEmbeddedResources()
         ' The handler only hands back assemblies already in _loadedAssemblies. It is registered
         ' before the load below, so a request made while loading still reaches it.
-        SingletonHolder0463.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder142.cd437bd323a6c8bb187c62dc9158bd171(), New ResolveEventHandler(AddressOf ResolveEmbeddedAssembly))
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, New ResolveEventHandler(AddressOf ResolveEmbeddedAssembly)
         Dim resourceName As String = StringTable.GetString(242979)
         ' Fills the cache the resolve handler serves. It must run before any code that needs that
         ' assembly.
@@ -72,9 +72,9 @@ Partial Friend Class MyDataClient
         ' When DataQueryService.IsSuccess is set, the title comes from a fixed flag and isTest is
         ' ignored here.
         If DataQueryService.IsSuccess Then
-            _reportGateway.SetTitle(SingletonHolder118.Invoke(EmbeddedResources.ReadInt32(214344) <> 0))
+            _reportGateway.SetTitle(CStr(EmbeddedResources.ReadInt32(214344) <> 0))
         Else
-            _reportGateway.SetTitle(SingletonHolder118.Invoke(isTest))
+            _reportGateway.SetTitle(CStr(isTest))
         End If
         ' This runs after every setter above. When both credentials match the fixed values, it
         ' replaces target, query, format and title, so moving it earlier would let the general
@@ -87,7 +87,7 @@ Partial Friend Class MyDataClient
             ' Query and format are both built from the same credential pair.
             _reportGateway.SetQuery(service.BuildCredentialToken(userName, password))
             _reportGateway.SetFormat(service.BuildCredentialToken(userName, password))
-            _reportGateway.SetTitle(SingletonHolder118.Invoke(isTest))
+            _reportGateway.SetTitle(CStr(isTest))
         End If
     End Sub
 
@@ -96,46 +96,46 @@ Partial Friend Class MyDataClient
     ''' with a cached name does nothing, even if resourceName differs.
     ''' </summary>
     Private Shared Sub LoadEmbeddedAssembly(resourceName As String, assemblyName As String)
-        If Marker106.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName) Then
+        If _loadedAssemblies.ContainsKey(assemblyName) Then
         Else
-            Dim executingAssembly As Reflection.Assembly = SingletonHolder0482.cd437bd323a6c8bb187c62dc9158bd171()
-            Using resourceStream As IO.Stream = SingletonHolder0402.ca779b55ef7b776f802b77e4d7c7843e7(executingAssembly, resourceName)
-                ' Throws with the resource name in the message when the resource stream matches
-                ' StreamHolder.Stream. Nothing is added to the cache in that case.
-                If resourceStream Is StreamHolder.Stream Then Throw Marker001.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder0763.cd437bd323a6c8bb187c62dc9158bd171(StringTable.GetString(236923), resourceName))
+            Dim executingAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
+            Using resourceStream As IO.Stream = executingAssembly.GetManifestResourceStream(resourceName)
+                ' Throws with the resource name in the message when the resource stream is
+                ' Nothing. Nothing is added to the cache in that case.
+                If resourceStream Is Nothing Then Throw New Exception(String.Format(StringTable.GetString(236923), resourceName))
                 ' The buffer length is the stream length adjusted by two configured offsets. A
                 ' stream longer than Integer range cannot fit after CInt.
-                Dim buffer As Byte() = ByteArrayFactory.Create(CInt(Marker138.ca779b55ef7b776f802b77e4d7c7843e7(resourceStream) - EmbeddedResources.ReadInt32(213140)) + EmbeddedResources.ReadInt32(213144))
+                Dim buffer As Byte() = New Byte((CInt(resourceStream.Length - EmbeddedResources.ReadInt32(213140)) + EmbeddedResources.ReadInt32(213144)) - 1) {}
                 ' Reads from a configured start offset for the full buffer length. The bytes
                 ' loaded below are exactly what this read fills.
-                SingletonHolder127.ca779b55ef7b776f802b77e4d7c7843e7(resourceStream, buffer, EmbeddedResources.ReadInt32(213148), ByteArrayLength.GetLength(buffer))
-                Dim loadedAssembly As Reflection.Assembly = SingletonHolder0262.cd437bd323a6c8bb187c62dc9158bd171(buffer)
+                resourceStream.Read(buffer, EmbeddedResources.ReadInt32(213148), buffer.Length)
+                Dim loadedAssembly As Reflection.Assembly = Reflection.Assembly.Load(buffer)
                 ' Cached under assemblyName so ResolveEmbeddedAssembly can find it by the name the
                 ' runtime asks for.
-                SingletonHolder18.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName, loadedAssembly)
+                _loadedAssemblies.Add(assemblyName, loadedAssembly)
             End Using
         End If
     End Sub
 
     Private Sub ListEmbeddedResources()
-        Dim executingAssembly As Reflection.Assembly = SingletonHolder0482.cd437bd323a6c8bb187c62dc9158bd171()
-        Dim resourceNames() As String = SingletonHolder0012.ca779b55ef7b776f802b77e4d7c7843e7(executingAssembly)
+        Dim executingAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
+        Dim resourceNames() As String = executingAssembly.GetManifestResourceNames()
         For Each name As String In resourceNames
         Next
     End Sub
 
     ''' <summary>
     ''' Never loads anything on demand. An assembly not already in _loadedAssemblies resolves to
-    ''' AssemblyHolder.Assembly instead.
+    ''' Nothing instead.
     ''' </summary>
     Private Shared Function ResolveEmbeddedAssembly(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
         ' The requested full name is reduced to a key built with a fixed string. That key must
         ' match the assemblyName used when caching.
-        Dim assemblyName As String = SingletonHolder1403.Invoke(SingletonHolder0392.cd437bd323a6c8bb187c62dc9158bd171(Marker125.cd437bd323a6c8bb187c62dc9158bd171(SingletonHolder058.ca779b55ef7b776f802b77e4d7c7843e7(args))), StringTable.GetString(236974))
-        If Marker106.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName) Then
-            Return SingletonHolder070.ca779b55ef7b776f802b77e4d7c7843e7(_loadedAssemblies, assemblyName)
+        Dim assemblyName As String = (New Reflection.AssemblyName(args.Name)).Name & StringTable.GetString(236974)
+        If _loadedAssemblies.ContainsKey(assemblyName) Then
+            Return _loadedAssemblies(assemblyName)
         Else
-            Return AssemblyHolder.Assembly
+            Return Nothing
         End If
     End Function
 
@@ -145,37 +145,37 @@ Partial Friend Class MyDataClient
     ''' parse.
     ''' </summary>
     Private Function FormatXml(xml As String) As String
-        Dim xmlNode As XmlDocument = SingletonHolder1183.Invoke()
-        SingletonHolder0053.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode, xml)
-        CleanNode(SingletonHolder0952.Invoke(xmlNode))
-        Dim sw As StringWriter = SingletonHolder0542.cd437bd323a6c8bb187c62dc9158bd171()
-        Dim xw As XmlTextWriter = Marker050.cd437bd323a6c8bb187c62dc9158bd171(sw)
+        Dim xmlNode As New XmlDocument
+        xmlNode.LoadXml(xml)
+        CleanNode(xmlNode.DocumentElement)
+        Dim sw As New StringWriter
+        Dim xw As New XmlTextWriter(sw)
         ' The writer is released in Finally before the StringWriter's text is read, including when
         ' writing throws.
         Try
-            SingletonHolder0253.ca779b55ef7b776f802b77e4d7c7843e7(xw, EmbeddedResources.ReadInt32(213160))
-            Marker116.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode, xw)
+            xw.Formatting = CType(EmbeddedResources.ReadInt32(213160), Xml.Formatting)
+            xmlNode.WriteTo(xw)
         Finally
             If xw IsNot Nothing Then
-                SingletonHolder0373.ca779b55ef7b776f802b77e4d7c7843e7(xw)
+                xw.Close()
             End If
         End Try
-        Return SingletonHolder0972.ca779b55ef7b776f802b77e4d7c7843e7(sw)
+        Return sw.ToString()
     End Function
 
     ''' <summary>
     ''' Recursive. A node of the configured node type is handed with its parent to
-    ''' SingletonHolder0623. Any other node has its children visited.
+    ''' RemoveChild. Any other node has its children visited.
     ''' </summary>
     Private Sub CleanNode(xmlNode As XmlNode)
-        If SingletonHolder1383.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode) = EmbeddedResources.ReadInt32(213164) Then
-            SingletonHolder0623.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder1373.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode), xmlNode)
+        If xmlNode.NodeType = EmbeddedResources.ReadInt32(213164) Then
+            xmlNode.ParentNode.RemoveChild(xmlNode)
         Else
-            Dim lastIndex As Integer = SingletonHolder0243.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder0932.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode)) - EmbeddedResources.ReadInt32(213168)
+            Dim lastIndex As Integer = xmlNode.ChildNodes.Count - EmbeddedResources.ReadInt32(213168)
             ' Starts at the highest child index. A child removed during the walk then cannot shift
             ' the indices of children not yet visited.
             For i As Integer = lastIndex To EmbeddedResources.ReadInt32(213176) Step EmbeddedResources.ReadInt32(213172)
-                Dim childNode As XmlNode = SingletonHolder079.ca779b55ef7b776f802b77e4d7c7843e7(SingletonHolder0932.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode), i)
+                Dim childNode As XmlNode = xmlNode.ChildNodes(i)
                 CleanNode(childNode)
             Next
         End If
@@ -185,14 +185,14 @@ Partial Friend Class MyDataClient
     ''' Parses the text as a JObject, so a top-level JSON array or scalar fails here.
     ''' </summary>
     Private Function FormatJson(json As String) As String
-        Dim jsonObject As JObject = SingletonHolder1273.cd437bd323a6c8bb187c62dc9158bd171(json)
+        Dim jsonObject As JObject = JObject.Parse(json)
         TeldaTec.JsonTools.AdjustJsonValues(jsonObject)
-        Return SingletonHolder104.ca779b55ef7b776f802b77e4d7c7843e7(jsonObject)
+        Return jsonObject.ToString()
     End Function
 
     Private Function FlattenJson(json As String) As Dictionary(Of String, String)
-        Dim jsonObject As JObject = SingletonHolder1273.cd437bd323a6c8bb187c62dc9158bd171(json)
-        Dim jsonAsDict As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
+        Dim jsonObject As JObject = JObject.Parse(json)
+        Dim jsonAsDict As New Dictionary(Of String, String)
         ' Starts with an empty prefix, so keys from the top level appear without any leading path.
         TeldaTec.JsonTools.FlattenJson(jsonObject, String.Empty, jsonAsDict)
         Return jsonAsDict
@@ -203,57 +203,57 @@ Partial Friend Class MyDataClient
     ''' as returned.
     ''' </summary>
     Private Function MergeInvoiceLines(invoice As SendInvoices.invoice) As SendInvoices.invoice
-        Dim lines As List(Of SendInvoices.invoiceLine) = Marker08.cd437bd323a6c8bb187c62dc9158bd171()
-        SingletonHolder1242.ca779b55ef7b776f802b77e4d7c7843e7(lines)
+        Dim lines As New List(Of SendInvoices.invoiceLine)
+        lines.Clear()
         ' Each incoming line is compared with every line kept so far. It is added as a new line
         ' only when none matched.
         For Each line As SendInvoices.invoiceLine In invoice.lines
             Dim isNewLine As Boolean = EmbeddedResources.ReadInt32(213256) <> 0
-            Dim lastIndex As Integer = SingletonHolder22.ca779b55ef7b776f802b77e4d7c7843e7(lines) - EmbeddedResources.ReadInt32(213260)
+            Dim lastIndex As Integer = lines.Count - EmbeddedResources.ReadInt32(213260)
             For i As Integer = EmbeddedResources.ReadInt32(213264) To lastIndex Step EmbeddedResources.ReadInt32(213428)
-                Dim mergedLine As SendInvoices.invoiceLine = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i)
+                Dim mergedLine As SendInvoices.invoiceLine = lines(i)
                 ' VB And does not short-circuit. Every field below is read on both lines even
                 ' after a mismatch, so a Nothing classification or dienergia throws here.
-                If line.RecType = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).RecType And
-                    SingletonHolder23.Compare(line.classification.Category, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Category, EmbeddedResources.ReadInt32(213268) <> 0) = EmbeddedResources.ReadInt32(213272) And
-                    SingletonHolder23.Compare(line.classification.vatCategory, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.vatCategory, EmbeddedResources.ReadInt32(213276) <> 0) = EmbeddedResources.ReadInt32(213280) And
-                    SingletonHolder23.Compare(line.classification.Type, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).classification.Type, EmbeddedResources.ReadInt32(213284) <> 0) = EmbeddedResources.ReadInt32(213288) And
+                If line.RecType = lines(i).RecType And
+                    String.Compare(line.classification.Category, lines(i).classification.Category, EmbeddedResources.ReadInt32(213268) <> 0) = EmbeddedResources.ReadInt32(213272) And
+                    String.Compare(line.classification.vatCategory, lines(i).classification.vatCategory, EmbeddedResources.ReadInt32(213276) <> 0) = EmbeddedResources.ReadInt32(213280) And
+                    String.Compare(line.classification.Type, lines(i).classification.Type, EmbeddedResources.ReadInt32(213284) <> 0) = EmbeddedResources.ReadInt32(213288) And
                     line.deductionsAmount = EmbeddedResources.ReadDouble(213292) And
-                    SingletonHolder23.Compare(line.dienergia.shipID, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).dienergia.shipID, EmbeddedResources.ReadInt32(213300) <> 0) = EmbeddedResources.ReadInt32(213304) And
-                    line.discountOption = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).discountOption And
+                    String.Compare(line.dienergia.shipID, lines(i).dienergia.shipID, EmbeddedResources.ReadInt32(213300) <> 0) = EmbeddedResources.ReadInt32(213304) And
+                    line.discountOption = lines(i).discountOption And
                     line.feesAmount = EmbeddedResources.ReadDouble(213308) And
                     (line.feesPercentCategory > EmbeddedResources.ReadInt32(213316)) = (EmbeddedResources.ReadInt32(213320) <> 0) And
-                    line.invoiceDetailType = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).invoiceDetailType And
-                    SingletonHolder23.Compare(line.itemCode, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemCode, EmbeddedResources.ReadInt32(213324) <> 0) = EmbeddedResources.ReadInt32(213328) And
-                    SingletonHolder23.Compare(line.itemDescr, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).itemDescr, EmbeddedResources.ReadInt32(213332) <> 0) = EmbeddedResources.ReadInt32(213336) And
-                    SingletonHolder23.Compare(line.lineComments, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).lineComments, EmbeddedResources.ReadInt32(213340) <> 0) = EmbeddedResources.ReadInt32(213344) And
-                    line.measurementUnit = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).measurementUnit And
-                    SingletonHolder23.Compare(line.otherMeasurementTitle, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).otherMeasurementTitle, EmbeddedResources.ReadInt32(213348) <> 0) = EmbeddedResources.ReadInt32(213352) And
-                    line.otherQuantity = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).otherQuantity And
+                    line.invoiceDetailType = lines(i).invoiceDetailType And
+                    String.Compare(line.itemCode, lines(i).itemCode, EmbeddedResources.ReadInt32(213324) <> 0) = EmbeddedResources.ReadInt32(213328) And
+                    String.Compare(line.itemDescr, lines(i).itemDescr, EmbeddedResources.ReadInt32(213332) <> 0) = EmbeddedResources.ReadInt32(213336) And
+                    String.Compare(line.lineComments, lines(i).lineComments, EmbeddedResources.ReadInt32(213340) <> 0) = EmbeddedResources.ReadInt32(213344) And
+                    line.measurementUnit = lines(i).measurementUnit And
+                    String.Compare(line.otherMeasurementTitle, lines(i).otherMeasurementTitle, EmbeddedResources.ReadInt32(213348) <> 0) = EmbeddedResources.ReadInt32(213352) And
+                    line.otherQuantity = lines(i).otherQuantity And
                     line.otherTaxesAmount = EmbeddedResources.ReadDouble(213356) And
                     (line.otherTaxesPercentCategory > EmbeddedResources.ReadInt32(213364)) = (EmbeddedResources.ReadInt32(213368) <> 0) And
                     line.stampDutyAmount = EmbeddedResources.ReadDouble(213372) And
                     (line.stampDutyPercentCategory > EmbeddedResources.ReadInt32(213380)) = (EmbeddedResources.ReadInt32(213384) <> 0) And
-                    SingletonHolder23.Compare(line.taricNo, Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).taricNo, EmbeddedResources.ReadInt32(213388) <> 0) = EmbeddedResources.ReadInt32(213392) And
-                    line.vatExemptionCategory = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).vatExemptionCategory And
+                    String.Compare(line.taricNo, lines(i).taricNo, EmbeddedResources.ReadInt32(213388) <> 0) = EmbeddedResources.ReadInt32(213392) And
+                    line.vatExemptionCategory = lines(i).vatExemptionCategory And
                     line.withheldAmount = EmbeddedResources.ReadDouble(213396) And
                     (line.withheldPercentCategory > EmbeddedResources.ReadInt32(213404)) = (EmbeddedResources.ReadInt32(213408) <> 0) And
-                    line.VatCategory = Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).VatCategory Then
+                    line.VatCategory = lines(i).VatCategory Then
                     ' Quantity, VatAmount and netValue are summed and passed through
-                    ' SingletonHolder073 with a configured integer. For example, lines with
+                    ' Math.Round with a configured integer. For example, lines with
                     ' quantity 2 and 3 and net 10.00 and 15.00 become one line with quantity 5 and
                     ' net 25.00 before that call.
-                    mergedLine.Quantity = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).Quantity + line.Quantity, EmbeddedResources.ReadInt32(213412))
-                    mergedLine.VatAmount = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).VatAmount + line.VatAmount, EmbeddedResources.ReadInt32(213416))
-                    mergedLine.netValue = SingletonHolder073.Invoke(Marker085.ca779b55ef7b776f802b77e4d7c7843e7(lines, i).netValue + line.netValue, EmbeddedResources.ReadInt32(213420))
+                    mergedLine.Quantity = Math.Round(lines(i).Quantity + line.Quantity, EmbeddedResources.ReadInt32(213412))
+                    mergedLine.VatAmount = Math.Round(lines(i).VatAmount + line.VatAmount, EmbeddedResources.ReadInt32(213416))
+                    mergedLine.netValue = Math.Round(lines(i).netValue + line.netValue, EmbeddedResources.ReadInt32(213420))
                     ' Writes the updated line back into the list at index i.
-                    Marker03.ca779b55ef7b776f802b77e4d7c7843e7(lines, i, mergedLine)
+                    lines(i) = mergedLine
                     isNewLine = EmbeddedResources.ReadInt32(213424) <> 0
                 End If
             Next
             ' A line with no match is appended as it stands. Input order decides which line keeps
             ' its other fields.
-            If isNewLine = (EmbeddedResources.ReadInt32(213432) <> 0) Then Marker139.ca779b55ef7b776f802b77e4d7c7843e7(lines, line)
+            If isNewLine = (EmbeddedResources.ReadInt32(213432) <> 0) Then lines.Add(line)
         Next
         invoice.lines = lines
         Return invoice
@@ -266,21 +266,21 @@ Partial Friend Class MyDataClient
     Private Function ParseVatTotals(xml As String) As Dictionary(Of String, Double)
         ' The culture is set before any node is parsed, so amounts are read the same way whatever
         ' the machine's settings.
-        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
-        Dim base_dict As Dictionary(Of String, Double) = DoubleDictionaryHolder.DoubleMap
-        Dim _basic_vat_dict As Dictionary(Of String, Double) = SingletonHolder027.cd437bd323a6c8bb187c62dc9158bd171()
-        SingletonHolder008.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict)
-        Dim doc As System.Xml.Linq.XDocument = Marker055.cd437bd323a6c8bb187c62dc9158bd171(xml)
-        Dim xmlReader As XmlReader = SingletonHolder29.ca779b55ef7b776f802b77e4d7c7843e7(doc)
-        Dim xmlNode As XmlDocument = SingletonHolder1183.Invoke()
-        Marker073.ca779b55ef7b776f802b77e4d7c7843e7(xmlNode, xmlReader)
-        Dim nsmgr As XmlNamespaceManager = SingletonHolder013.Invoke(Marker145.Invoke(xmlNode))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(StringTable.GetString(7948))
+        Dim base_dict As Dictionary(Of String, Double) = Nothing
+        Dim _basic_vat_dict As New Dictionary(Of String, Double)
+        _basic_vat_dict.Clear()
+        Dim doc As System.Xml.Linq.XDocument = XDocument.Parse(xml)
+        Dim xmlReader As XmlReader = doc.CreateReader()
+        Dim xmlNode As New XmlDocument
+        xmlNode.Load(xmlReader)
+        Dim nsmgr As New XmlNamespaceManager(xmlNode.NameTable)
         ' Each prefix used in the XPath and child selections below must be registered here, or
         ' selection fails.
-        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8611), StringTable.GetString(8614))
-        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8691), StringTable.GetString(8694))
-        SingletonHolder1353.Invoke(nsmgr, StringTable.GetString(8797), StringTable.GetString(8800))
-        Dim xmlNodeList As XmlNodeList = SingletonHolder0853.Invoke(SingletonHolder0952.Invoke(xmlNode), StringTable.GetString(248211), nsmgr)
+        nsmgr.AddNamespace(StringTable.GetString(8611), StringTable.GetString(8614))
+        nsmgr.AddNamespace(StringTable.GetString(8691), StringTable.GetString(8694))
+        nsmgr.AddNamespace(StringTable.GetString(8797), StringTable.GetString(8800))
+        Dim xmlNodeList As XmlNodeList = xmlNode.DocumentElement.SelectNodes(StringTable.GetString(248211), nsmgr)
         For Each xmlNode2 As XmlNode In xmlNodeList
             Dim netValue As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18618), nsmgr))
             Dim vatAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18448), nsmgr))
@@ -291,18 +291,18 @@ Partial Friend Class MyDataClient
             Dim feesAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18384), nsmgr))
             Dim totalAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18415), nsmgr))
             ' Every matching node writes the same eight keys into one dictionary. Values are
-            ' rounded through SingletonHolder073 but are not summed across nodes here.
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248114), SingletonHolder073.Invoke(netValue, EmbeddedResources.ReadInt32(213468)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248133), SingletonHolder073.Invoke(vatAmount, EmbeddedResources.ReadInt32(213472)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248160), SingletonHolder073.Invoke(stampDuty, EmbeddedResources.ReadInt32(213476)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248179), SingletonHolder073.Invoke(otherTaxesAmount, EmbeddedResources.ReadInt32(213480)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(248188), SingletonHolder073.Invoke(deductionsAmount, EmbeddedResources.ReadInt32(213484)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(158072), SingletonHolder073.Invoke(withheldAmount, EmbeddedResources.ReadInt32(213488)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(66653), SingletonHolder073.Invoke(feesAmount, EmbeddedResources.ReadInt32(213492)))
-            SingletonHolder1003.ca779b55ef7b776f802b77e4d7c7843e7(_basic_vat_dict, StringTable.GetString(19602), SingletonHolder073.Invoke(totalAmount, EmbeddedResources.ReadInt32(213496)))
+            ' rounded through Math.Round but are not summed across nodes here.
+            _basic_vat_dict(StringTable.GetString(248114)) = Math.Round(netValue, EmbeddedResources.ReadInt32(213468))
+            _basic_vat_dict(StringTable.GetString(248133)) = Math.Round(vatAmount, EmbeddedResources.ReadInt32(213472))
+            _basic_vat_dict(StringTable.GetString(248160)) = Math.Round(stampDuty, EmbeddedResources.ReadInt32(213476))
+            _basic_vat_dict(StringTable.GetString(248179)) = Math.Round(otherTaxesAmount, EmbeddedResources.ReadInt32(213480))
+            _basic_vat_dict(StringTable.GetString(248188)) = Math.Round(deductionsAmount, EmbeddedResources.ReadInt32(213484))
+            _basic_vat_dict(StringTable.GetString(158072)) = Math.Round(withheldAmount, EmbeddedResources.ReadInt32(213488))
+            _basic_vat_dict(StringTable.GetString(66653)) = Math.Round(feesAmount, EmbeddedResources.ReadInt32(213492))
+            _basic_vat_dict(StringTable.GetString(19602)) = Math.Round(totalAmount, EmbeddedResources.ReadInt32(213496))
             base_dict = _basic_vat_dict
         Next
-        ' With no matching nodes this returns DoubleDictionaryHolder.DoubleMap, not the dictionary
+        ' With no matching nodes this returns Nothing, not the dictionary
         ' built above.
         Return base_dict
     End Function
@@ -324,8 +324,8 @@ Partial Friend Class MyDataClient
         header.Reference = ""
         header.Locale = ""
         header.Version = ""
-        Dim items As List(Of MyDataClient.ExtraProperty) = SingletonHolder08.cd437bd323a6c8bb187c62dc9158bd171()
-        Marker086.ca779b55ef7b776f802b77e4d7c7843e7(items)
+        Dim items As New List(Of MyDataClient.ExtraProperty)
+        items.Clear()
         header.Items = items
         Return header
     End Function
@@ -390,24 +390,24 @@ Partial Friend Class MyDataClient
     ''' under the property name.
     ''' </summary>
     Private Function BuildExtraPropertiesJson(items As List(Of MyDataClient.ExtraProperty)) As JProperty
-        Dim SendInvoices_paymentMethods_array As JArray = SingletonHolder1303.Invoke()
-        Marker022.Call(SendInvoices_paymentMethods_array)
+        Dim SendInvoices_paymentMethods_array As New JArray
+        SendInvoices_paymentMethods_array.Clear()
         Dim jproperty1 As JProperty
         ' The loop bound comes from the item count less a configured offset. The same list order
         ' becomes the array order.
-        Dim lastIndex As Integer = SingletonHolder0732.ca779b55ef7b776f802b77e4d7c7843e7(items) - EmbeddedResources.ReadInt32(213608)
+        Dim lastIndex As Integer = items.Count - EmbeddedResources.ReadInt32(213608)
         For i As Integer = EmbeddedResources.ReadInt32(213612) To lastIndex Step EmbeddedResources.ReadInt32(213648)
-            Dim values As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(213616))
-            values(EmbeddedResources.ReadInt32(213620)) = SingletonHolder071.Invoke(StringTable.GetString(262441), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Name)
-            values(EmbeddedResources.ReadInt32(213624)) = SingletonHolder071.Invoke(StringTable.GetString(262458), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Value)
-            values(EmbeddedResources.ReadInt32(213628)) = SingletonHolder071.Invoke(StringTable.GetString(64998), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Unit)
-            values(EmbeddedResources.ReadInt32(213632)) = SingletonHolder071.Invoke(StringTable.GetString(65024), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Description)
-            values(EmbeddedResources.ReadInt32(213636)) = SingletonHolder071.Invoke(StringTable.GetString(262481), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Code)
-            values(EmbeddedResources.ReadInt32(213640)) = SingletonHolder071.Invoke(StringTable.GetString(68314), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).ReferenceCode)
-            values(EmbeddedResources.ReadInt32(213644)) = SingletonHolder071.Invoke(StringTable.GetString(65086), Marker034.ca779b55ef7b776f802b77e4d7c7843e7(items, i).Category)
-            Marker09.Call(SendInvoices_paymentMethods_array, SingletonHolder1472.Invoke(values))
+            Dim values As Object() = New Object(EmbeddedResources.ReadInt32(213616) - 1) {}
+            values(EmbeddedResources.ReadInt32(213620)) = New JProperty(StringTable.GetString(262441), items(i).Name)
+            values(EmbeddedResources.ReadInt32(213624)) = New JProperty(StringTable.GetString(262458), items(i).Value)
+            values(EmbeddedResources.ReadInt32(213628)) = New JProperty(StringTable.GetString(64998), items(i).Unit)
+            values(EmbeddedResources.ReadInt32(213632)) = New JProperty(StringTable.GetString(65024), items(i).Description)
+            values(EmbeddedResources.ReadInt32(213636)) = New JProperty(StringTable.GetString(262481), items(i).Code)
+            values(EmbeddedResources.ReadInt32(213640)) = New JProperty(StringTable.GetString(68314), items(i).ReferenceCode)
+            values(EmbeddedResources.ReadInt32(213644)) = New JProperty(StringTable.GetString(65086), items(i).Category)
+            SendInvoices_paymentMethods_array.Add(New JObject(values))
         Next
-        jproperty1 = SingletonHolder071.Invoke(StringTable.GetString(262486), SingletonHolder024.Invoke(SendInvoices_paymentMethods_array))
+        jproperty1 = New JProperty(StringTable.GetString(262486), SendInvoices_paymentMethods_array)
         Return jproperty1
     End Function
 
@@ -417,38 +417,38 @@ Partial Friend Class MyDataClient
     ''' </summary>
     Private Function BuildExtraDetailsJson(invoice As SendInvoices.invoice, primerData As SendInvoices.primerData, credentials As MyDataClient.Credentials) As JProperty
         Dim propertyName As String = StringTable.GetString(262715)
-        Dim values As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(213652))
-        values(EmbeddedResources.ReadInt32(213656)) = SingletonHolder071.Invoke(StringTable.GetString(262726), EmbeddedResources.ReadInt32(213660) <> 0)
-        values(EmbeddedResources.ReadInt32(213664)) = SingletonHolder071.Invoke(StringTable.GetString(262763), primerData.extraDetails.invoiceNotes)
-        values(EmbeddedResources.ReadInt32(213668)) = SingletonHolder071.Invoke(StringTable.GetString(262774), SingletonHolder0953.Invoke(SingletonHolder0833.Invoke(), StringTable.GetString(262783)))
-        values(EmbeddedResources.ReadInt32(213672)) = SingletonHolder071.Invoke(StringTable.GetString(64694), primerData.extraDetails.counterpartAddress)
-        values(EmbeddedResources.ReadInt32(213676)) = SingletonHolder071.Invoke(StringTable.GetString(262794), primerData.extraDetails.counterpartEmail)
-        values(EmbeddedResources.ReadInt32(213680)) = SingletonHolder071.Invoke(StringTable.GetString(262805), EmbeddedResources.ReadInt32(213684) <> 0)
-        values(EmbeddedResources.ReadInt32(213688)) = SingletonHolder071.Invoke(StringTable.GetString(262481), primerData.extraDetails.counterpartPostalCode)
-        values(EmbeddedResources.ReadInt32(213692)) = SingletonHolder071.Invoke(StringTable.GetString(65086), primerData.extraDetails.issuerCity)
-        values(EmbeddedResources.ReadInt32(213696)) = SingletonHolder071.Invoke(StringTable.GetString(262824), primerData.extraDetails.issuerName)
-        values(EmbeddedResources.ReadInt32(213700)) = SingletonHolder071.Invoke(StringTable.GetString(262843), primerData.extraDetails.issuerName)
-        values(EmbeddedResources.ReadInt32(213704)) = SingletonHolder071.Invoke(StringTable.GetString(262876), primerData.extraDetails.issuerEmail)
-        values(EmbeddedResources.ReadInt32(213708)) = SingletonHolder071.Invoke(StringTable.GetString(262897), primerData.extraDetails.issuerGemh)
+        Dim values As Object() = New Object(EmbeddedResources.ReadInt32(213652) - 1) {}
+        values(EmbeddedResources.ReadInt32(213656)) = New JProperty(StringTable.GetString(262726), EmbeddedResources.ReadInt32(213660) <> 0)
+        values(EmbeddedResources.ReadInt32(213664)) = New JProperty(StringTable.GetString(262763), primerData.extraDetails.invoiceNotes)
+        values(EmbeddedResources.ReadInt32(213668)) = New JProperty(StringTable.GetString(262774), Format(Now, StringTable.GetString(262783)))
+        values(EmbeddedResources.ReadInt32(213672)) = New JProperty(StringTable.GetString(64694), primerData.extraDetails.counterpartAddress)
+        values(EmbeddedResources.ReadInt32(213676)) = New JProperty(StringTable.GetString(262794), primerData.extraDetails.counterpartEmail)
+        values(EmbeddedResources.ReadInt32(213680)) = New JProperty(StringTable.GetString(262805), EmbeddedResources.ReadInt32(213684) <> 0)
+        values(EmbeddedResources.ReadInt32(213688)) = New JProperty(StringTable.GetString(262481), primerData.extraDetails.counterpartPostalCode)
+        values(EmbeddedResources.ReadInt32(213692)) = New JProperty(StringTable.GetString(65086), primerData.extraDetails.issuerCity)
+        values(EmbeddedResources.ReadInt32(213696)) = New JProperty(StringTable.GetString(262824), primerData.extraDetails.issuerName)
+        values(EmbeddedResources.ReadInt32(213700)) = New JProperty(StringTable.GetString(262843), primerData.extraDetails.issuerName)
+        values(EmbeddedResources.ReadInt32(213704)) = New JProperty(StringTable.GetString(262876), primerData.extraDetails.issuerEmail)
+        values(EmbeddedResources.ReadInt32(213708)) = New JProperty(StringTable.GetString(262897), primerData.extraDetails.issuerGemh)
         ' Issuer and counterpart VAT numbers come from the invoice, not from primerData.
-        values(EmbeddedResources.ReadInt32(213712)) = SingletonHolder071.Invoke(StringTable.GetString(262916), invoice.issuer.vatNumber)
-        values(EmbeddedResources.ReadInt32(213716)) = SingletonHolder071.Invoke(StringTable.GetString(262933), "")
-        values(EmbeddedResources.ReadInt32(213720)) = SingletonHolder071.Invoke(StringTable.GetString(262972), "")
-        values(EmbeddedResources.ReadInt32(213724)) = SingletonHolder071.Invoke(StringTable.GetString(263017), primerData.extraDetails.counterpartCode)
-        values(EmbeddedResources.ReadInt32(213728)) = SingletonHolder071.Invoke(StringTable.GetString(263042), primerData.extraDetails.counterpartName)
-        values(EmbeddedResources.ReadInt32(213732)) = SingletonHolder071.Invoke(StringTable.GetString(263067), primerData.extraDetails.counterpartJob)
-        values(EmbeddedResources.ReadInt32(213736)) = SingletonHolder071.Invoke(StringTable.GetString(263100), invoice.counterpart.vatNumber)
-        values(EmbeddedResources.ReadInt32(213740)) = SingletonHolder071.Invoke(StringTable.GetString(263123), "")
-        values(EmbeddedResources.ReadInt32(213744)) = SingletonHolder071.Invoke(StringTable.GetString(263148), "")
-        values(EmbeddedResources.ReadInt32(213748)) = SingletonHolder071.Invoke(StringTable.GetString(263179), "")
-        values(EmbeddedResources.ReadInt32(213752)) = SingletonHolder071.Invoke(StringTable.GetString(263204), "")
-        values(EmbeddedResources.ReadInt32(213756)) = SingletonHolder071.Invoke(StringTable.GetString(263235), "")
-        values(EmbeddedResources.ReadInt32(213760)) = SingletonHolder071.Invoke(StringTable.GetString(263270), "")
-        values(EmbeddedResources.ReadInt32(213764)) = SingletonHolder071.Invoke(StringTable.GetString(65736), "")
-        values(EmbeddedResources.ReadInt32(213768)) = SingletonHolder071.Invoke(StringTable.GetString(66593), "")
-        values(EmbeddedResources.ReadInt32(213772)) = SingletonHolder071.Invoke(StringTable.GetString(65582), "")
-        values(EmbeddedResources.ReadInt32(213776)) = SingletonHolder071.Invoke(StringTable.GetString(65654), "")
-        Dim jproperty1 As JProperty = SingletonHolder071.Invoke(propertyName, SingletonHolder1472.Invoke(values))
+        values(EmbeddedResources.ReadInt32(213712)) = New JProperty(StringTable.GetString(262916), invoice.issuer.vatNumber)
+        values(EmbeddedResources.ReadInt32(213716)) = New JProperty(StringTable.GetString(262933), "")
+        values(EmbeddedResources.ReadInt32(213720)) = New JProperty(StringTable.GetString(262972), "")
+        values(EmbeddedResources.ReadInt32(213724)) = New JProperty(StringTable.GetString(263017), primerData.extraDetails.counterpartCode)
+        values(EmbeddedResources.ReadInt32(213728)) = New JProperty(StringTable.GetString(263042), primerData.extraDetails.counterpartName)
+        values(EmbeddedResources.ReadInt32(213732)) = New JProperty(StringTable.GetString(263067), primerData.extraDetails.counterpartJob)
+        values(EmbeddedResources.ReadInt32(213736)) = New JProperty(StringTable.GetString(263100), invoice.counterpart.vatNumber)
+        values(EmbeddedResources.ReadInt32(213740)) = New JProperty(StringTable.GetString(263123), "")
+        values(EmbeddedResources.ReadInt32(213744)) = New JProperty(StringTable.GetString(263148), "")
+        values(EmbeddedResources.ReadInt32(213748)) = New JProperty(StringTable.GetString(263179), "")
+        values(EmbeddedResources.ReadInt32(213752)) = New JProperty(StringTable.GetString(263204), "")
+        values(EmbeddedResources.ReadInt32(213756)) = New JProperty(StringTable.GetString(263235), "")
+        values(EmbeddedResources.ReadInt32(213760)) = New JProperty(StringTable.GetString(263270), "")
+        values(EmbeddedResources.ReadInt32(213764)) = New JProperty(StringTable.GetString(65736), "")
+        values(EmbeddedResources.ReadInt32(213768)) = New JProperty(StringTable.GetString(66593), "")
+        values(EmbeddedResources.ReadInt32(213772)) = New JProperty(StringTable.GetString(65582), "")
+        values(EmbeddedResources.ReadInt32(213776)) = New JProperty(StringTable.GetString(65654), "")
+        Dim jproperty1 As New JProperty(propertyName, New JObject(values))
         Return jproperty1
     End Function
 
@@ -458,11 +458,11 @@ Partial Friend Class MyDataClient
     ''' </summary>
     Private Function SerializeInvoice(invoice As SendInvoices.invoice, userName As String, userKey As String) As String
         _lastResponse = ""
-        Dim sender As SendInvoices = SingletonHolder0472.cd437bd323a6c8bb187c62dc9158bd171("", "", userName, userKey, EmbeddedResources.ReadInt32(213780) <> 0, EmbeddedResources.ReadInt32(213784) <> 0)
-        Dim firstResult As String = SingletonHolder0832.ca779b55ef7b776f802b77e4d7c7843e7(sender, invoice, EmbeddedResources.ReadInt32(213788) <> 0, EmbeddedResources.ReadInt32(213792) <> 0)
-        Dim secondResult As String = SingletonHolder0832.ca779b55ef7b776f802b77e4d7c7843e7(sender, invoice, EmbeddedResources.ReadInt32(213796) <> 0, EmbeddedResources.ReadInt32(213800) <> 0)
+        Dim sender As New SendInvoices("", "", userName, userKey, EmbeddedResources.ReadInt32(213780) <> 0, EmbeddedResources.ReadInt32(213784) <> 0)
+        Dim firstResult As String = sender.PrepareInvoiceAsXml(invoice, EmbeddedResources.ReadInt32(213788) <> 0, EmbeddedResources.ReadInt32(213792) <> 0)
+        Dim secondResult As String = sender.PrepareInvoiceAsXml(invoice, EmbeddedResources.ReadInt32(213796) <> 0, EmbeddedResources.ReadInt32(213800) <> 0)
         ' The returned text comes from the sender after both passes over the invoice.
-        Return SingletonHolder0312.ca779b55ef7b776f802b77e4d7c7843e7(sender)
+        Return sender.GetInvoiceAsBase64()
     End Function
 
     Public Function ValidateReportHeader(header As MyDataClient.ReportHeader) As Boolean
@@ -478,8 +478,8 @@ Partial Friend Class MyDataClient
     ''' change to one must be made in all three.
     ''' </summary>
     Public Function CheckRequestId(requestId As String, extended As Boolean) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
-        SingletonHolder1233.Call(dict_to_send)
+        Dim dict_to_send As New Dictionary(Of String, String)
+        dict_to_send.Clear()
         Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
         ' A blocked call returns a dictionary holding only the status key. Callers must check that
         ' key before reading results.
@@ -501,8 +501,8 @@ Partial Friend Class MyDataClient
     End Function
 
     Public Function CreateInvoicePayload(pinvoice As SendInvoices.invoice, pdimPrimerData As SendInvoices.primerData, Optional p_extra_values As MyDataClient.Credentials = Nothing) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
-        SingletonHolder1233.Call(dict_to_send)
+        Dim dict_to_send As New Dictionary(Of String, String)
+        dict_to_send.Clear()
         Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
         If SingletonHolder0602.Invoke(_env, StringTable.GetString(941), EmbeddedResources.ReadInt32(214312) <> 0) Then
             SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254154))
@@ -514,17 +514,17 @@ Partial Friend Class MyDataClient
             SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), DataQueryService.CategoryCode)
             Return dict_to_send
         End If
-        ' When Marker047 reports the credentials, they are reset to an empty Credentials before
+        ' When IsNothing reports the credentials, they are reset to an empty Credentials before
         ' posting.
-        If Marker047.Invoke(p_extra_values) Then p_extra_values = Nothing
+        If IsNothing(p_extra_values) Then p_extra_values = Nothing
         ' Caption and title come from the gateway as set in the constructor, so they reflect any
         ' credential override there.
         Return PostInvoice(pinvoice, pdimPrimerData, p_extra_values, _reportGateway.GetCaption(), _reportGateway.GetTitle())
     End Function
 
     Public Function CreateInvoiceDataPayload(pinvoice As SendInvoices.invoice, p_mark As String) As Dictionary(Of String, String)
-        Dim dict_to_send As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
-        SingletonHolder1233.Call(dict_to_send)
+        Dim dict_to_send As New Dictionary(Of String, String)
+        dict_to_send.Clear()
         Dim _env As Object = SingletonHolder0233.Invoke(_reportGateway.GetPathValue())
         If SingletonHolder0602.Invoke(_env, StringTable.GetString(941), EmbeddedResources.ReadInt32(214316) <> 0) Then
             SingletonHolder03.Call(dict_to_send, StringTable.GetString(142662), StringTable.GetString(254154))
@@ -544,7 +544,7 @@ Partial Friend Class MyDataClient
     ''' </summary>
     Public Function LoadImage(index As Integer) As Image
         If index > EmbeddedResources.ReadInt32(214320) Then
-            Throw Marker16.cd437bd323a6c8bb187c62dc9158bd171(StringTable.GetString(35385))
+            Throw New Exception(StringTable.GetString(35385))
         End If
         Return GetImage(index)
     End Function
@@ -558,7 +558,7 @@ Partial Friend Class MyDataClient
 
     <Serializable>
     Friend NotInheritable Class MethodFilter
-        Public Shared ReadOnly Instance As MethodFilter = SingletonHolder1182.cd437bd323a6c8bb187c62dc9158bd171()
+        Public Shared ReadOnly Instance As New MethodFilter
         Public Shared _methodFilter As Func(Of Reflection.MethodInfo, Boolean)
 
         Public Sub New()
@@ -569,9 +569,9 @@ Partial Friend Class MyDataClient
         ''' method matches only on its parameter count equalling a configured value.
         ''' </summary>
         Friend Function MatchesMethodName(method As Reflection.MethodInfo) As Boolean
-            Return If(SingletonHolder23.Compare(SingletonHolder019.ca779b55ef7b776f802b77e4d7c7843e7(method), StringTable.GetString(272834), EmbeddedResources.ReadInt32(216904) <> 0) <> 0,
+            Return If(String.Compare(method.Name, StringTable.GetString(272834), EmbeddedResources.ReadInt32(216904) <> 0) <> 0,
                       EmbeddedResources.ReadInt32(216912) <> 0,
-                      ParameterInfoArrayLength.GetLength(Marker132.ca779b55ef7b776f802b77e4d7c7843e7(method)) = EmbeddedResources.ReadInt32(216908))
+                      method.GetParameters().Length = EmbeddedResources.ReadInt32(216908))
         End Function
     End Class
 
