@@ -12,9 +12,9 @@ Namespace TeldaTec.DigitalCustomerBase
             ' placeholder table is returned instead when the path value matches a fixed string or
             ' the category code matches.
             Dim result As DataTable
-            Dim table As DataTable = SingletonHolder38.Invoke()
-            table = Marker078.Invoke(_dataSource.GetInventoryTable())
-            SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(table))
+            Dim table As New DataTable
+            table = _dataSource.GetInventoryTable().Copy()
+            table.Rows.Clear()
             Dim builder As ConnectionProbe = _dataSource.CreateBuilder()
             Dim queryService As DataQueryService = _dataSource.CreateEntry()
             Dim pathValue As Object = SingletonHolder0233.Invoke(_dataSource.GetPathValue())
@@ -33,42 +33,42 @@ Namespace TeldaTec.DigitalCustomerBase
             ' This placeholder branch builds a separate table with one row and returns before any
             ' XML is read.
             If SingletonHolder0602.Invoke(pathValue, StringTable.GetString(941), EmbeddedResources.ReadInt32(202448) <> 0) Then
-                emptyTable = SingletonHolder38.Invoke()
-                Dim emptyColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(emptyTable))
-                Marker048.Invoke(SingletonHolder0653.Invoke(emptyTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202452)))
+                emptyTable = New DataTable
+                Dim emptyColumn As DataColumn = emptyTable.Columns.Add()
+                emptyTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(202452) - 1) {})
                 SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(emptyTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(emptyTable)) - EmbeddedResources.ReadInt32(202456)), EmbeddedResources.ReadInt32(202460), DataQueryService.CategoryCode)
                 result = emptyTable
             Else
                 ' The category check runs only when the path value did not already select a
                 ' placeholder, so the path check takes priority.
                 If SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
-                    emptyTable = SingletonHolder38.Invoke()
-                    Dim categoryColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(emptyTable))
-                    Marker048.Invoke(SingletonHolder0653.Invoke(emptyTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202464)))
+                    emptyTable = New DataTable
+                    Dim categoryColumn As DataColumn = emptyTable.Columns.Add()
+                    emptyTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(202464) - 1) {})
                     SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(emptyTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(emptyTable)) - EmbeddedResources.ReadInt32(202468)), EmbeddedResources.ReadInt32(202472), DataQueryService.CategoryCode)
                     result = emptyTable
                 Else
                     Try
-                        SingletonHolder01.Invoke(SingletonHolder09.Invoke(table), StringTable.GetString(9012))
+                        table.Columns.Add(StringTable.GetString(9012))
                     Catch ex As Exception
                     End Try
-                    result = DataTableHolder.Table
-                    SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(table))
-                    lastIndex = SingletonHolder0622.Invoke(_dataSource.GetRowList()) - EmbeddedResources.ReadInt32(202476)
+                    result = Nothing
+                    table.Rows.Clear()
+                    lastIndex = _dataSource.GetRowList().Count - EmbeddedResources.ReadInt32(202476)
                     For i As Integer = EmbeddedResources.ReadInt32(202480) To lastIndex Step EmbeddedResources.ReadInt32(202488)
-                        doc = SingletonHolder1183.Invoke()
-                        doc = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetRowList(), i))
-                        nsManager = SingletonHolder013.Invoke(Marker145.Invoke(doc))
-                        SingletonHolder1353.Invoke(nsManager, StringTable.GetString(8611), StringTable.GetString(229961))
+                        doc = New XmlDocument
+                        doc = CType(_dataSource.GetRowList()(i), XmlDocument)
+                        nsManager = New XmlNamespaceManager(doc.NameTable)
+                        nsManager.AddNamespace(StringTable.GetString(8611), StringTable.GetString(229961))
                         ' The running number is read from the table again for each document, so
                         ' every document starts from the table's current state rather than from a
                         ' shared counter.
-                        rowNumber = SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(table))
-                        nodes = SingletonHolder0853.Invoke(SingletonHolder0952.Invoke(doc), StringTable.GetString(233846), nsManager)
+                        rowNumber = table.Rows.Count
+                        nodes = doc.DocumentElement.SelectNodes(StringTable.GetString(233846), nsManager)
                         ' A document with no matching nodes adds no rows and leaves the running
                         ' number unchanged.
                         For Each node As XmlNode In nodes
-                            Dim row As DataRow = SingletonHolder0502.Invoke(table)
+                            Dim row As DataRow = table.NewRow()
 
                             Dim firstColumn As String = StringTable.GetString(233945)
                             Dim firstNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(233956), nsManager)
@@ -78,14 +78,14 @@ Namespace TeldaTec.DigitalCustomerBase
                             If firstNode Is Nothing Then
                                 firstValue = Nothing
                             Else
-                                firstValue = Marker057.Invoke(Marker149.Invoke(firstNode))
+                                firstValue = Trim(firstNode.InnerText)
                             End If
                             ' Nothing is turned into DBNull.Value so that the column receives a
                             ' database null.
                             If firstValue Is Nothing Then
                                 firstValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, firstColumn, SingletonHolder0233.Invoke(firstValue))
+                            Marker023.Invoke(row, firstColumn, firstValue)
 
                             Dim secondColumn As String = StringTable.GetString(220616)
                             Dim secondNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(233971), nsManager)
@@ -93,12 +93,12 @@ Namespace TeldaTec.DigitalCustomerBase
                             If secondNode Is Nothing Then
                                 secondValue = Nothing
                             Else
-                                secondValue = Marker057.Invoke(Marker149.Invoke(secondNode))
+                                secondValue = Trim(secondNode.InnerText)
                             End If
                             If secondValue Is Nothing Then
                                 secondValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, secondColumn, SingletonHolder0233.Invoke(secondValue))
+                            Marker023.Invoke(row, secondColumn, secondValue)
 
                             Dim thirdColumn As String = StringTable.GetString(19203)
                             Dim thirdNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(19387), nsManager)
@@ -106,17 +106,17 @@ Namespace TeldaTec.DigitalCustomerBase
                             If thirdNode Is Nothing Then
                                 thirdValue = Nothing
                             Else
-                                thirdValue = Marker057.Invoke(Marker149.Invoke(thirdNode))
+                                thirdValue = Trim(thirdNode.InnerText)
                             End If
                             If thirdValue Is Nothing Then
                                 thirdValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, thirdColumn, SingletonHolder0233.Invoke(thirdValue))
+                            Marker023.Invoke(row, thirdColumn, thirdValue)
 
                             ' The running number goes into the same column handled at the start of
                             ' this branch and again after the loop.
                             Marker023.Invoke(row, StringTable.GetString(9012), rowNumber)
-                            Marker121.Invoke(SingletonHolder0653.Invoke(table), row)
+                            table.Rows.Add(row)
                             ' The number is advanced only after the row has been added, so a node
                             ' that fails before this point does not use up a number.
                             rowNumber = rowNumber + EmbeddedResources.ReadInt32(202484)
@@ -124,8 +124,8 @@ Namespace TeldaTec.DigitalCustomerBase
                     Next
                     ' The source receives the filled table before the final column step runs on
                     ' it.
-                    _dataSource.SetProductsSource(Marker078.Invoke(table))
-                    SingletonHolder0633.Invoke(Marker012.Invoke(SingletonHolder09.Invoke(table), StringTable.GetString(9012)), EmbeddedResources.ReadInt32(202492))
+                    _dataSource.SetProductsSource(table.Copy())
+                    table.Columns(StringTable.GetString(9012)).SetOrdinal(EmbeddedResources.ReadInt32(202492))
                     result = table
                 End If
             End If

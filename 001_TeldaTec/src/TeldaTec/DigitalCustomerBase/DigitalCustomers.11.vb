@@ -119,9 +119,9 @@ Namespace TeldaTec.DigitalCustomerBase
         Private Function LoadCustomerTable() As DataTable
 
             Dim resultTable As DataTable
-            Dim customerTable As DataTable = SingletonHolder38.Invoke()
-            customerTable = Marker078.Invoke(_dataSource.GetInvoicesTable())
-            SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(customerTable))
+            Dim customerTable As New DataTable
+            customerTable = _dataSource.GetInvoicesTable().Copy()
+            customerTable.Rows.Clear()
             Dim probe As ConnectionProbe = _dataSource.CreateBuilder()
             Dim queryService As DataQueryService = _dataSource.CreateEntry()
             Dim queryResult As Object = _dataSource.GetPathValue()
@@ -135,9 +135,9 @@ Namespace TeldaTec.DigitalCustomerBase
             ' DataQueryService.CategoryCode.
             If queryResult = StringTable.GetString(941) Then
 
-                Dim errorTable As DataTable = SingletonHolder38.Invoke()
-                Dim errorColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(errorTable))
-                Dim errorRow As DataRow = Marker048.Invoke(SingletonHolder0653.Invoke(errorTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202552)))
+                Dim errorTable As New DataTable
+                Dim errorColumn As DataColumn = errorTable.Columns.Add()
+                Dim errorRow As DataRow = errorTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(202552) - 1) {})
                 SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(errorTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(errorTable)) - EmbeddedResources.ReadInt32(202556)), EmbeddedResources.ReadInt32(202560), DataQueryService.CategoryCode)
                 resultTable = errorTable
 
@@ -147,9 +147,9 @@ Namespace TeldaTec.DigitalCustomerBase
                 ' table instead of customer rows.
                 If SingletonHolder126.Matches(DataQueryService.CategoryCode, StringTable.GetString(983)) Then
 
-                    Dim statusTable As DataTable = SingletonHolder38.Invoke()
-                    Dim statusColumn As DataColumn = SingletonHolder1342.Invoke(SingletonHolder09.Invoke(statusTable))
-                    Dim statusRow As DataRow = Marker048.Invoke(SingletonHolder0653.Invoke(statusTable), ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(202564)))
+                    Dim statusTable As New DataTable
+                    Dim statusColumn As DataColumn = statusTable.Columns.Add()
+                    Dim statusRow As DataRow = statusTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(202564) - 1) {})
                     SingletonHolder1173.Invoke(Marker024.Invoke(SingletonHolder0653.Invoke(statusTable), SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(statusTable)) - EmbeddedResources.ReadInt32(202568)), EmbeddedResources.ReadInt32(202572), DataQueryService.CategoryCode)
                     resultTable = statusTable
 
@@ -159,36 +159,36 @@ Namespace TeldaTec.DigitalCustomerBase
                     ' column passed to the call after SetInventorySource. Any failure is swallowed
                     ' so loading continues.
                     Try
-                        SingletonHolder01.Invoke(SingletonHolder09.Invoke(customerTable), StringTable.GetString(9012))
+                        customerTable.Columns.Add(StringTable.GetString(9012))
                     Catch ex As Exception
                     End Try
 
-                    resultTable = DataTableHolder.Table
-                    SingletonHolder0292.Invoke(SingletonHolder0653.Invoke(customerTable))
+                    resultTable = Nothing
+                    customerTable.Rows.Clear()
 
-                    Dim lastIndex As Integer = SingletonHolder0622.Invoke(_dataSource.GetRowList()) - EmbeddedResources.ReadInt32(202576)
+                    Dim lastIndex As Integer = _dataSource.GetRowList().Count - EmbeddedResources.ReadInt32(202576)
 
                     ' The bounds and step come from embedded values, and lastIndex is computed
                     ' from _dataSource.GetRowList(). Each index reads one element of that list
                     ' as an XmlDocument.
                     For index As Integer = EmbeddedResources.ReadInt32(202580) To lastIndex Step EmbeddedResources.ReadInt32(202608)
 
-                        Dim document As XmlDocument = SingletonHolder1183.Invoke()
-                        document = XmlDocumentCaster.Cast(Marker080.Invoke(_dataSource.GetRowList(), index))
-                        Dim nsManager As XmlNamespaceManager = SingletonHolder013.Invoke(Marker145.Invoke(document))
+                        Dim document As New XmlDocument
+                        document = CType(_dataSource.GetRowList()(index), XmlDocument)
+                        Dim nsManager As New XmlNamespaceManager(document.NameTable)
                         ' Every query below passes nsManager, so the two names given here must be
                         ' in place before the node selection runs.
-                        SingletonHolder1353.Invoke(nsManager, StringTable.GetString(8611), StringTable.GetString(229961))
+                        nsManager.AddNamespace(StringTable.GetString(8611), StringTable.GetString(229961))
                         ' rowNumber is taken from customerTable once per document. It rises by an
                         ' embedded step after each row is added.
-                        Dim rowNumber As Integer = SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(customerTable))
+                        Dim rowNumber As Integer = customerTable.Rows.Count
                         ' An empty node list adds no rows for this document and leaves rowNumber
                         ' unchanged.
-                        Dim nodes As XmlNodeList = SingletonHolder0853.Invoke(SingletonHolder0952.Invoke(document), StringTable.GetString(236489), nsManager)
+                        Dim nodes As XmlNodeList = document.DocumentElement.SelectNodes(StringTable.GetString(236489), nsManager)
 
                         For Each entryNode As XmlNode In nodes
 
-                            Dim newRow As DataRow = SingletonHolder0502.Invoke(customerTable)
+                            Dim newRow As DataRow = customerTable.NewRow()
 
                             ' Each field block below follows the same steps. It looks up a child
                             ' node, reads its value if found, and stores DBNull.Value when there
@@ -199,7 +199,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode1 Is Nothing Then
                                 fieldValue1 = Nothing
                             Else
-                                fieldValue1 = Marker057.Invoke(Marker149.Invoke(fieldNode1))
+                                fieldValue1 = Trim(fieldNode1.InnerText)
                             End If
                             ' This second check also catches a node whose read value comes back as
                             ' Nothing, so the row gets DBNull.Value whether the node is missing or
@@ -215,7 +215,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode2 Is Nothing Then
                                 fieldValue2 = Nothing
                             Else
-                                fieldValue2 = Marker057.Invoke(Marker149.Invoke(fieldNode2))
+                                fieldValue2 = Trim(fieldNode2.InnerText)
                             End If
                             If fieldValue2 Is Nothing Then
                                 fieldValue2 = DBNull.Value
@@ -228,7 +228,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode3 Is Nothing Then
                                 fieldValue3 = Nothing
                             Else
-                                fieldValue3 = Marker057.Invoke(Marker149.Invoke(fieldNode3))
+                                fieldValue3 = Trim(fieldNode3.InnerText)
                             End If
                             If fieldValue3 Is Nothing Then
                                 fieldValue3 = DBNull.Value
@@ -241,7 +241,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode4 Is Nothing Then
                                 fieldValue4 = Nothing
                             Else
-                                fieldValue4 = Marker057.Invoke(Marker149.Invoke(fieldNode4))
+                                fieldValue4 = Trim(fieldNode4.InnerText)
                             End If
                             If fieldValue4 Is Nothing Then
                                 fieldValue4 = DBNull.Value
@@ -254,7 +254,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode5 Is Nothing Then
                                 fieldValue5 = Nothing
                             Else
-                                fieldValue5 = Marker057.Invoke(Marker149.Invoke(fieldNode5))
+                                fieldValue5 = Trim(fieldNode5.InnerText)
                             End If
                             If fieldValue5 Is Nothing Then
                                 fieldValue5 = DBNull.Value
@@ -267,7 +267,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldNode6 Is Nothing Then
                                 fieldText6 = Nothing
                             Else
-                                fieldText6 = Marker057.Invoke(Marker149.Invoke(fieldNode6))
+                                fieldText6 = Trim(fieldNode6.InnerText)
                             End If
                             ' Unlike fields one to five, this field's text goes through an extra
                             ' call with embedded arguments and a CompareMethod before it is
@@ -286,21 +286,21 @@ Namespace TeldaTec.DigitalCustomerBase
                                 ' text.
                                 timeText = StringHolder.Text
                             Else
-                                timeText = Marker057.Invoke(Marker149.Invoke(timeNode))
+                                timeText = Trim(timeNode.InnerText)
                             End If
 
                             Dim timeValue As TimeSpan? = Nothing
                             ' A failed parse is swallowed and timeValue stays Nothing, so one bad
                             ' time value does not abort the whole load.
                             Try
-                                timeValue = New TimeSpan?(SingletonHolder069.Invoke(SingletonHolder0452.Invoke(timeText, EmbeddedResources.ReadInt32(202596), EmbeddedResources.ReadInt32(202600))))
+                                timeValue = New TimeSpan?(TimeSpan.Parse(timeText.Substring(EmbeddedResources.ReadInt32(202596), EmbeddedResources.ReadInt32(202600))))
                             Catch ex As Exception
                             End Try
 
                             ' If the check on timeValue holds, the column is set to DBNull.Value.
                             ' Otherwise the TimeSpan is stored as its string form, not as a
                             ' TimeSpan.
-                            If Marker047.Invoke(timeValue) Then
+                            If IsNothing(timeValue) Then
                                 Marker023.Invoke(newRow, StringTable.GetString(236898), DBNull.Value)
                             Else
                                 Marker023.Invoke(newRow, StringTable.GetString(236898), timeValue.ToString())
@@ -311,7 +311,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             Marker023.Invoke(newRow, StringTable.GetString(9012), rowNumber)
                             ' The new row is added only after every column, including the row
                             ' number, has been set.
-                            Marker121.Invoke(SingletonHolder0653.Invoke(customerTable), newRow)
+                            customerTable.Rows.Add(newRow)
                             rowNumber = rowNumber + EmbeddedResources.ReadInt32(202604)
 
                         Next
@@ -320,8 +320,8 @@ Namespace TeldaTec.DigitalCustomerBase
 
                     ' The data source is given its inventory source from customerTable only after
                     ' all documents are read. The call on the row-number column follows it.
-                    _dataSource.SetInventorySource(Marker078.Invoke(customerTable))
-                    SingletonHolder0633.Invoke(Marker012.Invoke(SingletonHolder09.Invoke(customerTable), StringTable.GetString(9012)), EmbeddedResources.ReadInt32(202612))
+                    _dataSource.SetInventorySource(customerTable.Copy())
+                    customerTable.Columns(StringTable.GetString(9012)).SetOrdinal(EmbeddedResources.ReadInt32(202612))
                     ' On the XML path the filled customerTable is the result. The error and status
                     ' branches return their own one-row tables instead.
                     resultTable = customerTable
