@@ -463,7 +463,7 @@ Namespace TeldaTec.MyDataApi
                 categoryTable.Rows(categoryTable.Rows.Count - 1).Item(0) = DataQueryService.CategoryCode
                 result = categoryTable
             Else
-                result = DataTableHolder.Table
+                result = Nothing
                 table.Rows.Clear()
                 ' Every stored page is parsed again on each call, so each getter rebuilds the
                 ' table from scratch.

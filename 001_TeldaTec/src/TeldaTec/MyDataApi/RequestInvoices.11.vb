@@ -43,7 +43,7 @@ Partial Public Class RequestInvoices
         line.taricNo = ""
         line.itemCode = ""
         line.otherQuantity = EmbeddedResources.ReadInt32(5384)
-        line.otherMeasurementTitle = SingletonHolder1073.ToText(EmbeddedResources.ReadInt32(5388))
+        line.otherMeasurementTitle = CStr(EmbeddedResources.ReadInt32(5388))
         Return line
     End Function
 
@@ -57,7 +57,7 @@ Partial Public Class RequestInvoices
             .transmissionFailure = EmbeddedResources.ReadInt32(5392),
             .series = "",
             .SequenceNumber = EmbeddedResources.ReadInt32(5396),
-            .issueDate = SingletonHolder0833.Invoke(),
+            .issueDate = Now,
             .invoiceType = "",
             .vatPaymentSuspension = EmbeddedResources.ReadInt32(5400) <> 0,
             .currency = StringTable.GetString(21412),
@@ -79,7 +79,7 @@ Partial Public Class RequestInvoices
             .otherTaxesAmount = EmbeddedResources.ReadDouble(5472),
             .deductionsAmount = EmbeddedResources.ReadDouble(5480),
             .grossValue = EmbeddedResources.ReadDouble(5488),
-            .taxes = SingletonHolder0412.Invoke()
+            .taxes = New Dictionary(Of String, Object)
         }
     End Function
 
@@ -189,36 +189,36 @@ Partial Public Class RequestInvoices
     ''' client's default key, name, label and note to FetchInvoiceBatch.
     ''' </summary>
     Public Sub Request(initialMark As String, maxPages As Integer, method As Integer, Optional SearchParam As String() = Nothing, Optional GreekErrors As Boolean = False)
-        SingletonHolder1443.Invoke(_apiClient.GetRowList())
-        If Marker047.Invoke(SearchParam) Then
+        _apiClient.GetRowList().Clear()
+        If IsNothing(SearchParam) Then
             ' In the default search parameters every slot is an empty string except one, which
             ' takes the client's default note.
-            Dim defaultParams As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(5608))
+            Dim defaultParams As String() = New String(EmbeddedResources.ReadInt32(5608) - 1) {}
             defaultParams(EmbeddedResources.ReadInt32(5612)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5616)) = ""
-            defaultParams(EmbeddedResources.ReadInt32(5620)) = SingletonHolder0122.Invoke(_apiClient.GetDefaultNote())
+            defaultParams(EmbeddedResources.ReadInt32(5620)) = CStr(_apiClient.GetDefaultNote())
             defaultParams(EmbeddedResources.ReadInt32(5624)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5628)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5632)) = ""
             SearchParam = defaultParams
         ElseIf SearchParam.Count() < EmbeddedResources.ReadInt32(5636) Then
-            Dim defaultParams As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(5640))
+            Dim defaultParams As String() = New String(EmbeddedResources.ReadInt32(5640) - 1) {}
             defaultParams(EmbeddedResources.ReadInt32(5644)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5648)) = ""
-            defaultParams(EmbeddedResources.ReadInt32(5652)) = SingletonHolder0122.Invoke(_apiClient.GetDefaultNote())
+            defaultParams(EmbeddedResources.ReadInt32(5652)) = CStr(_apiClient.GetDefaultNote())
             defaultParams(EmbeddedResources.ReadInt32(5656)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5660)) = ""
             defaultParams(EmbeddedResources.ReadInt32(5664)) = ""
             SearchParam = defaultParams
         End If
-        FetchInvoiceBatch(SingletonHolder0122.Invoke(_apiClient.GetDefaultKey()), SingletonHolder0122.Invoke(_apiClient.GetDefaultName()), initialMark, "", "", SingletonHolder0612.Invoke(_apiClient.GetDefaultLabel()), maxPages, method, SingletonHolder0122.Invoke(_apiClient.GetDefaultNote()), SearchParam, GreekErrors)
+        FetchInvoiceBatch(CStr(_apiClient.GetDefaultKey()), CStr(_apiClient.GetDefaultName()), initialMark, "", "", CBool(_apiClient.GetDefaultLabel()), maxPages, method, CStr(_apiClient.GetDefaultNote()), SearchParam, GreekErrors)
     End Sub
 
     ''' <summary>
     ''' The message is read from the client on each call, not stored in this class.
     ''' </summary>
     Public Function getErrorMessage() As String
-        Return SingletonHolder0122.Invoke(_apiClient.GetMetaValue())
+        Return CStr(_apiClient.GetMetaValue())
     End Function
 
     ''' <summary>
@@ -232,10 +232,10 @@ Partial Public Class RequestInvoices
                 ' match, row j is removed and row i is kept. Continue Do restarts both loops
                 ' because the removal shifts later row indices and the bounds were taken from the
                 ' old row count.
-                For i As Integer = SingletonHolder0363.Invoke(SingletonHolder0653.Invoke(table)) - EmbeddedResources.ReadInt32(5668) To EmbeddedResources.ReadInt32(5700) Step EmbeddedResources.ReadInt32(5696)
+                For i As Integer = table.Rows.Count - EmbeddedResources.ReadInt32(5668) To EmbeddedResources.ReadInt32(5700) Step EmbeddedResources.ReadInt32(5696)
                     For j As Integer = i - EmbeddedResources.ReadInt32(5672) To EmbeddedResources.ReadInt32(5692) Step EmbeddedResources.ReadInt32(5688)
-                        If SingletonHolder0602.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(table), i), EmbeddedResources.ReadInt32(5676)), SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(table), j), EmbeddedResources.ReadInt32(5680)), EmbeddedResources.ReadInt32(5684) <> 0) Then
-                            Marker105.Run(SingletonHolder0653.Invoke(table), j)
+                        If CompilerServices.Operators.ConditionalCompareObjectEqual(table.Rows(i)(EmbeddedResources.ReadInt32(5676)), table.Rows(j)(EmbeddedResources.ReadInt32(5680)), EmbeddedResources.ReadInt32(5684) <> 0) Then
+                            table.Rows.RemoveAt(j)
                             Continue Do
                         End If
                     Next
@@ -260,15 +260,15 @@ Partial Public Class RequestInvoices
     Public Function getInvoice(index As Integer) As invoice
         ' Every part is read from the same row of the summary table, so index must be a valid row
         ' position. Each line calls GetSummaryTable again.
-        Dim invIssuer As issuer = ParseIssuer(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5704))))
-        Dim invCounterpart As counterpart = ParseCounterpart(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5708))))
-        Dim invElements As elements = ParseInvoices(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5712))))
-        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5716))))
-        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5720))))
-        Dim invTotals As invoiceTotals = ReadInvoiceTotals(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5724))))
-        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5728))))
-        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5732))))
-        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(SingletonHolder0122.Invoke(SingletonHolder140.Run(Marker024.Invoke(SingletonHolder0653.Invoke(_apiClient.GetResponseTable()), index), EmbeddedResources.ReadInt32(5736))))
+        Dim invIssuer As issuer = ParseIssuer(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5704))))
+        Dim invCounterpart As counterpart = ParseCounterpart(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5708))))
+        Dim invElements As elements = ParseInvoices(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5712))))
+        Dim invLines As List(Of invoiceLine) = ParseInvoiceLines(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5716))))
+        Dim invPayments As List(Of paymentMethod) = ParsePaymentMethods(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5720))))
+        Dim invTotals As invoiceTotals = ReadInvoiceTotals(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5724))))
+        Dim invCorrelated As List(Of otherCorrelatedEntities) = ParseOtherCorrelatedEntities(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5728))))
+        Dim invTransport As List(Of otherTransportDetails) = ParseOtherTransportDetails(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5732))))
+        Dim invAddresses As deliveryNoteAddresses = ParseDeliveryNoteAddresses(CStr(_apiClient.GetResponseTable().Rows(index)(EmbeddedResources.ReadInt32(5736))))
         ' The amounts parsed with the elements are overwritten by the totals section, so on the
         ' returned invoice these eight figures always come from the totals.
         invElements.netValue = invTotals.netValue

@@ -41,14 +41,14 @@ Partial Public Class RequestInvoices
         If loadedData = StringTable.GetString(941) Then
             codeTable = New DataTable
             codeTable.Columns.Add()
-            codeTable.Rows.Add(ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(3108)))
+            codeTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(3108) - 1) {})
             codeTable.Rows(codeTable.Rows.Count - EmbeddedResources.ReadInt32(3112))(EmbeddedResources.ReadInt32(3116)) = DataQueryService.CategoryCode
             tmp = codeTable
         Else
             If DataQueryService.CategoryCode.Contains(StringTable.GetString(983)) Then
                 categoryTable = New DataTable
                 Dim newColumn As DataColumn = categoryTable.Columns.Add()
-                Dim newRow As DataRow = categoryTable.Rows.Add(ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(3120)))
+                Dim newRow As DataRow = categoryTable.Rows.Add(New Object(EmbeddedResources.ReadInt32(3120) - 1) {})
                 categoryTable.Rows(categoryTable.Rows.Count - EmbeddedResources.ReadInt32(3124))(EmbeddedResources.ReadInt32(3128)) = DataQueryService.CategoryCode
                 tmp = categoryTable
             Else
@@ -58,7 +58,7 @@ Partial Public Class RequestInvoices
                     Dim sequenceColumn As DataColumn = dtData.Columns.Add(StringTable.GetString(9012))
                 Catch ex As Exception
                 End Try
-                tmp = DataTableHolder.Table
+                tmp = Nothing
                 dtData.Rows.Clear()
 
                 lastIndex = _apiClient.GetRowList().Count - EmbeddedResources.ReadInt32(3132)
@@ -122,7 +122,7 @@ Partial Public Class RequestInvoices
                         row(StringTable.GetString(9403)) = If(transactions.QueryValue(EmbeddedResources.ReadInt32(3244), If(typeNode Is Nothing, StringHolder.Text, typeNode.InnerText.Trim())), "")
 
                         Dim seriesNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13207), nsManager)
-                        row(StringTable.GetString(9459)) = If(seriesNode Is Nothing, ObjectHolder.Value, seriesNode.InnerText.Trim())
+                        row(StringTable.GetString(9459)) = If(seriesNode Is Nothing, DBNull.Value, seriesNode.InnerText.Trim())
 
                         row(StringTable.GetString(9473)) = If(invoiceNode.SelectSingleNode(StringTable.GetString(13248), nsManager)?.InnerText.Trim(), "")
 
@@ -139,9 +139,9 @@ Partial Public Class RequestInvoices
                         row(StringTable.GetString(9919)) = (EmbeddedResources.ReadInt32(3344) <> 0)
 
                         Dim markNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13918), nsManager)
-                        row(StringTable.GetString(10251)) = If(markNode Is Nothing, ObjectHolder.Value, markNode.InnerText.Trim())
+                        row(StringTable.GetString(10251)) = If(markNode Is Nothing, DBNull.Value, markNode.InnerText.Trim())
                         Dim uidNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13929), nsManager)
-                        row(StringTable.GetString(9934)) = If(uidNode Is Nothing, ObjectHolder.Value, uidNode.InnerText.Trim())
+                        row(StringTable.GetString(9934)) = If(uidNode Is Nothing, DBNull.Value, uidNode.InnerText.Trim())
                         row(StringTable.GetString(10482)) = (EmbeddedResources.ReadInt32(3348) <> 0)
 
                         ' In VB a Nothing string equals "", so a missing node also counts as empty
@@ -149,10 +149,10 @@ Partial Public Class RequestInvoices
                         Dim firstEmpty As Boolean = invoiceNode.SelectSingleNode(StringTable.GetString(13942), nsManager)?.InnerText.Trim() = ""
                         Dim bothEmpty As Boolean = firstEmpty And invoiceNode.SelectSingleNode(StringTable.GetString(14021), nsManager)?.InnerText.Trim() = ""
                         Dim firstNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(13942), nsManager)
-                        Dim firstText As Object = If(firstNode Is Nothing, ObjectHolder.Value, firstNode.InnerText)
+                        Dim firstText As Object = If(firstNode Is Nothing, DBNull.Value, firstNode.InnerText)
                         Dim firstMissing As Boolean = IsNothing(firstText)
                         Dim secondNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(14021), nsManager)
-                        Dim secondText As Object = If(secondNode Is Nothing, ObjectHolder.Value, secondNode.InnerText)
+                        Dim secondText As Object = If(secondNode Is Nothing, DBNull.Value, secondNode.InnerText)
                         ' And binds tighter than Or, so this reads bothEmpty Or (firstMissing And
                         ' second missing).
                         If bothEmpty Or firstMissing And IsNothing(secondText) Then
@@ -162,7 +162,7 @@ Partial Public Class RequestInvoices
                         End If
 
                         Dim classNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(14104), nsManager)
-                        Dim classValue As Object = If(classNode Is Nothing, ObjectHolder.Value, classNode.InnerText.Trim())
+                        Dim classValue As Object = If(classNode Is Nothing, DBNull.Value, classNode.InnerText.Trim())
                         row(StringTable.GetString(10265)) = If(markData.ToDbValue(classValue), "")
                         row(StringTable.GetString(10292)) = ""
 
@@ -205,7 +205,7 @@ Partial Public Class RequestInvoices
                             row(StringTable.GetString(10040)) = (EmbeddedResources.ReadInt32(3420) <> 0)
                         Else
                             Dim cancelNode As XmlNode = invoiceNode.SelectSingleNode(StringTable.GetString(9981), nsManager)
-                            row(StringTable.GetString(10040)) = If(cancelNode Is Nothing, ObjectHolder.Value, cancelNode.InnerText.Trim())
+                            row(StringTable.GetString(10040)) = If(cancelNode Is Nothing, DBNull.Value, cancelNode.InnerText.Trim())
                         End If
 
                         row(StringTable.GetString(9012)) = sequence

@@ -37,9 +37,9 @@ Partial Public Class RequestInvoices
         ' When IsSuccess is true, the title comes from an embedded flag and Test_env is ignored,
         ' unless the branch below replaces it.
         If DataQueryService.IsSuccess Then
-            _apiClient.SetTitle(SingletonHolder118.Invoke(EmbeddedResources.ReadInt32(5752) <> 0))
+            _apiClient.SetTitle(CStr(EmbeddedResources.ReadInt32(5752) <> 0))
         Else
-            _apiClient.SetTitle(SingletonHolder118.Invoke(Test_env))
+            _apiClient.SetTitle(CStr(Test_env))
         End If
 
         Me.SetVatNumber(ExecuteEntityVatNumber)
@@ -52,7 +52,7 @@ Partial Public Class RequestInvoices
             _apiClient.SetTarget(StringTable.GetString(8151))
             _apiClient.SetQuery(connector.BuildCredentialToken(User, Key))
             _apiClient.SetFormat(connector.BuildCredentialToken(User, Key))
-            _apiClient.SetTitle(SingletonHolder118.Invoke(Test_env))
+            _apiClient.SetTitle(CStr(Test_env))
         End If
     End Sub
 

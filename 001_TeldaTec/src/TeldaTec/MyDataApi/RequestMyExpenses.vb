@@ -288,7 +288,7 @@ Public Class RequestMyExpenses
         Catch ex As Exception
         End Try
 
-        result = DataTableHolder.Table
+        result = Nothing
         table.Rows.Clear()
 
         Dim lastPage As Integer = RequestContext.GetRowList().Count - EmbeddedResources.ReadInt32(964)
@@ -335,8 +335,8 @@ Public Class RequestMyExpenses
 
                 row(StringTable.GetString(9403)) = probe.QueryValue(EmbeddedResources.ReadInt32(1000),
                                                               If(docNode.SelectSingleNode(StringTable.GetString(9440), nsManager)?.InnerText.Trim(), StringHolder.Text))
-                row(StringTable.GetString(9459)) = If(docNode.SelectSingleNode(StringTable.GetString(9464), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
-                row(StringTable.GetString(9473)) = If(docNode.SelectSingleNode(StringTable.GetString(9484), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9459)) = If(docNode.SelectSingleNode(StringTable.GetString(9464), nsManager)?.InnerText.Trim(), DBNull.Value)
+                row(StringTable.GetString(9473)) = If(docNode.SelectSingleNode(StringTable.GetString(9484), nsManager)?.InnerText.Trim(), DBNull.Value)
 
                 ' All eight amount fields use the same find/replace pair before Normalize and
                 ' ToDbValue. Keep them consistent when changing one.
@@ -373,9 +373,9 @@ Public Class RequestMyExpenses
                                                      EmbeddedResources.ReadInt32(1088), EmbeddedResources.ReadInt32(1092),
                                                      CType(EmbeddedResources.ReadInt32(1096), CompareMethod))))
 
-                row(StringTable.GetString(9887)) = If(docNode.SelectSingleNode(StringTable.GetString(9904), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9887)) = If(docNode.SelectSingleNode(StringTable.GetString(9904), nsManager)?.InnerText.Trim(), DBNull.Value)
                 row(StringTable.GetString(9919)) = (EmbeddedResources.ReadInt32(1100) <> 0)
-                row(StringTable.GetString(9934)) = If(docNode.SelectSingleNode(StringTable.GetString(9943), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                row(StringTable.GetString(9934)) = If(docNode.SelectSingleNode(StringTable.GetString(9943), nsManager)?.InnerText.Trim(), DBNull.Value)
 
                 row(StringTable.GetString(9962)) = RequestContext.GetDefaultNote()
                 If row(StringTable.GetString(9962)).ToString() = "" And row(StringTable.GetString(9202)).ToString() <> "" Then
@@ -387,7 +387,7 @@ Public Class RequestMyExpenses
                 If docNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim() = "" Then
                     row(StringTable.GetString(10040)) = (EmbeddedResources.ReadInt32(1128) <> 0)
                 Else
-                    row(StringTable.GetString(10040)) = If(docNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim(), ObjectHolder.Value)
+                    row(StringTable.GetString(10040)) = If(docNode.SelectSingleNode(StringTable.GetString(9981), nsManager)?.InnerText.Trim(), DBNull.Value)
                 End If
 
                 ' Or evaluates both lookups. Either match sets the flag.

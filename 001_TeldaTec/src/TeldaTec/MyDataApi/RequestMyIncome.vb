@@ -284,7 +284,7 @@ Public Class RequestMyIncome
         Catch ex As Exception
         End Try
 
-        getInvoicesTable = DataTableHolder.Table
+        getInvoicesTable = Nothing
         dt.Rows.Clear()
 
         Dim nLast As Integer = mReq.GetRowList().Count - EmbeddedResources.ReadInt32(1528)
