@@ -122,7 +122,7 @@ Public Class ExchangeRates
 
             ' The filter is built only when this late-bound check passes. Otherwise it stays empty
             ' and adds nothing to the URLs.
-            If Marker018.Invoke(NewLateBinding.LateGet(Nothing, GetType(Math), StringTable.GetString(62785), New Object() {exchangeRate.GetParametersValue(), EmbeddedResources.ReadInt32(29664)}, Nothing, Nothing, Nothing), EmbeddedResources.ReadInt32(29668), False) Then
+            If CompilerServices.Operators.ConditionalCompareObjectGreater(NewLateBinding.LateGet(Nothing, GetType(Math), StringTable.GetString(62785), New Object() {exchangeRate.GetParametersValue(), EmbeddedResources.ReadInt32(29664)}, Nothing, Nothing, Nothing), EmbeddedResources.ReadInt32(29668), False) Then
                 filter = Replace(CStr(StringTable.GetString(36450) & exchangeRate.GetParametersValue()), StringTable.GetString(7727), StringTable.GetString(7685))
             End If
 
@@ -210,8 +210,8 @@ Public Class ExchangeRates
             exchangeRate.SetParameters(CType(ReadJsonKey(CStr(exchangeRate.GetUnitValue()), StringTable.GetString(198042)), Dictionary(Of String, Object)))
             exchangeRate.SetOptions(CType(ReadJsonKey(CStr(exchangeRate.GetUnitValue()), StringTable.GetString(198079)), Dictionary(Of String, Object)))
             exchangeRate.SetWrappedValue(ReadJsonKey(CStr(exchangeRate.GetUnitValue()), StringTable.GetString(198102)))
-            If If(Marker047.Invoke(exchangeRate.GetOwnerValue()), 1, 0) = EmbeddedResources.ReadInt32(29864) Then
-                If Marker018.Invoke(CallByName(exchangeRate.GetOwnerValue(), StringTable.GetString(198133), CallType.Get), EmbeddedResources.ReadInt32(29872), False) Then
+            If If(IsNothing(exchangeRate.GetOwnerValue()), 1, 0) = EmbeddedResources.ReadInt32(29864) Then
+                If CompilerServices.Operators.ConditionalCompareObjectGreater(CallByName(exchangeRate.GetOwnerValue(), StringTable.GetString(198133), CallType.Get), EmbeddedResources.ReadInt32(29872), False) Then
                     CallByName(exchangeRate.GetOwnerValue(), StringTable.GetString(198144), CallType.Method, StringTable.GetString(198157))
                 End If
             End If

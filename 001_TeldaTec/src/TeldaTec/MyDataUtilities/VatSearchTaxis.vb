@@ -197,9 +197,9 @@ Public Class VatSearchTaxis
 
     Private Function ReadDrastiriotita() As ArrayList
         If taxisResult.GetDataValue() = StringTable.GetString(944) Then
-            ' When the stored value equals entry 944, ArrayListHolder.List is returned in place of
+            ' When the stored value equals entry 944, Nothing is returned in place of
             ' a freshly parsed list.
-            Return ArrayListHolder.List
+            Return Nothing
         Else
             Return ParseActivities(CStr(taxisResult.GetDataValue()))
         End If
@@ -207,7 +207,7 @@ Public Class VatSearchTaxis
 
     Private Function ReadDrastiriotitaDesc() As ArrayList
         If taxisResult.GetDataValue() = StringTable.GetString(944) Then
-            Return ArrayListHolder.List
+            Return Nothing
         Else
             Return ParseActivityDescriptions(CStr(taxisResult.GetDataValue()))
         End If

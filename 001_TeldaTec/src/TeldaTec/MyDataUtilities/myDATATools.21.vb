@@ -31,9 +31,9 @@ Namespace TeldaTec.MyDataUtilities
             ' Every early return below puts its error text into this same response under one key,
             ' StringTable.GetString(142662), instead of throwing. Callers should check for that
             ' key before treating the result as measurement-unit data.
-            SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
-            Dim response As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
-            SingletonHolder1233.Call(response)
+            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(StringTable.GetString(7948))
+            Dim response As New Dictionary(Of String, String)
+            response.Clear()
             Dim queryService As DataQueryService = _session.CreateEntry()
             Dim probe As ConnectionProbe = _session.CreateBuilder()
             Dim pathValue As Object = SingletonHolder0233.Invoke(_session.GetPathValue())
@@ -79,24 +79,24 @@ Namespace TeldaTec.MyDataUtilities
                 Else
                     'Get All Peppol Measurments
                     content = Marker07.Invoke()
-                    Dim lineSeparators As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(29184))
-                    lineSeparators(EmbeddedResources.ReadInt32(29188)) = Marker021.Invoke()
+                    Dim lineSeparators As String() = New String(EmbeddedResources.ReadInt32(29184) - 1) {}
+                    lineSeparators(EmbeddedResources.ReadInt32(29188)) = vbCrLf
                     ' The split options are fixed by the value passed here. If empty entries were
                     ' kept, a trailing separator would produce a blank line, and the field lookup
                     ' below would fail on it.
-                    lines = SingletonHolder151.Call(content, lineSeparators, CType(EmbeddedResources.ReadInt32(29192), StringSplitOptions))
-                    dataout = SingletonHolder1023.Invoke()
+                    lines = content.Split(lineSeparators, CType(EmbeddedResources.ReadInt32(29192), StringSplitOptions))
+                    dataout = New Dictionary(Of String, String)
                     ' The start index and step come from stored values, so the loop may skip
                     ' leading lines, such as a header, rather than read every line.
-                    For lineIndex As Integer = EmbeddedResources.ReadInt32(29196) To CInt(StringArrayLength.GetLength(lines)) - 1 Step EmbeddedResources.ReadInt32(29220)
+                    For lineIndex As Integer = EmbeddedResources.ReadInt32(29196) To CInt(lines.Length) - 1 Step EmbeddedResources.ReadInt32(29220)
                         Dim line As String = lines(lineIndex)
-                        Dim fieldSeparators As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(29200))
+                        Dim fieldSeparators As String() = New String(EmbeddedResources.ReadInt32(29200) - 1) {}
                         fieldSeparators(EmbeddedResources.ReadInt32(29204)) = StringTable.GetString(193366)
-                        Dim fields As String() = SingletonHolder151.Call(line, fieldSeparators, CType(EmbeddedResources.ReadInt32(29208), StringSplitOptions))
+                        Dim fields As String() = line.Split(fieldSeparators, CType(EmbeddedResources.ReadInt32(29208), StringSplitOptions))
                         ' Every line must split into enough fields for both indexes, or the
                         ' indexing throws and no dictionary is returned. The first index supplies
                         ' the key and the second the value.
-                        SingletonHolder1063.Call(dataout, fields(EmbeddedResources.ReadInt32(29212)), fields(EmbeddedResources.ReadInt32(29216)))
+                        dataout.Add(fields(EmbeddedResources.ReadInt32(29212)), fields(EmbeddedResources.ReadInt32(29216)))
                     Next
                     Return dataout
                 End If
@@ -114,9 +114,9 @@ Namespace TeldaTec.MyDataUtilities
             ' This method repeats the licence guards of getPeppolMeasurmentUnit step for step. Any
             ' change to the order of those checks or to their error entries should be made in both
             ' methods.
-            SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
-            Dim response As Dictionary(Of String, String) = SingletonHolder1023.Invoke()
-            SingletonHolder1233.Call(response)
+            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(StringTable.GetString(7948))
+            Dim response As New Dictionary(Of String, String)
+            response.Clear()
             Dim queryService As DataQueryService = _session.CreateEntry()
             Dim probe As ConnectionProbe = _session.CreateBuilder()
             Dim pathValue As Object = SingletonHolder0233.Invoke(_session.GetPathValue())
@@ -156,18 +156,18 @@ Namespace TeldaTec.MyDataUtilities
                     ' Only the content source differs from getPeppolMeasurmentUnit. The line and
                     ' field splitting that follow are the same.
                     content = SingletonHolder099.Invoke()
-                    Dim lineSeparators As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(29312))
-                    lineSeparators(EmbeddedResources.ReadInt32(29316)) = Marker021.Invoke()
-                    lines = SingletonHolder151.Call(content, lineSeparators, CType(EmbeddedResources.ReadInt32(29320), StringSplitOptions))
-                    dataout = SingletonHolder1023.Invoke()
-                    For lineIndex As Integer = EmbeddedResources.ReadInt32(29324) To CInt(StringArrayLength.GetLength(lines)) - 1 Step EmbeddedResources.ReadInt32(29348)
+                    Dim lineSeparators As String() = New String(EmbeddedResources.ReadInt32(29312) - 1) {}
+                    lineSeparators(EmbeddedResources.ReadInt32(29316)) = vbCrLf
+                    lines = content.Split(lineSeparators, CType(EmbeddedResources.ReadInt32(29320), StringSplitOptions))
+                    dataout = New Dictionary(Of String, String)
+                    For lineIndex As Integer = EmbeddedResources.ReadInt32(29324) To CInt(lines.Length) - 1 Step EmbeddedResources.ReadInt32(29348)
                         Dim line As String = lines(lineIndex)
-                        Dim fieldSeparators As String() = StringArrayFactory.Create(EmbeddedResources.ReadInt32(29328))
+                        Dim fieldSeparators As String() = New String(EmbeddedResources.ReadInt32(29328) - 1) {}
                         fieldSeparators(EmbeddedResources.ReadInt32(29332)) = StringTable.GetString(193366)
-                        Dim fields As String() = SingletonHolder151.Call(line, fieldSeparators, CType(EmbeddedResources.ReadInt32(29336), StringSplitOptions))
+                        Dim fields As String() = line.Split(fieldSeparators, CType(EmbeddedResources.ReadInt32(29336), StringSplitOptions))
                         ' A line with too few fields makes this indexing throw, so each line of
                         ' the bundled text must hold both the key field and the value field.
-                        SingletonHolder1063.Call(dataout, fields(EmbeddedResources.ReadInt32(29340)), fields(EmbeddedResources.ReadInt32(29344)))
+                        dataout.Add(fields(EmbeddedResources.ReadInt32(29340)), fields(EmbeddedResources.ReadInt32(29344)))
                     Next
                     Return dataout
                 End If

@@ -9,9 +9,9 @@ Partial Public Class myDATATools
     ''' which list or lists are downloaded.
     ''' </summary>
     Public Function getValidE3Names(ByVal InvoiceType As String, ByVal classificationCategory As String, ByVal checkType As Integer) As Dictionary(Of String, Object)
-        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(StringTable.GetString(7948))
         Dim results As New Dictionary(Of String, Object)
-        Marker110.Run(results)
+        results.Clear()
         Dim tmpMyData As DataQueryService = _session.CreateEntry()
         Dim tmpClient As ConnectionProbe = _session.CreateBuilder()
         Dim personalBusiness As Object = SingletonHolder0233.Invoke(_session.GetPathValue())
@@ -58,7 +58,7 @@ Partial Public Class myDATATools
 
         Try
             Dim activities As ArrayList = New ArrayList()
-            SingletonHolder1443.Invoke(activities)
+            activities.Clear()
             If checkType = EmbeddedResources.ReadInt32(25228) Then
                 activities = tmpClient.DownloadList(InvoiceType, classificationCategory, StringTable.GetString(142558))
             ElseIf checkType = EmbeddedResources.ReadInt32(25232) Then
@@ -71,8 +71,8 @@ Partial Public Class myDATATools
 
                 tmpactivities93 = tmpClient.DownloadList(InvoiceType, classificationCategory, StringTable.GetString(142558))
                 tmpactivities94 = tmpClient.DownloadList(InvoiceType, classificationCategory, StringTable.GetString(142569))
-                SingletonHolder0143.Run(activities, tmpactivities93)
-                SingletonHolder0143.Run(activities, tmpactivities94)
+                activities.AddRange(tmpactivities93)
+                activities.AddRange(tmpactivities94)
             Else
                 ' An unrecognised checkType yields a single entry with an empty key and an empty
                 ' value.
@@ -90,13 +90,13 @@ Partial Public Class myDATATools
                         Dim cleanCodeF As String = Mid(CStr(activities(index)), cleanCode + EmbeddedResources.ReadInt32(25260))
                         cleanCodeS = Replace(cleanCodeS, StringTable.GetString(22032), "")
 
-                        If Marker124.Check(classificationCategory, StringTable.GetString(142799)) And cleanCodeS <> "" Then
+                        If classificationCategory.Contains(StringTable.GetString(142799)) And cleanCodeS <> "" Then
                             Marker15.Run(results, cleanCodeS, cleanCodeF)
                         End If
                     Catch ex As Exception
                     End Try
                 Next
-                If Marker124.Check(classificationCategory, StringTable.GetString(142799)) Then
+                If classificationCategory.Contains(StringTable.GetString(142799)) Then
                     Marker15.Run(results, "", StringTable.GetString(142806))
                 End If
             End If

@@ -10,7 +10,7 @@ Partial Public Class myDATATools
     ''' and the first failing one returns, so reordering them changes which error is reported.
     ''' </summary>
     Public Function getAllCategoriesNames(checkType As Integer) As Dictionary(Of String, Object)
-        SingletonHolder097.Invoke(SingletonHolder054.Invoke(), SingletonHolder0992.Invoke(StringTable.GetString(7948)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(StringTable.GetString(7948))
         Dim returnDict As New Dictionary(Of String, Object)
         returnDict.Clear()
         Dim dataService As DataQueryService = _session.CreateEntry()
@@ -130,8 +130,8 @@ Partial Public Class myDATATools
                 returnDict.Add(StringTable.GetString(144751), StringTable.GetString(144776))
                 Return returnDict
             Else
-                ' Any checkType not matched above falls back to ObjectMapHolder.ObjectMap.
-                Return ObjectMapHolder.ObjectMap
+                ' Any checkType not matched above falls back to Nothing.
+                Return Nothing
             End If
         End If
     End Function

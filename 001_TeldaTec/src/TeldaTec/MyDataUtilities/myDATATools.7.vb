@@ -95,7 +95,7 @@ Partial Public Class myDATATools
             Return jsonData
 
         Else
-            Return SortedDictionaryHolder.SortedMap
+            Return Nothing
         End If
     End Function
 
@@ -128,7 +128,7 @@ Partial Public Class myDATATools
         ElseIf checkType = 25612 Then
             Return CType(_session.CreateBuilder().GetSendInvoicesNames(), String())
         Else
-            Return StringArrayHolder.Names
+            Return Nothing
         End If
     End Function
 
