@@ -31,8 +31,8 @@ Partial Public Class ProvCyvetor
                 Exit Do
             End If
         Loop
-        Dim T1 As String = SingletonHolder1073.ToText(SingletonHolder0192.Invoke(P1, StringTable.GetString(249878), CType(EmbeddedResources.ReadInt32(207656), CompareMethod)))
-        P1 = SingletonHolder0422.Invoke(P1, SingletonHolder1283.Invoke(T1))
+        Dim T1 As String = CStr(InStr(P1, StringTable.GetString(249878), CType(EmbeddedResources.ReadInt32(207656), CompareMethod)))
+        P1 = Mid(P1, Len(T1))
         P1 = XmlDocumentToString(P1)
         P1 = P1.Replace(StringTable.GetString(249907), StringTable.GetString(249920))
 
@@ -46,8 +46,8 @@ Partial Public Class ProvCyvetor
                 Exit Do
             End If
         Loop
-        Dim T2 As String = SingletonHolder1073.ToText(SingletonHolder0192.Invoke(P2, StringTable.GetString(249878), CType(EmbeddedResources.ReadInt32(207676), CompareMethod)))
-        P2 = SingletonHolder0422.Invoke(P2, SingletonHolder1283.Invoke(T2))
+        Dim T2 As String = CStr(InStr(P2, StringTable.GetString(249878), CType(EmbeddedResources.ReadInt32(207676), CompareMethod)))
+        P2 = Mid(P2, Len(T2))
         P2 = XmlDocumentToString(P2)
         P2 = P2.Replace(StringTable.GetString(249907), StringTable.GetString(249920))
 

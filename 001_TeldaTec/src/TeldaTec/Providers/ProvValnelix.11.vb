@@ -14,46 +14,46 @@ Namespace TeldaTec.Providers
 
 			Dim amounts As Dictionary(Of String, Double) = BuildInvoiceAmounts(code, valnelix, invoiceData)
 
-			Dim entries As JArray = New JArray
-			Marker022.Call(entries)
+			Dim entries As New JArray
+			entries.Clear()
 
 			' This entry is added before the loop and puts the code's hash where later entries put
 			' an amount, so it always comes first.
-			Dim values As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(211516))
-			values(EmbeddedResources.ReadInt32(211520)) = SingletonHolder071.Invoke(StringTable.GetString(257933), ComputeHash(code))
-			values(EmbeddedResources.ReadInt32(211524)) = SingletonHolder0823.Invoke(StringTable.GetString(257952), ObjectArrayHolder.Values)
-			values(EmbeddedResources.ReadInt32(211528)) = SingletonHolder071.Invoke(StringTable.GetString(257985), StringTable.GetString(258008))
-			values(EmbeddedResources.ReadInt32(211532)) = SingletonHolder0823.Invoke(StringTable.GetString(258039), ObjectArrayHolder.Values)
-			Marker09.Call(entries, SingletonHolder1472.Invoke(values))
+			Dim values As Object() = New Object(EmbeddedResources.ReadInt32(211516) - 1) {}
+			values(EmbeddedResources.ReadInt32(211520)) = New JProperty(StringTable.GetString(257933), ComputeHash(code))
+			values(EmbeddedResources.ReadInt32(211524)) = New JProperty(StringTable.GetString(257952), New Object() {})
+			values(EmbeddedResources.ReadInt32(211528)) = New JProperty(StringTable.GetString(257985), StringTable.GetString(258008))
+			values(EmbeddedResources.ReadInt32(211532)) = New JProperty(StringTable.GetString(258039), New Object() {})
+			entries.Add(New JObject(values))
 
-			Dim lastIndex As Integer = SingletonHolder0022.Call(amounts) - EmbeddedResources.ReadInt32(211536)
+			Dim lastIndex As Integer = amounts.Count - EmbeddedResources.ReadInt32(211536)
 			' Strings and doubles are read from amounts at the same index, so both sequences must
 			' enumerate in matching order or entries pair the wrong values. ElementAtOrDefault
 			' yields Nothing or zero past the end instead of throwing.
 			For index As Integer = EmbeddedResources.ReadInt32(211540) To lastIndex Step EmbeddedResources.ReadInt32(211592)
 				'@@ Valnelix Specific Formating
-				If SingletonHolder23.Compare(Enumerable.ElementAtOrDefault(Of String)(SingletonHolder0632.Call(amounts), index), StringTable.GetString(248377), EmbeddedResources.ReadInt32(211544) <> 0) = EmbeddedResources.ReadInt32(211548) Then
-					Dim normalValues As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(211552))
-					normalValues(EmbeddedResources.ReadInt32(211556)) = SingletonHolder071.Invoke(StringTable.GetString(257933), Enumerable.ElementAtOrDefault(Of Double)(Marker028.Call(amounts), index))
-					normalValues(EmbeddedResources.ReadInt32(211560)) = SingletonHolder0823.Invoke(StringTable.GetString(257952), ObjectArrayHolder.Values)
-					normalValues(EmbeddedResources.ReadInt32(211564)) = SingletonHolder071.Invoke(StringTable.GetString(257985), StringTable.GetString(249529))
-					normalValues(EmbeddedResources.ReadInt32(211568)) = SingletonHolder0823.Invoke(StringTable.GetString(258039), ObjectArrayHolder.Values)
-					Marker09.Call(entries, SingletonHolder1472.Invoke(normalValues))
+				If String.Compare(Enumerable.ElementAtOrDefault(Of String)(amounts.Keys, index), StringTable.GetString(248377), EmbeddedResources.ReadInt32(211544) <> 0) = EmbeddedResources.ReadInt32(211548) Then
+					Dim normalValues As Object() = New Object(EmbeddedResources.ReadInt32(211552) - 1) {}
+					normalValues(EmbeddedResources.ReadInt32(211556)) = New JProperty(StringTable.GetString(257933), Enumerable.ElementAtOrDefault(Of Double)(amounts.Values, index))
+					normalValues(EmbeddedResources.ReadInt32(211560)) = New JProperty(StringTable.GetString(257952), New Object() {})
+					normalValues(EmbeddedResources.ReadInt32(211564)) = New JProperty(StringTable.GetString(257985), StringTable.GetString(249529))
+					normalValues(EmbeddedResources.ReadInt32(211568)) = New JProperty(StringTable.GetString(258039), New Object() {})
+					entries.Add(New JObject(normalValues))
 
 				Else '@@ Valnelix Spectial formating
 					' Unlike the other branch, which uses fixed text, this label is built around
 					' the current string itself.
-					Dim specialValues As Object() = ObjectArrayFactory.Create(EmbeddedResources.ReadInt32(211572))
-					specialValues(EmbeddedResources.ReadInt32(211576)) = SingletonHolder071.Invoke(StringTable.GetString(257933), Enumerable.ElementAtOrDefault(Of Double)(Marker028.Call(amounts), index))
-					specialValues(EmbeddedResources.ReadInt32(211580)) = SingletonHolder0823.Invoke(StringTable.GetString(257952), ObjectArrayHolder.Values)
-					specialValues(EmbeddedResources.ReadInt32(211584)) = SingletonHolder071.Invoke(StringTable.GetString(257985), SingletonHolder1332.Invoke(StringTable.GetString(249566), Enumerable.ElementAtOrDefault(Of String)(SingletonHolder0632.Call(amounts), index), StringTable.GetString(249609)))
-					specialValues(EmbeddedResources.ReadInt32(211588)) = SingletonHolder0823.Invoke(StringTable.GetString(258039), ObjectArrayHolder.Values)
-					Marker09.Call(entries, SingletonHolder1472.Invoke(specialValues))
+					Dim specialValues As Object() = New Object(EmbeddedResources.ReadInt32(211572) - 1) {}
+					specialValues(EmbeddedResources.ReadInt32(211576)) = New JProperty(StringTable.GetString(257933), Enumerable.ElementAtOrDefault(Of Double)(amounts.Values, index))
+					specialValues(EmbeddedResources.ReadInt32(211580)) = New JProperty(StringTable.GetString(257952), New Object() {})
+					specialValues(EmbeddedResources.ReadInt32(211584)) = New JProperty(StringTable.GetString(257985), StringTable.GetString(249566) & Enumerable.ElementAtOrDefault(Of String)(amounts.Keys, index) & StringTable.GetString(249609))
+					specialValues(EmbeddedResources.ReadInt32(211588)) = New JProperty(StringTable.GetString(258039), New Object() {})
+					entries.Add(New JObject(specialValues))
 
 				End If
 			Next
 
-			Dim result As JProperty = SingletonHolder071.Invoke(StringTable.GetString(258056), SingletonHolder024.Invoke(entries))
+			Dim result As New JProperty(StringTable.GetString(258056), entries)
 			Return result
 		End Function
 
@@ -62,15 +62,14 @@ Namespace TeldaTec.Providers
 		''' </summary>
 		Private Function BuildCorrelatedInvoicesProperty(ByVal invoiceData As invoice, ByVal details As extraDetails) As JProperty
 
-			Dim entries As JArray = SingletonHolder1303.Invoke()
+			Dim entries As New JArray
 
-			Marker022.Call(entries)
+			entries.Clear()
 
-			Marker09.Call(entries, _
-				SingletonHolder066.Invoke(SingletonHolder071.Invoke(StringTable.GetString(258099), details.correlatedInvoice)))
+			entries.Add(New JObject(New JProperty(StringTable.GetString(258099), details.correlatedInvoice)))
 
-			Dim result As JProperty = SingletonHolder071.Invoke(StringTable.GetString(258150), _
-									SingletonHolder024.Invoke(entries))
+			Dim result As New JProperty(StringTable.GetString(258150), _
+									entries)
 
 			Return result
 		End Function
