@@ -43,16 +43,6 @@ End Class
 #End Region
 
 #Region "Text"
-Friend NotInheritable Class SingletonHolder151
-    Friend Shared Function [Call](text As String, separators As String(), options As StringSplitOptions) As String()
-        Return text.Split(separators, options)
-    End Function
-End Class
-Friend NotInheritable Class Marker021
-    Friend Shared Function Invoke() As String
-        Return vbCrLf
-    End Function
-End Class
 ' The bundled Peppol measurement-unit and item-class texts are not part of these sources: both
 ' answer String.Empty.
 Friend NotInheritable Class Marker07
@@ -65,39 +55,12 @@ Friend NotInheritable Class SingletonHolder099
         Return String.Empty
     End Function
 End Class
-Friend NotInheritable Class StringArrayHolder
-    Friend Shared ReadOnly Names As String() = Nothing
-End Class
 #End Region
 
 #Region "Lists and dictionaries"
-Friend NotInheritable Class SingletonHolder0143
-    Friend Shared Sub Run(list As ArrayList, items As ArrayList)
-        list.AddRange(items)
-    End Sub
-End Class
-Friend NotInheritable Class ArrayListHolder
-    Friend Shared ReadOnly List As ArrayList = Nothing
-End Class
-Friend NotInheritable Class Marker110
-    Friend Shared Sub Run(dictionary As Dictionary(Of String, Object))
-        dictionary.Clear()
-    End Sub
-End Class
 Friend NotInheritable Class Marker15
     Friend Shared Sub Run(dictionary As Dictionary(Of String, Object), key As String, value As Object)
         dictionary.Add(key, value)
     End Sub
-End Class
-Friend NotInheritable Class SingletonHolder1063
-    Friend Shared Sub [Call](dictionary As Dictionary(Of String, String), key As String, value As String)
-        dictionary.Add(key, value)
-    End Sub
-End Class
-Friend NotInheritable Class ObjectMapHolder
-    Friend Shared ReadOnly ObjectMap As Dictionary(Of String, Object) = Nothing
-End Class
-Friend NotInheritable Class SortedDictionaryHolder
-    Friend Shared ReadOnly SortedMap As SortedDictionary(Of String, Object) = Nothing
 End Class
 #End Region

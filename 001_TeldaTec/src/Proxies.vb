@@ -3,7 +3,6 @@ Imports System.Globalization
 Imports System.Threading
 Imports System.Xml
 Imports Microsoft.VisualBasic.MyServices
-Imports Newtonsoft.Json.Linq
 
 ' Framework calls that the code makes through small proxies, one Shared member each; these are the
 ' ones the core and several areas share. Each area keeps its own in Proxies.<Area>.vb.
@@ -19,16 +18,6 @@ Friend NotInheritable Class SingletonHolder126
         Return text.StartsWith(value)
     End Function
 End Class
-Friend NotInheritable Class Marker124
-    Friend Shared Function Check(text As String, value As String) As Boolean
-        Return text.Contains(value)
-    End Function
-End Class
-Friend NotInheritable Class Marker11
-    Friend Shared Function Check(text As String, value As String) As Boolean
-        Return text = value
-    End Function
-End Class
 Friend NotInheritable Class Marker057
     Friend Shared Function Invoke(text As String) As String
         Return Trim(text)
@@ -37,21 +26,6 @@ End Class
 Friend NotInheritable Class SingletonHolder0703
     Friend Shared Function Invoke(expression As String, find As String, replacement As String, start As Integer, count As Integer, compare As CompareMethod) As String
         Return Replace(expression, find, replacement, start, count, compare)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1052
-    Friend Shared Function Invoke(text As String, length As Integer) As String
-        Return Right(text, length)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1283
-    Friend Shared Function Invoke(text As String) As Integer
-        Return Len(text)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0923
-    Friend Shared Function Invoke(text As String, ByRef result As Integer) As Boolean
-        Return Integer.TryParse(text, result)
     End Function
 End Class
 Friend NotInheritable Class SingletonHolder1403
@@ -85,11 +59,6 @@ Friend NotInheritable Class SingletonHolder0122
         Return CStr(value)
     End Function
 End Class
-Friend NotInheritable Class SingletonHolder0493
-    Friend Shared Function Invoke(value As Object) As String
-        Return CStr(value)
-    End Function
-End Class
 Friend NotInheritable Class SingletonHolder0693
     Friend Shared Function ToText(value As Double) As String
         Return CStr(value)
@@ -105,21 +74,6 @@ Friend NotInheritable Class SingletonHolder118
         Return CStr(value)
     End Function
 End Class
-Friend NotInheritable Class SingletonHolder1093
-    Friend Shared Function Execute(value As String) As Integer
-        Return CInt(value)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0213
-    Friend Shared Function Invoke(value As String) As Double
-        Return Val(value)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0532
-    Friend Shared Function Invoke(value As String) As Boolean
-        Return IsNumeric(value)
-    End Function
-End Class
 Friend NotInheritable Class SingletonHolder0692
     Friend Shared Function Invoke(value As String) As Boolean
         Return String.IsNullOrEmpty(value)
@@ -128,16 +82,6 @@ End Class
 Friend NotInheritable Class SingletonHolder0612
     Friend Shared Function Invoke(value As Object) As Boolean
         Return CBool(value)
-    End Function
-End Class
-Friend NotInheritable Class Marker053
-    Friend Shared Function Invoke(text As String, ByRef result As Double) As Boolean
-        Return Double.TryParse(text, result)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder073
-    Friend Shared Function Invoke(value As Double, digits As Integer) As Double
-        Return Math.Round(value, digits)
     End Function
 End Class
 Friend NotInheritable Class SingletonHolder0233
@@ -153,11 +97,6 @@ End Class
 Friend NotInheritable Class Marker018
     Friend Shared Function Invoke(left As Object, right As Object, textCompare As Boolean) As Boolean
         Return CompilerServices.Operators.ConditionalCompareObjectGreater(left, right, textCompare)
-    End Function
-End Class
-Friend NotInheritable Class Marker047
-    Friend Shared Function Invoke(value As Object) As Boolean
-        Return IsNothing(value)
     End Function
 End Class
 #End Region
@@ -223,79 +162,14 @@ Friend NotInheritable Class StringArrayFactory
         Return New String(length - 1) {}
     End Function
 End Class
-Friend NotInheritable Class ObjectArrayFactory
-    Friend Shared Function Create(length As Integer) As Object()
-        Return New Object(length - 1) {}
-    End Function
-End Class
-Friend NotInheritable Class StringArrayLength
-    Friend Shared Function GetLength(values As String()) As Integer
-        Return values.Length
-    End Function
-End Class
 Friend NotInheritable Class SingletonHolder0272
     Friend Shared Function Invoke(upperRow As Integer, upperColumn As Integer) As String(,)
         Return New String(upperRow, upperColumn) {}
     End Function
 End Class
-Friend NotInheritable Class SingletonHolder0843
-    Friend Shared Function Invoke(table As String(,), dimension As Integer) As Integer
-        Return table.GetLength(dimension)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0102
-    Friend Shared Function Execute(table As String(,), row As Integer, column As Integer) As String
-        Return table(row, column)
-    End Function
-End Class
 Friend NotInheritable Class SingletonHolder046
     Friend Shared Sub Invoke(table As String(,), row As Integer, column As Integer, value As String)
         table(row, column) = value
-    End Sub
-End Class
-Friend NotInheritable Class ArrayListCaster
-    Friend Shared Function Cast(value As Object) As ArrayList
-        Return CType(value, ArrayList)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0852
-    Friend Shared Function Execute() As ArrayList
-        Return New ArrayList
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0622
-    Friend Shared Function Invoke(list As ArrayList) As Integer
-        Return list.Count
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1443
-    Friend Shared Sub Invoke(list As ArrayList)
-        list.Clear()
-    End Sub
-End Class
-Friend NotInheritable Class SingletonHolder1072
-    Friend Shared Sub Invoke(list As ArrayList, value As Object)
-        list.Add(value)
-    End Sub
-End Class
-Friend NotInheritable Class SingletonHolder076
-    Friend Shared Sub Invoke(list As ArrayList)
-        list.Sort()
-    End Sub
-End Class
-Friend NotInheritable Class Marker080
-    Friend Shared Function Invoke(list As ArrayList, index As Integer) As Object
-        Return list(index)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1023
-    Friend Shared Function Invoke() As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1233
-    Friend Shared Sub [Call](dictionary As Dictionary(Of String, String))
-        dictionary.Clear()
     End Sub
 End Class
 Friend NotInheritable Class SingletonHolder03
@@ -385,69 +259,9 @@ End Class
 #End Region
 
 #Region "XML and JSON"
-Friend NotInheritable Class SingletonHolder1183
-    Friend Shared Function Invoke() As XmlDocument
-        Return New XmlDocument
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder0952
-    Friend Shared Function Invoke(document As XmlDocument) As XmlElement
-        Return document.DocumentElement
-    End Function
-End Class
-Friend NotInheritable Class Marker145
-    Friend Shared Function Invoke(document As XmlDocument) As XmlNameTable
-        Return document.NameTable
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder013
-    Friend Shared Function Invoke(nameTable As XmlNameTable) As XmlNamespaceManager
-        Return New XmlNamespaceManager(nameTable)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1353
-    Friend Shared Sub Invoke(manager As XmlNamespaceManager, prefix As String, uri As String)
-        manager.AddNamespace(prefix, uri)
-    End Sub
-End Class
-Friend NotInheritable Class SingletonHolder0853
-    Friend Shared Function Invoke(node As XmlNode, xpath As String, manager As XmlNamespaceManager) As XmlNodeList
-        Return node.SelectNodes(xpath, manager)
-    End Function
-End Class
 Friend NotInheritable Class SingletonHolder124
     Friend Shared Function Invoke(node As XmlNode, xpath As String, manager As XmlNamespaceManager) As XmlNode
         Return node.SelectSingleNode(xpath, manager)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1303
-    Friend Shared Function Invoke() As JArray
-        Return New JArray
-    End Function
-End Class
-Friend NotInheritable Class Marker022
-    Friend Shared Sub [Call](array As JArray)
-        array.Clear()
-    End Sub
-End Class
-Friend NotInheritable Class Marker09
-    Friend Shared Sub [Call](array As JArray, item As Object)
-        array.Add(item)
-    End Sub
-End Class
-Friend NotInheritable Class SingletonHolder071
-    Friend Shared Function Invoke(name As String, content As Object) As JProperty
-        Return New JProperty(name, content)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder1472
-    Friend Shared Function Invoke(content As Object()) As JObject
-        Return New JObject(content)
-    End Function
-End Class
-Friend NotInheritable Class SingletonHolder024
-    Friend Shared Function Invoke(value As Object) As Object
-        Return CObj(value)
     End Function
 End Class
 #End Region
