@@ -1,8 +1,8 @@
 Namespace TeldaTec.MyDataXmlManager
 
     ''' <summary>
-    ''' Names of the fields of an invoice line in the provider's JSON (ProvValnelix.4): each is its
-    ''' own name without the leading "x".
+    ''' Names of the fields of an invoice line in the provider's JSON (ProvValnelix.InvoiceLines):
+    ''' each is its own name without the leading "x".
     ''' </summary>
     Friend Module LineFieldNames
         Friend Const xNumber As String = "Number"

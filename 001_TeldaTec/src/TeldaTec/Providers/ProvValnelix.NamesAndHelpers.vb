@@ -93,8 +93,8 @@ Partial Public Class ProvValnelix
         End Function
     End Class
 
-    ' The myDATA invoice document's namespaces (as written out in ProvValnelix.6 and .9), their
-    ' prefixes and the paths of a line's amounts.
+    ' The myDATA invoice document's namespaces (as written out in ProvValnelix.VatSummaryAndPayments
+    ' and ProvValnelix.DeductionOffsets), their prefixes and the paths of a line's amounts.
     Private NotInheritable Class ns
         Friend Const v1 As String = "http://www.aade.gr/myDATA/invoice/v1.0"
         Friend Const icls As String = "https://www.aade.gr/myDATA/incomeClassificaton/v1.0"
