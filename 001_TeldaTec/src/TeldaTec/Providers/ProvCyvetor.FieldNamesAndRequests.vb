@@ -32,7 +32,7 @@ Partial Public Class ProvCyvetor
     ''' The QR code of the invoice's address (aade False) or of its tax-office address (aade True).
     ''' </summary>
     Private Function CreateQRImage(ByVal size As Integer, ByVal aade As Boolean) As Image
-        Return ProviderQR.Render(If(aade, _cachedMessage, _cachedStatus), size)
+        Return ProviderQR.Render(If(aade, _qrAadeUrl, _qrUrl), size)
     End Function
 
     ' The provider's requests past the sign-in: their addresses and formats are nowhere in these

@@ -75,7 +75,7 @@ Partial Public Class ProvCyvetor
 
     Private Function BuildInvoiceRequest(ByVal invoiceXML As MyDataApi.SendInvoices.invoice, ByVal AFM As String, ByVal authentication As String) As String
         ' This clears the value that getQRUrl returns.
-        _cachedStatus = ""
+        _qrUrl = ""
         Dim sendInvoices As MyDataApi.SendInvoices = New MyDataApi.SendInvoices("", "", AFM, authentication, False, False)
         sendInvoices.PrepareInvoiceAsXml(invoiceXML, False, True)
         Dim sendData As String = sendInvoices.PrepareInvoiceAsXml(invoiceXML, False, True)
@@ -130,13 +130,13 @@ Partial Public Class ProvCyvetor
     End Function
 
     Public Function getQRUrl() As String
-        ' This returns the cached status field, which BuildInvoiceRequest resets to "".
-        Return _cachedStatus
+        ' BuildInvoiceRequest resets this QR address to "".
+        Return _qrUrl
     End Function
 
     Public Function getQRAadeURL() As String
-        ' This returns the cached message field. Nothing here sets it.
-        Return _cachedMessage
+        ' Nothing here sets this QR address.
+        Return _qrAadeUrl
     End Function
 
     Public Function completePOSTransaction(ByVal posComplete As ProvCyvetor.posComplete) As Dictionary(Of String, String)

@@ -10,8 +10,8 @@ Partial Public Class ProvCyvetor
     Private ReadOnly _isTestMode As Boolean = True
     Private ReadOnly _providerUser As String
     Private ReadOnly _providerPassword As String
-    Private _cachedStatus As String
-    Private _cachedMessage As String
+    Private _qrUrl As String
+    Private _qrAadeUrl As String
     Private _authToken As String = ""
     Private _lastError As String = ""
     Private Shared _loadedAssemblies As Dictionary(Of String, System.Reflection.Assembly) = New Dictionary(Of String, System.Reflection.Assembly)()

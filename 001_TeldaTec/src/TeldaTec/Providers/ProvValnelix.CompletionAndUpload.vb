@@ -79,7 +79,7 @@ Partial Public Class ProvValnelix
             dictResponse.Add("Result", dataService.TruncateText(4000, sPost))
 
             If dictResponse.ContainsKey("DeferredTransactionId") Then
-                _lastError = dictResponse("DeferredTransactionId")
+                _qrUrl = dictResponse("DeferredTransactionId")
             End If
 
             dictRet = dictResponse
@@ -101,7 +101,7 @@ Partial Public Class ProvValnelix
     Private Function BuildInvoiceDocument(invoiceJson As SendInvoices.invoice, InvoiceText As String, Parameters As String) As String
 
         ' Cleared first so an earlier value is not reported for this build.
-        _lastError = ""
+        _qrUrl = ""
         Dim invoiceSender As New SendInvoices("", "", InvoiceText, Parameters, False, False)
 
         Dim dataXML = invoiceSender.PrepareInvoiceAsXml(invoiceJson, True, False)
@@ -198,7 +198,7 @@ Partial Public Class ProvValnelix
                 Dim sResponse As String = sr.ReadToEnd()
                 Dim dictRet As Dictionary(Of String, String) = ParseJsonToDictionary(sResponse)
                 If dictRet.ContainsKey("DeferredTransactionId") Then
-                    _lastError = dictRet("DeferredTransactionId")
+                    _qrUrl = dictRet("DeferredTransactionId")
                 End If
 
                 ' This returns True for any reply that was read, whatever its content. A missing

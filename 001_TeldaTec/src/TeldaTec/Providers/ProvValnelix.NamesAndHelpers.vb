@@ -25,7 +25,7 @@ Partial Public Class ProvValnelix
     ''' The QR code of the transaction's address (aade False) or of its tax-office address (aade True).
     ''' </summary>
     Private Function CreateQRImage(ByVal size As Integer, ByVal aade As Boolean) As Image
-        Return ProviderQR.Render(If(aade, _qrAadeUrl, _lastError), size)
+        Return ProviderQR.Render(If(aade, _qrAadeUrl, _qrUrl), size)
     End Function
 
     ''' <summary>

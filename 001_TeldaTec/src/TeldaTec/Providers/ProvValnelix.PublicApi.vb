@@ -200,7 +200,7 @@ Namespace TeldaTec.Providers
         End Function
 
         Public Function getQRUrl() As String
-            Return _lastError
+            Return _qrUrl
         End Function
 
         Public Function getQRAadeUrl() As String

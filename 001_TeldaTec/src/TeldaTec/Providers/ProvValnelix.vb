@@ -22,7 +22,7 @@ Namespace TeldaTec.Providers
         Private ReadOnly _useTestEnvironment As Boolean
         Private ReadOnly _providerUserName As String
         Private ReadOnly _subscriptionKey As String
-        Private _lastError As String
+        Private _qrUrl As String
         Private _qrAadeUrl As String
         Private Shared _loadedAssemblies As New Dictionary(Of String, Assembly)
 
