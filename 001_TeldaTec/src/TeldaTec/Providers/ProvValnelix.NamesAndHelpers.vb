@@ -17,7 +17,7 @@ Partial Public Class ProvValnelix
     ''' <summary>
     ''' Empties a result before the caller fills it.
     ''' </summary>
-    Private Sub catchException(ByVal result As Dictionary(Of String, String))
+    Private Sub ClearResult(ByVal result As Dictionary(Of String, String))
         result.Clear()
     End Sub
 

@@ -97,7 +97,7 @@ Namespace TeldaTec.Providers
 
             Catch wex As WebException
                 Dim wxr As New Dictionary(Of String, String)
-                catchException(wxr)
+                ClearResult(wxr)
                 wxr.Add("Status", "Rejected")
                 wxr.Add("RequestSignature", api.DecodeValue(1, PostBody.ToString))
                 wxr.Add("MDMessage", api.DecodeValue(2, wex.Message))
@@ -121,7 +121,7 @@ Namespace TeldaTec.Providers
             Dim api As New DataQueryService
 
             Dim parsedResultFinal As New Dictionary(Of String, String)
-            catchException(parsedResultFinal)
+            ClearResult(parsedResultFinal)
 
             ' The checks run in this order: verification, test mode, then category code. Each
             ' returns early with a Message and makes no service call.
@@ -223,7 +223,7 @@ Namespace TeldaTec.Providers
                                         Optional ByVal posProtocol As Integer = 1) As Dictionary(Of String, String)
 
             Dim parsedResultFinal As New Dictionary(Of String, String)
-            catchException(parsedResultFinal)
+            ClearResult(parsedResultFinal)
 
             ' These are the same three gates as sendInvoice, in the same order.
             Dim OKver As Object = _arbClient.GetPathValue()
@@ -251,7 +251,7 @@ Namespace TeldaTec.Providers
         Public Function getPOSSignature(ByVal posTransaction As posTransaction, Optional ByVal posProtocol As Integer = 1) As Dictionary(Of String, String)
 
             Dim parsedResultFinal As New Dictionary(Of String, String)
-            catchException(parsedResultFinal)
+            ClearResult(parsedResultFinal)
 
             Dim OKver As Object = _arbClient.GetPathValue()
             If OKver <> "OK" Then
