@@ -29,7 +29,7 @@ Partial Public Class ProvCyvetor
 
         ' This sets the protocol for every request in the process, not just this one. Only TLS 1.2
         ' is allowed afterwards.
-        System.Net.ServicePointManager.SecurityProtocol = CType(System.Net.SecurityProtocolType.Tls12, SecurityProtocolType)
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(x), HttpWebRequest)
         Dim uriText As String = request.RequestUri.ToString()
 

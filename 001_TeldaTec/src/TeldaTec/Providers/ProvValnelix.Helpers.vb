@@ -51,7 +51,6 @@ Partial Public Class ProvValnelix
             ' Counts are ticks of 100 ns from 1601-01-01 UTC, so 864000000000 ticks gives
             ' 1601-01-02.
             Dim d As New DateTime(1601, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-            Dim e As DateTime = d.AddTicks(cruisedate)
             Return d.AddTicks(cruisedate)
         Catch ex As Exception
             Classes.utils.LogError(ex)
@@ -60,7 +59,7 @@ Partial Public Class ProvValnelix
     End Function
 
     Public Function newPosTransaction() As ProvValnelix.posTransaction
-        Return New ProvValnelix.posTransaction With {.amount = 0, .netValue = 0, .vatAmount = 0, .grossValue = 0, .issuerVatNumber = "", .series = "", .invoiceType = "", .issuerBranch = CInt("0"), .terminalId = ""}
+        Return New ProvValnelix.posTransaction With {.amount = 0, .netValue = 0, .vatAmount = 0, .grossValue = 0, .issuerVatNumber = "", .series = "", .invoiceType = "", .issuerBranch = 0, .terminalId = ""}
     End Function
 End Class
 End Namespace

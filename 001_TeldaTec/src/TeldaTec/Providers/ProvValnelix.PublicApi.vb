@@ -50,7 +50,7 @@ Namespace TeldaTec.Providers
 
             ' 3072 is the SecurityProtocolType value for TLS 1.2. ServicePointManager is
             ' process-wide, so this applies to every later request in the process.
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             Req_Post = DirectCast(WebRequest.Create(EndPoint), HttpWebRequest)
             api.SetHeaders(Req_Post, DataQueryService.HeaderType.MDSignatureKey, _providerUserName)
             api.SetHeaders(Req_Post, DataQueryService.HeaderType.MDApiKey, _subscriptionKey)
