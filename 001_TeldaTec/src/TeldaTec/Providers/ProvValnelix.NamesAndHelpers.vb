@@ -17,7 +17,7 @@ Partial Public Class ProvValnelix
     ''' <summary>
     ''' Empties a result before the caller fills it.
     ''' </summary>
-    Private Sub catchException(ByVal result As Dictionary(Of String, String))
+    Private Sub ClearResult(ByVal result As Dictionary(Of String, String))
         result.Clear()
     End Sub
 
@@ -25,7 +25,7 @@ Partial Public Class ProvValnelix
     ''' The QR code of the transaction's address (aade False) or of its tax-office address (aade True).
     ''' </summary>
     Private Function CreateQRImage(ByVal size As Integer, ByVal aade As Boolean) As Image
-        Return ProviderQR.Render(If(aade, _qrAadeUrl, _lastError), size)
+        Return ProviderQR.Render(If(aade, _qrAadeUrl, _qrUrl), size)
     End Function
 
     ''' <summary>
@@ -93,8 +93,8 @@ Partial Public Class ProvValnelix
         End Function
     End Class
 
-    ' The myDATA invoice document's namespaces (as written out in ProvValnelix.6 and .9), their
-    ' prefixes and the paths of a line's amounts.
+    ' The myDATA invoice document's namespaces (as written out in ProvValnelix.VatSummaryAndPayments
+    ' and ProvValnelix.DeductionOffsets), their prefixes and the paths of a line's amounts.
     Private NotInheritable Class ns
         Friend Const v1 As String = "http://www.aade.gr/myDATA/invoice/v1.0"
         Friend Const icls As String = "https://www.aade.gr/myDATA/incomeClassificaton/v1.0"
