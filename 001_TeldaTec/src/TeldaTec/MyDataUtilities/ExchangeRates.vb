@@ -223,13 +223,9 @@ Public Class ExchangeRates
 
         Try
 
-            Dim fromJSONdictionary_str As String = json
-            Dim json_ = New JavaScriptSerializer
-            Dim result__ = json_.Deserialize(Of Object)(fromJSONdictionary_str)
-
-            Dim d_o As Object = result__
+            Dim result As Object = New JavaScriptSerializer().Deserialize(Of Object)(json)
             ' Invalid JSON, a non-object root or a missing key all land in the Catch.
-            Return d_o(key)
+            Return result(key)
 
         Catch ex As Exception
             ' Dictionary-valued keys and the wrapped value return Nothing on failure, which the
@@ -237,10 +233,6 @@ Public Class ExchangeRates
             If key = StringTable.GetString(198009) Or _
              key = StringTable.GetString(198079) Or _
               key = StringTable.GetString(198042) Then
-                Dim d As New Dictionary(Of String, Object)
-                d.Clear()
-                d.Add("", "")
-
                 Return Nothing
             ElseIf key = StringTable.GetString(198102) Then
                 Return Nothing
