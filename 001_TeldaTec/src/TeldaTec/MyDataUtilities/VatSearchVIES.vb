@@ -122,7 +122,6 @@ Namespace TeldaTec.MyDataUtilities
                         Dim countVatResults As Integer = vatResults.Add(StringTable.GetString(136081))
                         countVatResults = vatResults.Add(StringTable.GetString(138434))
                     ElseIf xmlVATResults.Contains(StringTable.GetString(138616)) Then
-                        Dim arrVat As New ArrayList
                         Dim countVatResults As Integer = vatResults.Add(StringTable.GetString(138655))
                         vatResults.Add(queryService.GetTraderName(xmlVATResults))
                         countVatResults = vatResults.Add(queryService.GetTraderAddress(xmlVATResults))
@@ -146,24 +145,18 @@ Namespace TeldaTec.MyDataUtilities
         ''' True only when the pattern matches and the matched text is the whole input.
         ''' </summary>
         <EditorBrowsable(EditorBrowsableState.Never)>
-        Private Function isMandatoryField(ByVal fieldName As String, ByVal fieldValue As String) As Boolean
+        Private Function isMandatoryField(ByVal pattern As String, ByVal fieldValue As String) As Boolean
             ' The Catch is empty, so any exception returns this initial False. That includes an
             ' invalid pattern, which the Regex constructor rejects. For a country whose pattern
             ' fails to build, every number is rejected.
             isMandatoryField = False
             Try
-                Dim fieldValue1 As String
-                Dim fieldValue2 As String
-
-                fieldValue1 = fieldValue
-                fieldValue2 = fieldName
-
-                Dim rg As New Regex(fieldValue2)
+                Dim rg As New Regex(pattern)
                 Dim allValue As Match
 
-                allValue = rg.Match(fieldValue1)
+                allValue = rg.Match(fieldValue)
                 If allValue.Success Then
-                    If allValue.Value = fieldValue1 Then
+                    If allValue.Value = fieldValue Then
                         isMandatoryField = True
                     Else
                         isMandatoryField = False
