@@ -79,9 +79,8 @@ Partial Public Class myDATATools
         Dim cv As String() = cs.Split(cu, StringSplitOptions.RemoveEmptyEntries)
         Dim maptpye As New Dictionary(Of String, String)
         For Each vatex As String In cv
-            Dim cz As String = vatex
             Dim key2 As String() = {""":"""}
-            Dim kv As String() = cz.Split(key2, StringSplitOptions.RemoveEmptyEntries)
+            Dim kv As String() = vatex.Split(key2, StringSplitOptions.RemoveEmptyEntries)
             ' Indexer assignment means a repeated key keeps the last value instead of throwing.
             maptpye(kv(0)) = kv(1)
         Next
@@ -141,9 +140,8 @@ Partial Public Class myDATATools
         'load EL gov codes from jsonstring:
         Dim maptpye As New Dictionary(Of String, String)
         For Each gov As String In cv
-            Dim cz As String = gov
             Dim key2 As String() = {""":"""}
-            Dim kv As String() = cz.Split(key2, StringSplitOptions.RemoveEmptyEntries)
+            Dim kv As String() = gov.Split(key2, StringSplitOptions.RemoveEmptyEntries)
             maptpye(kv(0)) = kv(1)
         Next
 
