@@ -9,7 +9,7 @@ Partial Public Class RequestInvoices
     ''' first kind of entry before the second within each document. With no response documents the
     ''' table has its columns but no rows.
     ''' </summary>
-    Private Function BuildInvoiceTable() As DataTable
+    Private Function BuildClassificationHistoryTable() As DataTable
 
         Dim dt As DataTable = New DataTable(My.Resources.Sql_db.s19424)
 

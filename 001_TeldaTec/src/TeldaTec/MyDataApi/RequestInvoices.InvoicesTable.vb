@@ -9,7 +9,7 @@ Partial Public Class RequestInvoices
     ''' one-column, one-row table that holds only DataQueryService.CategoryCode. Otherwise it
     ''' returns one row per invoice node across all response documents.
     ''' </summary>
-    Private Function BuildInvoiceTable3() As DataTable
+    Private Function BuildInvoicesTable() As DataTable
 
         Dim tmp As DataTable
         Dim dtData As New DataTable

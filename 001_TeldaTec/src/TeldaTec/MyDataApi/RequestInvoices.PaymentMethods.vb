@@ -90,7 +90,7 @@ Namespace TeldaTec.MyDataApi
         ''' document with no matching elements adds no rows, and an empty store gives a table with
         ''' columns but no rows.
         ''' </summary>
-        Private Function BuildInvoiceTable2() As DataTable
+        Private Function BuildPaymentSignatureTable() As DataTable
             Dim invoices As New DataTable("Invoice")
             ' The columns hold the texts as they are, as the signature and token fields of
             ' paymentMethod do.

@@ -225,7 +225,7 @@ Partial Public Class RequestInvoices
     ''' With hideMultipleUID left False, every row of the built table is returned unchanged.
     ''' </summary>
     Public Function getInvoices(Optional hideMultipleUID As Boolean = False) As DataTable
-        Dim table As DataTable = BuildInvoiceTable3()
+        Dim table As DataTable = BuildInvoicesTable()
         If hideMultipleUID Then
             Do
                 ' Each pass compares row i with row j on values read from each row. When they
@@ -250,11 +250,11 @@ Partial Public Class RequestInvoices
     End Function
 
     Public Function getCancellationHistory() As DataTable
-        Return BuildInvoiceTable2()
+        Return BuildPaymentSignatureTable()
     End Function
 
     Public Function getClassificationHistory() As DataTable
-        Return BuildInvoiceTable()
+        Return BuildClassificationHistoryTable()
     End Function
 
     Public Function getInvoice(index As Integer) As invoice
