@@ -12,7 +12,7 @@ Namespace TeldaTec.MyDataApi
 
 #Region "            MultiMethods"
 
-        Private Sub RequestVatInfo(AfmCalledBy As String, AfmCalledFor As String, TargetCountry As String, TargetSeries As String, ExceptionIfNotRegisteredForOneOfTheTypes As Boolean, ExceptionIfEmptyResponse As Boolean, Iteration As Integer, Optional ErrorMessageIfAuthenticationFails As String = "", Optional ByVal ExtraParameters As String() = Nothing, Optional NoExceptions As Boolean = False)
+        Private Sub FetchVatInfoPage(AadeUserId As String, SubscriptionKey As String, TargetCountry As String, TargetSeries As String, GroupedData As Boolean, TestEnv As Boolean, Iteration As Integer, Optional EntityVatNumber As String = "", Optional ByVal ExtraParameters As String() = Nothing, Optional NoExceptions As Boolean = False)
 
             Dim DataQuery As DataQueryService = _client.CreateEntry()
             Dim CallState As Object = _client.GetPathValue()
@@ -53,7 +53,7 @@ Namespace TeldaTec.MyDataApi
                     End If
 
 
-                    If ExceptionIfNotRegisteredForOneOfTheTypes Then  'pvIsBusiness
+                    If GroupedData Then  'pvIsBusiness
                         Parameters.Add("pvIsBusiness", "false")
                     End If
 
@@ -75,7 +75,7 @@ Namespace TeldaTec.MyDataApi
                     Dim Probe As ConnectionProbe = _client.CreateBuilder()
 
                     Dim UrlVatRequest As String = ""
-                    If ExceptionIfEmptyResponse Then
+                    If TestEnv Then
                         UrlVatRequest = "" & Parameters.ToString()
                     Else
                         UrlVatRequest = "" & Parameters.ToString()
@@ -87,8 +87,8 @@ Namespace TeldaTec.MyDataApi
 
                     Dim WebRequestVat As WebRequest = WebRequest.Create(UrlVatRequest)
                     ' Credentials travel in headers rather than in the query string.
-                    WebRequestVat.Headers.Add("pvTargetAade", AfmCalledBy)
-                    WebRequestVat.Headers.Add("pvTaxids", AfmCalledFor)
+                    WebRequestVat.Headers.Add("pvTargetAade", AadeUserId)
+                    WebRequestVat.Headers.Add("pvTaxids", SubscriptionKey)
 
                     Try
                         Dim ResponseVatRequest As WebResponse = WebRequestVat.GetResponse()
@@ -177,7 +177,7 @@ Namespace TeldaTec.MyDataApi
                                 ' Another page is requested only when both keys are present and
                                 ' the result count has not yet reached Iteration.
                                 If TargetCountry <> "" And TargetSeries <> "" And _client.GetRowList().Count <> Iteration Then
-                                    RequestVatInfo(AfmCalledBy, AfmCalledFor, TargetCountry, TargetSeries, ExceptionIfNotRegisteredForOneOfTheTypes, ExceptionIfEmptyResponse, Iteration, ErrorMessageIfAuthenticationFails, ExtraParameters, NoExceptions)
+                                    FetchVatInfoPage(AadeUserId, SubscriptionKey, TargetCountry, TargetSeries, GroupedData, TestEnv, Iteration, EntityVatNumber, ExtraParameters, NoExceptions)
                                 End If
 
                                 ' These values are cleared again after the recursive call returns,

@@ -84,7 +84,7 @@ Namespace TeldaTec.MyDataApi
                 Throw New ArgumentException("translate_myDATA240x")
             End If
 
-            RequestVatInfo(ConvertoUTF8(_client.GetDefaultKey()), ConvertoUTF8(_client.GetDefaultName()), nextPageKeys(0), nextPageKeys(1), groupedData, _client.GetDefaultLabel(), maxPages, ConvertoUTF8(_client.GetDefaultNote()), SearchParam, GreekErrors)
+            FetchVatInfoPage(ConvertoUTF8(_client.GetDefaultKey()), ConvertoUTF8(_client.GetDefaultName()), nextPageKeys(0), nextPageKeys(1), groupedData, _client.GetDefaultLabel(), maxPages, ConvertoUTF8(_client.GetDefaultNote()), SearchParam, GreekErrors)
 
         End Sub
 
