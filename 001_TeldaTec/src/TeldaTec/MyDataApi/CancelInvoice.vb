@@ -68,7 +68,7 @@ Namespace TeldaTec.MyDataApi
         ''' The outcome is stored on RequestContext rather than returned, and callers read it back
         ''' through the getter functions.
         ''' </summary>
-        Private Sub RegisteredCancelInvoiceErrResponse2(AADEUserID As String, OcpApimSubscriptionKey As String, markToCancel As String, IsTest As Boolean, Optional GreekErrors As Boolean = False)
+        Private Sub SendCancelRequest(AADEUserID As String, OcpApimSubscriptionKey As String, markToCancel As String, IsTest As Boolean, Optional GreekErrors As Boolean = False)
             Dim InitState As Object = Me.RequestContext.GetPathValue()
             ' A Nothing value also compares equal to an empty string here, so both take this
             ' branch and no request is sent.
@@ -319,7 +319,7 @@ Namespace TeldaTec.MyDataApi
                     Dim objGreekRegErrFormat As ConnectionProbe = Me.RequestContext.CreateBuilder()
                     Try
                         If Me.RequestContext.GetPathValue() = True Then
-                            RegisteredCancelInvoiceErrResponse2(CStr(Me.RequestContext.GetDefaultKey()), CStr(Me.RequestContext.GetDefaultName()), MarkToCancel, CBool(Me.RequestContext.GetDefaultLabel()), GreekErrors)
+                            SendCancelRequest(CStr(Me.RequestContext.GetDefaultKey()), CStr(Me.RequestContext.GetDefaultName()), MarkToCancel, CBool(Me.RequestContext.GetDefaultLabel()), GreekErrors)
                             If GetDocumentStatus() = "" Then
                                 If ResultedMsg = "" Then
                                     ResultedMsg = "" & GetTransactionId()
