@@ -29,8 +29,7 @@ Namespace TeldaTec.MyDataApi
             ' The path is absolute, so the root element must be paymentMethods whatever node
             ' SelectNodes is called on.
             Dim providerSignatureNodes As Xml.XmlNodeList = providerSignatureXmlDoc.DocumentElement.SelectNodes("/paymentMethods/paymentMethodDetails", nsmgr)
-            For Each paymentMethodsss As XmlNode In providerSignatureNodes
-                Dim paymentMethodsNode As XmlNode = paymentMethodsss
+            For Each paymentMethodsNode As XmlNode In providerSignatureNodes
                 Dim rowPaymentMethods As paymentMethod = CreatePaymentMethod()
                 Dim typeScheme As XmlNode = paymentMethodsNode.SelectSingleNode("type", nsmgr)
                 Dim type_Text As String = typeScheme?.InnerText
