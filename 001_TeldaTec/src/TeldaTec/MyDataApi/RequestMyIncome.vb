@@ -9,7 +9,7 @@ Namespace TeldaTec.MyDataApi
 Public Class RequestMyIncome
 
     Dim mReq As New ReportGateway
-    Dim cErrorMessage As String = ""
+    Dim cSearchValue As String = ""
 
 #Region "Public Properties"
     ReadOnly Property ErrorMessage As String
@@ -300,10 +300,10 @@ Public Class RequestMyIncome
             ' cFilter is appended directly to the node path, so it must be either empty or a
             ' complete XPath predicate.
             Dim cFilter As String = ""
-            If cErrorMessage.StartsWith(StringTable.GetString(9023)) Then
-                cFilter = StringTable.GetString(9034) & Left(cErrorMessage, EmbeddedResources.ReadInt32(1536)) & StringTable.GetString(9115)
-            ElseIf IsDate(cErrorMessage) Then
-                Dim tmpDate As DateTime = CDate(cErrorMessage)
+            If cSearchValue.StartsWith(StringTable.GetString(9023)) Then
+                cFilter = StringTable.GetString(9034) & Left(cSearchValue, EmbeddedResources.ReadInt32(1536)) & StringTable.GetString(9115)
+            ElseIf IsDate(cSearchValue) Then
+                Dim tmpDate As DateTime = CDate(cSearchValue)
                 cFilter = StringTable.GetString(9034) & Format(tmpDate, StringTable.GetString(9122)) & StringTable.GetString(9115)
             Else
                 cFilter = ""
