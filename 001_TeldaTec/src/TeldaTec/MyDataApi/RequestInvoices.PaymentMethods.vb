@@ -29,8 +29,7 @@ Namespace TeldaTec.MyDataApi
             ' The path is absolute, so the root element must be paymentMethods whatever node
             ' SelectNodes is called on.
             Dim providerSignatureNodes As Xml.XmlNodeList = providerSignatureXmlDoc.DocumentElement.SelectNodes("/paymentMethods/paymentMethodDetails", nsmgr)
-            For Each paymentMethodsss As XmlNode In providerSignatureNodes
-                Dim paymentMethodsNode As XmlNode = paymentMethodsss
+            For Each paymentMethodsNode As XmlNode In providerSignatureNodes
                 Dim rowPaymentMethods As paymentMethod = CreatePaymentMethod()
                 Dim typeScheme As XmlNode = paymentMethodsNode.SelectSingleNode("type", nsmgr)
                 Dim type_Text As String = typeScheme?.InnerText
@@ -90,7 +89,7 @@ Namespace TeldaTec.MyDataApi
         ''' document with no matching elements adds no rows, and an empty store gives a table with
         ''' columns but no rows.
         ''' </summary>
-        Private Function BuildInvoiceTable2() As DataTable
+        Private Function BuildPaymentSignatureTable() As DataTable
             Dim invoices As New DataTable("Invoice")
             ' The columns hold the texts as they are, as the signature and token fields of
             ' paymentMethod do.
