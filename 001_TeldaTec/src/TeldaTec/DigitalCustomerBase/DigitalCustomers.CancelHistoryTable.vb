@@ -7,7 +7,7 @@ Namespace TeldaTec.DigitalCustomerBase
     Partial Public Class DigitalCustomers
 
         <EditorBrowsable(EditorBrowsableState.Never)>
-        Private Function BuildCustomerTable3() As DataTable
+        Private Function BuildCancelHistoryTable() As DataTable
             ' Builds the digital customer table from the XML documents the source supplies. A
             ' placeholder table is returned instead when the path value matches a fixed string or
             ' the category code matches.

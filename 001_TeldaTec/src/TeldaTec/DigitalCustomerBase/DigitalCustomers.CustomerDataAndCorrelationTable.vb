@@ -116,7 +116,7 @@ Namespace TeldaTec.DigitalCustomerBase
         ''' Hidden from IntelliSense as well as being Private.
         ''' </summary>
         <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)>
-        Private Function LoadCustomerTable() As DataTable
+        Private Function BuildCorrelationTable() As DataTable
 
             Dim resultTable As DataTable
             Dim customerTable As DataTable = SingletonHolder38.Invoke()

@@ -37,7 +37,7 @@ Namespace TeldaTec.DigitalCustomerBase
 
 #Region "[Customer information]"
         Public Function GetCustomers() As DataTable
-            Return BuildCustomerTable2()
+            Return BuildCustomerTable()
         End Function
 
         Public Function GetCustomer(ByVal index As Integer) As CustomerData

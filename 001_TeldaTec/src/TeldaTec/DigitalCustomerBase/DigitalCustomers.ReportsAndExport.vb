@@ -15,13 +15,13 @@ Partial Public Class DigitalCustomers
 
 #Region "Queries, reports, updates"
     Public Function GetCustomerUpdateHistory() As DataTable
-        Return BuildCustomerTable()
+        Return BuildUpdateHistoryTable()
     End Function
     Public Function GetCancelCustomerHistory() As DataTable
-        Return BuildCustomerTable3()
+        Return BuildCancelHistoryTable()
     End Function
     Public Function GetCorrelations() As DataTable
-        Return LoadCustomerTable()
+        Return BuildCorrelationTable()
     End Function
 
 #End Region

@@ -173,11 +173,11 @@ Partial Public Class DigitalCustomers
 
     ' The tables of the downloaded customers and of their updates: their columns and paths are
     ' hidden values that are not in these sources.
-    Private Function BuildCustomerTable() As DataTable
+    Private Function BuildUpdateHistoryTable() As DataTable
         Throw ProviderSettings.NotInSources("The customer update table's layout")
     End Function
 
-    Private Function BuildCustomerTable2() As DataTable
+    Private Function BuildCustomerTable() As DataTable
         Throw ProviderSettings.NotInSources("The customer table's layout")
     End Function
 
