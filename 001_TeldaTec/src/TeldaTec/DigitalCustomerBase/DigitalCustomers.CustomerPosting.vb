@@ -57,7 +57,6 @@ Partial Public Class DigitalCustomers
                 ' declaration, not the builder's exact text. Malformed or empty XML throws
                 ' XmlException here, outside the Try, so it leaves the method uncaught.
                 Dim XDocRequest As XDocument = XDocument.Parse(WSURL)
-                Dim output As String = request.Headers.ToString
                 WSURL = XDocRequest.ToString
                 ' This records the exact text that is encoded and posted below.
                 _dataSource.SetMessage(WSURL)
@@ -188,7 +187,6 @@ Partial Public Class DigitalCustomers
                 request.Headers.Add(TeldaTec.DigitalCustomerBase.Resources.Communication.ClientIdentifier, SenderDigitalID)
                 request.Headers.Add(TeldaTec.DigitalCustomerBase.Resources.Communication.ServerIdentifier, ReceiverDigitalID)
                 Dim XDocRequest As XDocument = XDocument.Parse(WSURL)
-                Dim output As String = request.Headers.ToString
                 WSURL = XDocRequest.ToString
                 _dataSource.SetMessage(WSURL)
                 ''REQ - Section - 5

@@ -69,7 +69,7 @@ Namespace TeldaTec.DigitalCustomerBase
                                 responseErrors.Clear()
                                 ' This holds the response status as its only element. It is used
                                 ' only when no error lines are produced.
-                                Dim addedIndex As Integer = responseErrors.Add(GetResponseStatus())
+                                responseErrors.Add(GetResponseStatus())
 
                                 Dim Errors As New ArrayList
                                 Errors.Clear()

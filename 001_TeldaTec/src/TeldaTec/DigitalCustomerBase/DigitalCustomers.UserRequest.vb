@@ -59,7 +59,6 @@ Namespace TeldaTec.DigitalCustomerBase
                     Dim myReq As HttpWebRequest = WebRequest.Create(myUri)
                     myReq.Headers.Add(StringTable.GetString(1508), username)
                     myReq.Headers.Add(StringTable.GetString(1533), apikey)
-                    Dim boundary As String = myReq.Headers.ToString()
 
                     Try
                         myReq.ContentType = StringTable.GetString(1584)

@@ -58,7 +58,7 @@ Partial Public Class DigitalCustomers
         Select Case node.NodeType
             Case XmlNodeType.Text
                 'NodeType="Text"
-                Dim xxx As XmlNode = node.ParentNode.RemoveChild(node)
+                node.ParentNode.RemoveChild(node)
             Case Else
                 'nodeType="Element"
                 For i As Integer = node.ChildNodes.Count - 1 To 0 Step -1
