@@ -54,7 +54,7 @@ Partial Public Class DigitalCustomers
                 SendCustomerCorrelations = “”
 
                 If LastResponse() = "ERROR" Then
-                    SendCustomerCorrelations = "SendCustomerCorrelationsError: " & LastErrorMessage()
+                    SendCustomerCorrelations = SendCustomerCorrelationsError & LastErrorMessage()
                 Else
 
                     Dim LinesList As New ArrayList
