@@ -35,10 +35,10 @@ Partial Public Class DigitalCustomers
                 .Phone = customer.Phone
                 .Country = customer.Country
                 .exCode = customer.exCode
-                Dim ExcpCel As New UpCustomer.TransUpCustomer
-                ' ExcpCel goes through this validation and is then posted, rather than
+                Dim requestCustomer As New UpCustomer.TransUpCustomer
+                ' requestCustomer goes through this validation and is then posted, rather than
                 ' TransCustomer itself.
-                Dim TransCustomerRes = .ValidateAndReturn(ExcpCel)
+                Dim TransCustomerRes = .ValidateAndReturn(requestCustomer)
 
 
                 ' GreekErrors applies only to messages from this second validation.
@@ -53,7 +53,7 @@ Partial Public Class DigitalCustomers
 
                 Return call_api(Of String)(UrlOf.UpdateCustomer, enumMethod.PATCH,
                                       (New Dictionary(Of String, String) From {
-                                          {"customer", GetPostVars(ExcpCel)}}))
+                                          {"customer", GetPostVars(requestCustomer)}}))
 
 
             End With
