@@ -13,11 +13,11 @@ Partial Public Class DigitalCustomers
     ''' receiver ids as headers. Only WebException is handled, and its message is mapped to a user
     ''' message. isFallBack selects the FallBack_ variants.
     ''' </summary>
-    Private Function FetchCustomerXml(ByVal SenderDigitalID As String,
-                                      ByVal ReceiverDigitalID As String,
-                                      ByVal thisCustomer As Customer,
-                                      ByVal isProduction As Boolean,
-                                      Optional ByVal isFallBack As Boolean = False) As String
+    Private Function PostCustomer(ByVal SenderDigitalID As String,
+                              ByVal ReceiverDigitalID As String,
+                              ByVal thisCustomer As Customer,
+                              ByVal isProduction As Boolean,
+                              Optional ByVal isFallBack As Boolean = False) As String
         ''REQ - Section - 1
         Dim ServiceResponse As String = ""
         ''REQ - Section - 2
@@ -153,14 +153,14 @@ Partial Public Class DigitalCustomers
     End Function
 
     ''' <summary>
-    ''' This mirrors FetchCustomerXml but posts SerializeCustomer output to the Up URLs. Any change
+    ''' This mirrors PostCustomer but posts SerializeCustomer output to the Up URLs. Any change
     ''' to one method's flow or error mapping must be made in both.
     ''' </summary>
-    Private Function FetchUpCustomerXml(ByVal SenderDigitalID As String,
-                                        ByVal ReceiverDigitalID As String,
-                                        ByVal thisCustomer As UpCustomer,
-                                        ByVal isProduction As Boolean,
-                                        Optional ByVal isFallBack As Boolean = False) As String
+    Private Function PostUpCustomer(ByVal SenderDigitalID As String,
+                                ByVal ReceiverDigitalID As String,
+                                ByVal thisCustomer As UpCustomer,
+                                ByVal isProduction As Boolean,
+                                Optional ByVal isFallBack As Boolean = False) As String
         ''REQ - Section - 1
         Dim ServiceResponse As String = ""
         ''REQ - Section - 2

@@ -56,10 +56,10 @@ Namespace TeldaTec.DigitalCustomerBase
                         ' When not connected, the result stays empty or holds the category code
                         ' set above.
                         If _dataSource.IsConnected() = True Then
-                            PostError = FetchCustomerXml(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), customer, Not CBool(_dataSource.GetDefaultLabel()), GreekErrors)
+                            PostError = PostCustomer(CStr(_dataSource.GetDefaultKey()), CStr(_dataSource.GetDefaultName()), customer, Not CBool(_dataSource.GetDefaultLabel()), GreekErrors)
 
                             ' The message is built only from the response state read below, so
-                            ' FetchCustomerXml's return value never reaches the caller.
+                            ' PostCustomer's return value never reaches the caller.
                             PostError = ""
 
                             If GetResponseStatus() = StringTable.GetString(7513) Then
