@@ -13,11 +13,11 @@ Partial Public Class DigitalCustomers
     ''' receiver ids as headers. Only WebException is handled, and its message is mapped to a user
     ''' message. isFallBack selects the FallBack_ variants.
     ''' </summary>
-    Private Function FetchCustomerXml(ByVal SenderDigitalID As String,
-                                      ByVal ReceiverDigitalID As String,
-                                      ByVal thisCustomer As Customer,
-                                      ByVal isProduction As Boolean,
-                                      Optional ByVal isFallBack As Boolean = False) As String
+    Private Function PostCustomer(ByVal SenderDigitalID As String,
+                              ByVal ReceiverDigitalID As String,
+                              ByVal thisCustomer As Customer,
+                              ByVal isProduction As Boolean,
+                              Optional ByVal isFallBack As Boolean = False) As String
         ''REQ - Section - 1
         Dim ServiceResponse As String = ""
         ''REQ - Section - 2
@@ -57,7 +57,6 @@ Partial Public Class DigitalCustomers
                 ' declaration, not the builder's exact text. Malformed or empty XML throws
                 ' XmlException here, outside the Try, so it leaves the method uncaught.
                 Dim XDocRequest As XDocument = XDocument.Parse(WSURL)
-                Dim output As String = request.Headers.ToString
                 WSURL = XDocRequest.ToString
                 ' This records the exact text that is encoded and posted below.
                 _dataSource.SetMessage(WSURL)
@@ -154,14 +153,14 @@ Partial Public Class DigitalCustomers
     End Function
 
     ''' <summary>
-    ''' This mirrors FetchCustomerXml but posts SerializeCustomer output to the Up URLs. Any change
+    ''' This mirrors PostCustomer but posts SerializeCustomer output to the Up URLs. Any change
     ''' to one method's flow or error mapping must be made in both.
     ''' </summary>
-    Private Function FetchUpCustomerXml(ByVal SenderDigitalID As String,
-                                        ByVal ReceiverDigitalID As String,
-                                        ByVal thisCustomer As UpCustomer,
-                                        ByVal isProduction As Boolean,
-                                        Optional ByVal isFallBack As Boolean = False) As String
+    Private Function PostUpCustomer(ByVal SenderDigitalID As String,
+                                ByVal ReceiverDigitalID As String,
+                                ByVal thisCustomer As UpCustomer,
+                                ByVal isProduction As Boolean,
+                                Optional ByVal isFallBack As Boolean = False) As String
         ''REQ - Section - 1
         Dim ServiceResponse As String = ""
         ''REQ - Section - 2
@@ -188,7 +187,6 @@ Partial Public Class DigitalCustomers
                 request.Headers.Add(TeldaTec.DigitalCustomerBase.Resources.Communication.ClientIdentifier, SenderDigitalID)
                 request.Headers.Add(TeldaTec.DigitalCustomerBase.Resources.Communication.ServerIdentifier, ReceiverDigitalID)
                 Dim XDocRequest As XDocument = XDocument.Parse(WSURL)
-                Dim output As String = request.Headers.ToString
                 WSURL = XDocRequest.ToString
                 _dataSource.SetMessage(WSURL)
                 ''REQ - Section - 5
