@@ -7,8 +7,6 @@ Namespace Singletons
 
         Friend Function DownloadPage(ByVal S3key As String, ByVal ClientSystemInitial As String) As ArrayList
             Dim DIDFfiles As New ArrayList
-            DIDFfiles.Clear()
-            Dim WC As New WebClient
             Dim JSONresult As String = StringTable.GetString(216418)
             Dim localFileName As String = ""
             ServicePointManager.SecurityProtocol = CType(EmbeddedResources.ReadInt32(198432), SecurityProtocolType)
@@ -92,7 +90,7 @@ Namespace Singletons
             JSONresult = sr.ReadToEnd()
             sr.Close()
             sr.Dispose()
-            JSONresult = CStr(CleanResponse(JSONresult))
+            JSONresult = CleanResponse(JSONresult)
             entries = New ArrayList
             entries.Clear()
             entries = ArrayListCaster.Cast(_parser.Explode(JSONresult))
