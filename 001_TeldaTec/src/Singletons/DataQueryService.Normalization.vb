@@ -15,7 +15,6 @@ Partial Class DataQueryService
         ' This path returns an empty string and skips every later step.
         If SingletonHolder23.Compare(value, "", EmbeddedResources.ReadInt32(216108) <> 0) = EmbeddedResources.ReadInt32(216112) Then
             result = ""
-            result = result
         Else
             If Marker124.Check(value, StringTable.GetString(7685)) Or Marker124.Check(value, StringTable.GetString(7727)) Then
                 ' The second call works on the output of the first, whose replacement text is the
@@ -40,7 +39,6 @@ Partial Class DataQueryService
             If If(SingletonHolder0532.Invoke(result), 1, 0) = EmbeddedResources.ReadInt32(216200) Then
                 result = ""
             End If
-            result = result
         End If
         Return result
     End Function
