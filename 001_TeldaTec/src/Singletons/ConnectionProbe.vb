@@ -77,10 +77,6 @@ Namespace Singletons
             formats(EmbeddedResources.ReadInt32(30772)) = SingletonHolder0693.ToText(EmbeddedResources.ReadDouble(30776))
             formats(EmbeddedResources.ReadInt32(30784)) = SingletonHolder0693.ToText(EmbeddedResources.ReadDouble(30788))
 
-            ' Arrays are reference types, so av and formats are the same array; a write through
-            ' either is seen by both.
-            Dim av() As String = formats
-
             ' An empty source short-circuits to "" before kind is looked at, so neither rule set
             ' ever sees an empty text. The third argument to Compare is a Boolean made from a
             ' stored integer, with any nonzero value meaning True.
