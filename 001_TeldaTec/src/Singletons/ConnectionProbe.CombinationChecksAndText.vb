@@ -8,7 +8,7 @@ Partial Friend Class ConnectionProbe
 #Region "Dates Interpret Standard Time Language"
 
     <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)> _
-    Private Function CompareWithMode(ByVal value As String, ByVal entry As String, ByVal pattern As String, ByVal reserved As String, ByVal mode As String, ByVal strict As Boolean) As Boolean
+    Private Function HasCombinationForMode(ByVal value As String, ByVal entry As String, ByVal pattern As String, ByVal reserved As String, ByVal mode As String, ByVal strict As Boolean) As Boolean
         ' The default comes from stored data and is returned unchanged when mode matches neither
         ' branch below.
         Dim result As Boolean = EmbeddedResources.ReadInt32(198692) <> 0

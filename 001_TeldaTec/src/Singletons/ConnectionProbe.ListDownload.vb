@@ -132,16 +132,16 @@ Namespace Singletons
             Return CheckPageCache(pageName)
         End Function
 
-        Friend Function TryFetchPage(ByVal prefix As String, ByVal reportName As String, ByVal reportPath As String, ByVal destination As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
-            Return CompareWithMode(prefix, reportName, reportPath, destination, ClientSystemInitial, overwrite)
+        Friend Function TryFetchPage(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal reserved As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
+            Return HasCombinationForMode(invoiceType, code, category, reserved, ClientSystemInitial, overwrite)
         End Function
 
-        Friend Function ResolvePage(ByVal reportName As String, ByVal reportPath As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
+        Friend Function ResolvePage(ByVal code As String, ByVal category As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
             Dim rValue As Boolean = EmbeddedResources.ReadInt32(198664) <> 0
             If ClientSystemInitial = StringTable.GetString(142558) Then
-                rValue = ResolvePrimaryPage("", reportName, reportPath, overwrite, EmbeddedResources.ReadInt32(198676) <> 0)
+                rValue = HasCustomerCodeAndCategory("", code, category, overwrite, EmbeddedResources.ReadInt32(198676) <> 0)
             ElseIf ClientSystemInitial = StringTable.GetString(142569) Then
-                rValue = ResolveSecondaryPage("", reportName, reportPath, overwrite, EmbeddedResources.ReadInt32(198688) <> 0)
+                rValue = HasVendorCodeAndCategory("", code, category, overwrite, EmbeddedResources.ReadInt32(198688) <> 0)
             End If
             Return rValue
         End Function

@@ -64,11 +64,11 @@ Partial Friend Class ConnectionProbe
     End Function
 
     ' The same checks for an E3 code and category under any invoice type (an empty one).
-    Private Function ResolvePrimaryPage(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal overwrite As Boolean, ByVal reserved As Boolean) As Boolean
+    Private Function HasCustomerCodeAndCategory(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal overwrite As Boolean, ByVal reserved As Boolean) As Boolean
         Return CompareByFirstMode(invoiceType, code, category, overwrite, reserved)
     End Function
 
-    Private Function ResolveSecondaryPage(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal overwrite As Boolean, ByVal reserved As Boolean) As Boolean
+    Private Function HasVendorCodeAndCategory(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal overwrite As Boolean, ByVal reserved As Boolean) As Boolean
         Return CompareBySecondMode(invoiceType, code, category, overwrite, reserved)
     End Function
 
