@@ -10,7 +10,6 @@ Partial Class ConnectionProbe
 
     Private ReadOnly _settings As New ReportGateway
 
-#Region "Request  (ConnectionProbe)"
     Private _hostName As String = ""
     Private _userName As String = ""
     Private _lastError As String = ""
@@ -37,6 +36,5 @@ Partial Class ConnectionProbe
         Return ResolveFileKind(id, name)
     End Function
 
-#End Region
 End Class
 End Namespace
