@@ -5,7 +5,7 @@ Imports System.Net.Security
 Namespace Singletons
     Partial Friend Class ConnectionProbe
 
-        Friend Function DownloadPage(ByVal S3key As String, ByVal ClientSystemInitial As String) As ArrayList
+        Friend Function DownloadPage(ByVal key As String, ByVal ClientSystemInitial As String) As ArrayList
             Dim DIDFfiles As New ArrayList
             Dim JSONresult As String = StringTable.GetString(216418)
             Dim localFileName As String = ""
@@ -102,7 +102,7 @@ Namespace Singletons
             Dim lastIndex, j As Integer
             For i = EmbeddedResources.ReadInt32(198524) To lnc Step EmbeddedResources.ReadInt32(198648)
                 If Replace(Replace(CStr(entries(i + EmbeddedResources.ReadInt32(198528))), StringTable.GetString(22696), "", EmbeddedResources.ReadInt32(198532), EmbeddedResources.ReadInt32(198536), CType(EmbeddedResources.ReadInt32(198540), CompareMethod)),
-                           StringTable.GetString(22032), "", EmbeddedResources.ReadInt32(198544), EmbeddedResources.ReadInt32(198548), CType(EmbeddedResources.ReadInt32(198552), CompareMethod)) = S3key Then
+                           StringTable.GetString(22032), "", EmbeddedResources.ReadInt32(198544), EmbeddedResources.ReadInt32(198548), CType(EmbeddedResources.ReadInt32(198552), CompareMethod)) = key Then
                     found = EmbeddedResources.ReadInt32(198564) <> 0
                     lastIndex = DIDFfiles.Count - EmbeddedResources.ReadInt32(198568)
                     For j = EmbeddedResources.ReadInt32(198572) To lastIndex Step EmbeddedResources.ReadInt32(198608)
