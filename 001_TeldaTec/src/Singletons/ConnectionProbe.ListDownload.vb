@@ -5,10 +5,8 @@ Imports System.Net.Security
 Namespace Singletons
     Partial Friend Class ConnectionProbe
 
-        Friend Function DownloadPage(ByVal S3key As String, ByVal ClientSystemInitial As String) As ArrayList
+        Friend Function DownloadPage(ByVal key As String, ByVal ClientSystemInitial As String) As ArrayList
             Dim DIDFfiles As New ArrayList
-            DIDFfiles.Clear()
-            Dim WC As New WebClient
             Dim JSONresult As String = StringTable.GetString(216418)
             Dim localFileName As String = ""
             ServicePointManager.SecurityProtocol = CType(EmbeddedResources.ReadInt32(198432), SecurityProtocolType)
@@ -92,7 +90,7 @@ Namespace Singletons
             JSONresult = sr.ReadToEnd()
             sr.Close()
             sr.Dispose()
-            JSONresult = CStr(CleanResponse(JSONresult))
+            JSONresult = CleanResponse(JSONresult)
             entries = New ArrayList
             entries.Clear()
             entries = CType(_parser.Explode(JSONresult), ArrayList)
@@ -104,7 +102,7 @@ Namespace Singletons
             Dim lastIndex, j As Integer
             For i = EmbeddedResources.ReadInt32(198524) To lnc Step EmbeddedResources.ReadInt32(198648)
                 If Replace(Replace(CStr(entries(i + EmbeddedResources.ReadInt32(198528))), StringTable.GetString(22696), "", EmbeddedResources.ReadInt32(198532), EmbeddedResources.ReadInt32(198536), CType(EmbeddedResources.ReadInt32(198540), CompareMethod)),
-                           StringTable.GetString(22032), "", EmbeddedResources.ReadInt32(198544), EmbeddedResources.ReadInt32(198548), CType(EmbeddedResources.ReadInt32(198552), CompareMethod)) = S3key Then
+                           StringTable.GetString(22032), "", EmbeddedResources.ReadInt32(198544), EmbeddedResources.ReadInt32(198548), CType(EmbeddedResources.ReadInt32(198552), CompareMethod)) = key Then
                     found = EmbeddedResources.ReadInt32(198564) <> 0
                     lastIndex = DIDFfiles.Count - EmbeddedResources.ReadInt32(198568)
                     For j = EmbeddedResources.ReadInt32(198572) To lastIndex Step EmbeddedResources.ReadInt32(198608)
@@ -134,16 +132,16 @@ Namespace Singletons
             Return CheckPageCache(pageName)
         End Function
 
-        Friend Function TryFetchPage(ByVal prefix As String, ByVal reportName As String, ByVal reportPath As String, ByVal destination As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
-            Return CompareWithMode(prefix, reportName, reportPath, destination, ClientSystemInitial, overwrite)
+        Friend Function TryFetchPage(ByVal invoiceType As String, ByVal code As String, ByVal category As String, ByVal reserved As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
+            Return HasCombinationForMode(invoiceType, code, category, reserved, ClientSystemInitial, overwrite)
         End Function
 
-        Friend Function ResolvePage(ByVal reportName As String, ByVal reportPath As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
+        Friend Function ResolvePage(ByVal code As String, ByVal category As String, ByVal ClientSystemInitial As String, ByVal overwrite As Boolean) As Boolean
             Dim rValue As Boolean = EmbeddedResources.ReadInt32(198664) <> 0
             If ClientSystemInitial = StringTable.GetString(142558) Then
-                rValue = ResolvePrimaryPage("", reportName, reportPath, overwrite, EmbeddedResources.ReadInt32(198676) <> 0)
+                rValue = HasCustomerCodeAndCategory("", code, category, overwrite, EmbeddedResources.ReadInt32(198676) <> 0)
             ElseIf ClientSystemInitial = StringTable.GetString(142569) Then
-                rValue = ResolveSecondaryPage("", reportName, reportPath, overwrite, EmbeddedResources.ReadInt32(198688) <> 0)
+                rValue = HasVendorCodeAndCategory("", code, category, overwrite, EmbeddedResources.ReadInt32(198688) <> 0)
             End If
             Return rValue
         End Function
