@@ -48,7 +48,7 @@ Namespace TeldaTec.Providers
             New JProperty("Method", method)
             )
 
-            ' 3072 is the SecurityProtocolType value for TLS 1.2. ServicePointManager is
+            ' TLS 1.2. ServicePointManager is
             ' process-wide, so this applies to every later request in the process.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             Req_Post = DirectCast(WebRequest.Create(EndPoint), HttpWebRequest)
