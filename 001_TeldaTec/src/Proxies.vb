@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.Threading
-Imports System.Xml
 Imports Microsoft.VisualBasic.MyServices
 
 ' Framework calls that the code makes through small proxies, one Shared member each; these are the
@@ -255,14 +254,6 @@ Friend NotInheritable Class SingletonHolder108
     Friend Shared Sub Invoke(connection As SqlConnection)
         connection.Close()
     End Sub
-End Class
-#End Region
-
-#Region "XML and JSON"
-Friend NotInheritable Class SingletonHolder124
-    Friend Shared Function Invoke(node As XmlNode, xpath As String, manager As XmlNamespaceManager) As XmlNode
-        Return node.SelectSingleNode(xpath, manager)
-    End Function
 End Class
 #End Region
 

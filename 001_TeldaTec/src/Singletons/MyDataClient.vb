@@ -282,14 +282,14 @@ Partial Friend Class MyDataClient
         nsmgr.AddNamespace(StringTable.GetString(8797), StringTable.GetString(8800))
         Dim xmlNodeList As XmlNodeList = xmlNode.DocumentElement.SelectNodes(StringTable.GetString(248211), nsmgr)
         For Each xmlNode2 As XmlNode In xmlNodeList
-            Dim netValue As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18618), nsmgr))
-            Dim vatAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18448), nsmgr))
-            Dim stampDuty As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18526), nsmgr))
-            Dim otherTaxesAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18491), nsmgr))
-            Dim deductionsAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18571), nsmgr))
-            Dim withheldAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18665), nsmgr))
-            Dim feesAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18384), nsmgr))
-            Dim totalAmount As Double = ParseNodeValue(SingletonHolder124.Invoke(xmlNode2, StringTable.GetString(18415), nsmgr))
+            Dim netValue As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18618), nsmgr))
+            Dim vatAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18448), nsmgr))
+            Dim stampDuty As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18526), nsmgr))
+            Dim otherTaxesAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18491), nsmgr))
+            Dim deductionsAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18571), nsmgr))
+            Dim withheldAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18665), nsmgr))
+            Dim feesAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18384), nsmgr))
+            Dim totalAmount As Double = ParseNodeValue(xmlNode2.SelectSingleNode(StringTable.GetString(18415), nsmgr))
             ' Every matching node writes the same eight keys into one dictionary. Values are
             ' rounded through Math.Round but are not summed across nodes here.
             _basic_vat_dict(StringTable.GetString(248114)) = Math.Round(netValue, EmbeddedResources.ReadInt32(213468))

@@ -71,7 +71,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             Dim row As DataRow = table.NewRow()
 
                             Dim firstColumn As String = StringTable.GetString(233945)
-                            Dim firstNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(233956), nsManager)
+                            Dim firstNode As XmlNode = node.SelectSingleNode(StringTable.GetString(233956), nsManager)
                             Dim firstValue As Object
                             ' A missing child node and a node that yields Nothing are treated
                             ' alike.
@@ -85,10 +85,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If firstValue Is Nothing Then
                                 firstValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, firstColumn, firstValue)
+                            row(firstColumn) = firstValue
 
                             Dim secondColumn As String = StringTable.GetString(220616)
-                            Dim secondNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(233971), nsManager)
+                            Dim secondNode As XmlNode = node.SelectSingleNode(StringTable.GetString(233971), nsManager)
                             Dim secondValue As Object
                             If secondNode Is Nothing Then
                                 secondValue = Nothing
@@ -98,10 +98,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If secondValue Is Nothing Then
                                 secondValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, secondColumn, secondValue)
+                            row(secondColumn) = secondValue
 
                             Dim thirdColumn As String = StringTable.GetString(19203)
-                            Dim thirdNode As XmlNode = SingletonHolder124.Invoke(node, StringTable.GetString(19387), nsManager)
+                            Dim thirdNode As XmlNode = node.SelectSingleNode(StringTable.GetString(19387), nsManager)
                             Dim thirdValue As Object
                             If thirdNode Is Nothing Then
                                 thirdValue = Nothing
@@ -111,11 +111,11 @@ Namespace TeldaTec.DigitalCustomerBase
                             If thirdValue Is Nothing Then
                                 thirdValue = DBNull.Value
                             End If
-                            Marker023.Invoke(row, thirdColumn, thirdValue)
+                            row(thirdColumn) = thirdValue
 
                             ' The running number goes into the same column handled at the start of
                             ' this branch and again after the loop.
-                            Marker023.Invoke(row, StringTable.GetString(9012), rowNumber)
+                            row(StringTable.GetString(9012)) = rowNumber
                             table.Rows.Add(row)
                             ' The number is advanced only after the row has been added, so a node
                             ' that fails before this point does not use up a number.

@@ -194,7 +194,7 @@ Namespace TeldaTec.DigitalCustomerBase
                             ' node, reads its value if found, and stores DBNull.Value when there
                             ' is none.
                             Dim fieldName1 As String = StringTable.GetString(231746)
-                            Dim fieldNode1 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236612), nsManager)
+                            Dim fieldNode1 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236612), nsManager)
                             Dim fieldValue1 As Object
                             If fieldNode1 Is Nothing Then
                                 fieldValue1 = Nothing
@@ -207,10 +207,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue1 Is Nothing Then
                                 fieldValue1 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName1, fieldValue1)
+                            newRow(fieldName1) = fieldValue1
 
                             Dim fieldName2 As String = StringTable.GetString(236649)
-                            Dim fieldNode2 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236672), nsManager)
+                            Dim fieldNode2 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236672), nsManager)
                             Dim fieldValue2 As Object
                             If fieldNode2 Is Nothing Then
                                 fieldValue2 = Nothing
@@ -220,10 +220,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue2 Is Nothing Then
                                 fieldValue2 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName2, fieldValue2)
+                            newRow(fieldName2) = fieldValue2
 
                             Dim fieldName3 As String = StringTable.GetString(1022)
-                            Dim fieldNode3 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(13929), nsManager)
+                            Dim fieldNode3 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(13929), nsManager)
                             Dim fieldValue3 As Object
                             If fieldNode3 Is Nothing Then
                                 fieldValue3 = Nothing
@@ -233,10 +233,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue3 Is Nothing Then
                                 fieldValue3 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName3, fieldValue3)
+                            newRow(fieldName3) = fieldValue3
 
                             Dim fieldName4 As String = StringTable.GetString(236699)
-                            Dim fieldNode4 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236718), nsManager)
+                            Dim fieldNode4 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236718), nsManager)
                             Dim fieldValue4 As Object
                             If fieldNode4 Is Nothing Then
                                 fieldValue4 = Nothing
@@ -246,10 +246,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue4 Is Nothing Then
                                 fieldValue4 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName4, fieldValue4)
+                            newRow(fieldName4) = fieldValue4
 
                             Dim fieldName5 As String = StringTable.GetString(236753)
-                            Dim fieldNode5 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236764), nsManager)
+                            Dim fieldNode5 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236764), nsManager)
                             Dim fieldValue5 As Object
                             If fieldNode5 Is Nothing Then
                                 fieldValue5 = Nothing
@@ -259,10 +259,10 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue5 Is Nothing Then
                                 fieldValue5 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName5, fieldValue5)
+                            newRow(fieldName5) = fieldValue5
 
                             Dim fieldName6 As String = StringTable.GetString(236791)
-                            Dim fieldNode6 As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236816), nsManager)
+                            Dim fieldNode6 As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236816), nsManager)
                             Dim fieldText6 As String
                             If fieldNode6 Is Nothing Then
                                 fieldText6 = Nothing
@@ -276,9 +276,9 @@ Namespace TeldaTec.DigitalCustomerBase
                             If fieldValue6 Is Nothing Then
                                 fieldValue6 = DBNull.Value
                             End If
-                            Marker023.Invoke(newRow, fieldName6, fieldValue6)
+                            newRow(fieldName6) = fieldValue6
 
-                            Dim timeNode As XmlNode = SingletonHolder124.Invoke(entryNode, StringTable.GetString(236857), nsManager)
+                            Dim timeNode As XmlNode = entryNode.SelectSingleNode(StringTable.GetString(236857), nsManager)
                             Dim timeText As String
                             If timeNode Is Nothing Then
                                 ' A missing time node does not give Nothing here. It gives
@@ -301,14 +301,14 @@ Namespace TeldaTec.DigitalCustomerBase
                             ' Otherwise the TimeSpan is stored as its string form, not as a
                             ' TimeSpan.
                             If IsNothing(timeValue) Then
-                                Marker023.Invoke(newRow, StringTable.GetString(236898), DBNull.Value)
+                                newRow(StringTable.GetString(236898)) = DBNull.Value
                             Else
-                                Marker023.Invoke(newRow, StringTable.GetString(236898), timeValue.ToString())
+                                newRow(StringTable.GetString(236898)) = timeValue.ToString()
                             End If
 
                             ' The row number is written before the row is added to customerTable,
                             ' so every added row carries one.
-                            Marker023.Invoke(newRow, StringTable.GetString(9012), rowNumber)
+                            newRow(StringTable.GetString(9012)) = rowNumber
                             ' The new row is added only after every column, including the row
                             ' number, has been set.
                             customerTable.Rows.Add(newRow)
